@@ -7,15 +7,6 @@ Imports GrapeCity.Win.Editors
 
 Partial Public Class CLS_D11_Uri
 
-    ' 文字列リテラル用に単一引用符を二重化する
-    Private Shared Function SqlText(ByVal PI_Value As String) As String
-        ' Nothing becomes an empty literal '' rather than raising an error.
-        If PI_Value Is Nothing Then Return ""
-        ' Doubling quotes keeps the value inside its '...' literal. Use this only for values
-        ' placed between single quotes.
-        Return PI_Value.Replace("'", "''")
-    End Function
-
 #Region "倉庫商品累計"
 
     ' 倉庫商品累計(返却分)の追加

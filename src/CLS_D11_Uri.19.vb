@@ -36,6 +36,7 @@ Partial Public Class CLS_D11_Uri
         None = 0
         DeleteOnly = 1
         ReMake = 2
+        Not_ReMake = 0
     End Enum
 
     ''' <summary>

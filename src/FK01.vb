@@ -1,0 +1,223 @@
+' FK01 — application-wide state (login, paths, operating options "gunyXXX") and common services (numbering,
+' permissions, active-program registry, ini/log/printer helpers). Must be a Module directly in namespace
+' MiteRio: "Imports MiteRio.FK01" (MDL_FK26_SEIQ.vb:2, FK23Uri.3.vb:4, FRM_DL18_001.2.vb:4) and many
+' unqualified uses.
+Option Strict On
+Option Explicit On
+
+Imports System
+Imports System.Windows.Forms
+
+Public Module FK01
+
+    ' ---------------------------------------------------------------- connection
+    ''' <summary>Main DB connection shared by the whole program.</summary>
+    Public gcnnMain As Com01
+
+    ' ---------------------------------------------------------------- login / environment
+    ''' <summary>Company code (KAISYA_CD) of the login.</summary>
+    Public gstrKaiCd As String = ""
+    ''' <summary>Terminal id (TANID of work tables / C14_ACTIVE_PG).</summary>
+    Public gstrTanmatu As String = ""
+    ''' <summary>Terminal (PC) name, written to MNT_PC_NM.</summary>
+    Public gstrTanmatuName As String = ""
+    ''' <summary>Login operator code, written to INPMAN.</summary>
+    Public gstrInpMan As String = ""
+    ''' <summary>Office code of the login (default office).</summary>
+    Public gstrInpJigyou As String = ""
+    ''' <summary>Program id of the running screen (e.g. "DL18"); used in the template name.</summary>
+    Public gstrPgID As String = ""
+    ''' <summary>Program name of the running screen; used in the template name.</summary>
+    Public gstrPgNm As String = ""
+    ''' <summary>Full path of this program's ini file.</summary>
+    Public gstrMyPgIniFullPath As String = ""
+    ''' <summary>Folder holding the Excel report templates.</summary>
+    Public gstrXlsDirNm As String = ""
+    ''' <summary>Temporary folder of this program.</summary>
+    Public gstrMyTmpDirNm As String = ""
+    ''' <summary>Folder holding the FkHb_*.exe programs.</summary>
+    Public gstrExeDirNm As String = ""
+    ''' <summary>Windows default printer at start-up (restored after printing).</summary>
+    Public gstrDefaultPrinterNm As String = ""
+
+    ' ---------------------------------------------------------------- display digits
+    ''' <summary>Decimals shown for quantities (must widen to Integer: FRM_FK26_SEIQ.vb:314, Strict On).</summary>
+    Public gKetaSUR_SYOSU_DISP As Integer
+    ''' <summary>Decimals shown for unit prices.</summary>
+    Public gKetaTANKA_SYOSU_DISP As Integer
+    ''' <summary>Decimals used when calculating unit prices (FK08.vb:2700).</summary>
+    Public gKetaTANKA_SYOSU_CALC As Integer
+
+    ' ---------------------------------------------------------------- operating options
+    ''' <summary>Lowest slip date allowed, yyyyMMdd or "" (String: compared with "&gt;" in Strict On CLS_D11_Uri.5.vb:56).</summary>
+    Public gunyINP_MIN_YMD As String = ""
+    ''' <summary>Highest slip date allowed, yyyyMMdd or "".</summary>
+    Public gunyINP_MAX_YMD As String = ""
+    ''' <summary>Write DR11/DR12 history logs or not.</summary>
+    Public gunyRIREKI_KBN As FKDef.genmRirekiKbn
+    ''' <summary>First LINE_NO of the tax lines of a sales slip (numeric: Strict On FRM_FK26_SEIQ.vb:414).</summary>
+    Public gunyTAX_LAST_LINE_NO As Integer
+    ''' <summary>Item code of the consumption-tax item.</summary>
+    Public gunyZEI_CD As String = ""
+    ''' <summary>Red/black transfer option.</summary>
+    Public gunyAKAKUROTENKI_KBN As FKDef.genmAkakuroTenkiKbn
+    ''' <summary>0 = round the per-day price first (FK23Uri.7.vb:359).</summary>
+    Public gunyHIWARI_TNK_HSU_HOU As Integer
+    ''' <summary>WebReport licence option.</summary>
+    Public gunyWEB_REPORT_OPTION As FKDef.genmWebReportOption
+    ''' <summary>Default office for searches.</summary>
+    Public gunyKNSK_INIT_JIGYOU As FKDef.genmKnskInitJigyou
+
+    ' ---------------------------------------------------------------- result codes
+    ''' <summary>Success (CLS_D11_Uri.16.vb:70).</summary>
+    Public Const ERR_SUCCESS As Integer = 0
+    ''' <summary>Success; must be 0 (FK23Uri.vb:191 tests "&lt;&gt; 0" on a function returning RTN_OK).</summary>
+    Public Const RTN_OK As Integer = 0
+    ''' <summary>Failure.</summary>
+    Public Const RTN_NG As Integer = -255 ' GUESS (codebase failure convention -255)
+    ''' <summary>Passed through by AutoKeizokuProc. AddToJyuCnterLst returns only 0/-100/-255 and its caller
+    ''' tests RTN_NODATA (FK23Uri.3.vb:422); lock/insert results are tested "-150 OrElse RTN_NODATA" (:485).</summary>
+    Public Const RTN_NODATA As Integer = -100
+    ''' <summary>Cancelled on the progress form.</summary>
+    Public Const RTN_CANCEL As Integer = 100 ' GUESS (cancel = 100 in ReadSyukkaData, FK23Uri.vb:206)
+    ''' <summary>Success; compared with RTN_OK-returning code (FK23Uri.3.vb:419 vs FK23Uri.4.vb:166).</summary>
+    Public Const C_ERR_NONE As Integer = 0
+
+    ''' <summary>Closing-day set of a customer (FK23Uri.8.vb:108). Initialize must allocate new arrays
+    ''' (indexes used: SIME_YMD/KAISYU_CD/KAISYU_NM 0..3, KET_* 0..1; FK23Uri.3.vb:119-143).</summary>
+    Public Structure gtypSimeYmdChkArgs
+        Public SIME_YMD() As String
+        Public KAISYU_CD() As String
+        Public KAISYU_NM() As String
+        Public KET_MD() As String
+        Public KET_KAISYU_CD() As String
+        Public KET_KAISYU_NM() As String
+        Public Sub Initialize()
+            Throw New NotImplementedException()
+        End Sub
+    End Structure
+
+    ' ---------------------------------------------------------------- start-up
+    ''' <summary>起動時の初期化：コマンドラインのログイン情報、フォルダ・INI パス、gcnnMain の接続、運用設定の読込。0 = OK</summary>
+    Public Function FK01_Init(ByVal pgId As String, ByVal args() As String, ByRef errMsg As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ' ---------------------------------------------------------------- numbering
+    ''' <summary>Allocates DATA_NO/DEN_NO for slip class denBnrCd on denYmd; returns the numbering method and
+    ''' the DATA_NO range. 0 = OK. ByRef types must match typSaiban (Strict On CLS_D11_Uri.5.vb:71).</summary>
+    Public Function FK01_GetSaiban(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
+                                   ByRef saibanHou As FKDef.genmSaibanHou, ByRef dataNo As Integer, ByRef denNo As Integer,
+                                   ByRef errMsg As String, Optional ByRef minNo As Integer = 0, Optional ByRef maxNo As Integer = 0) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Allocates a parent number (shipment number, class "B"); 0 = OK (CLS_D11_Uri.4.vb:318).</summary>
+    Public Function FK01_GetSaiban_Oya(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
+                                       ByRef dataNo As Integer, ByRef errMsg As String,
+                                       ByVal minNo As Integer, ByVal maxNo As Integer) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Recalculates the current warehouse of single items (M57_TANPIN), for one item or for all
+    ''' items of a sales slip (CLS_D11_Uri.4.vb:411, .7.vb:505). 0 = OK.</summary>
+    Public Function FK01_Update_M57_TANPIN_SoukoNow(ByVal hinCd As String, ByVal kikaku As String, ByRef errMsg As String,
+                                                    ByVal denBnrNm As String, ByVal dataNo As Integer) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Collection due date = closing month + addMonth, given day; 0 (C_RTN_NORMAL) = OK (CLS_D11_Uri.8.vb:391).</summary>
+    Public Function FK01_CalcYoteiYmd(ByVal simeYmd As String, ByVal addMonth As Integer, ByVal day As Integer, ByRef yoteiYmd As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Fiscal settlement date of a slip date; C_ERR_NONE = OK (Integer: Strict On FK23Uri.4.vb:53).</summary>
+    Public Function FK01_CalcKessanYmd(ByVal ymd As String, ByRef setlYmd As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Monthly closing date of a slip date (result ignored by callers, FK23Uri.4.vb:62).</summary>
+    Public Function FK01_CalcMonSimYmd(ByVal ymd As String, ByRef monSimYmd As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ' ---------------------------------------------------------------- programs / permissions
+    ''' <summary>Checks that the program may run (program table C12?); 0 = allowed (FRM_DL18_001.2.vb:101).
+    ''' Home module guessed (used unqualified from a file importing only FK01 and CtlDef).</summary>
+    Public Function GetC12Program(ByVal pgId As String, ByRef errMsg As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Registers the active screen (number, window handle); &lt; 0 = error (FRM_DL18_001.2.vb:187).</summary>
+    Public Function FK01_UpdateActivePG(ByVal pgId As String, ByVal hWnd As IntPtr, ByRef errMsg As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Brings the main (menu) screen to the front (FRM_DL18_001.3.vb:97).</summary>
+    Public Sub FK01_FncToTopGamen(ByVal hWnd As IntPtr, ByRef errMsg As String)
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>Permission level of a user for a program; 0 = OK (Strict On FRM_FK26_SEIQ.vb:829).</summary>
+    Public Function FK01_GetKengen(ByVal pgId As String, ByVal inpMan As String, ByRef kengen As Integer, ByRef errMsg As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Permission allows editing (FRM_FK26_SEIQ.vb:840).</summary>
+    Public Function FK01_Kengen_CanEdit(ByVal kengen As Integer) As Boolean
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Permission allows inquiry (FRM_FK26_SEIQ.vb:840).</summary>
+    Public Function FK01_Kengen_CanSyokai(ByVal kengen As Integer) As Boolean
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Is the program already shown on this terminal? 15 = yes, &lt; 0 = error, else 0 (FRM_FK26_SEIQ.vb:857).</summary>
+    Public Function FK01_FncCheckHyojiPG(ByVal pgId As String, ByRef hWnd As IntPtr, ByRef errMsg As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Registers a program start; &gt; 0 = blocked by another terminal (pgFilNm = that program),
+    ''' &lt; 0 = error, 0 = OK (FRM_FK26_SEIQ.vb:876).</summary>
+    Public Function FK01_FncEntry_PGID(ByVal pgId As String, ByRef pgFil As String, ByRef pgFilNm As String, ByRef errMsg As String, ByVal flag As Boolean) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Fills the title menu; items carry the program id in Tag (FRM_DL18_001.8.vb:511).</summary>
+    Public Sub FK01_SetTitleMenu(ByVal menu As MenuStrip)
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>Starts another program by id (FRM_DL18_001.8.vb:542).</summary>
+    Public Sub FK01_OpenPg(ByVal pgId As String)
+        Throw New NotImplementedException()
+    End Sub
+
+    ' ---------------------------------------------------------------- log / settings / printer
+    ''' <summary>Writes the operation log (action, detail) (FRM_DL18_001.2.vb:205).</summary>
+    Public Sub FK01_WriteOpeLog(ByVal action As String, ByVal detail As String)
+        Throw New NotImplementedException()
+    End Sub
+
+    ''' <summary>Reads one per-user operating setting (module, key, parameter) into value (MDL_DL18_001.vb:652).</summary>
+    Public Function FK01_GetUnyoInfoOne(ByVal moduleNm As String, ByVal keyCd As String, ByVal paraCd As String,
+                                        ByRef value As String, ByRef errMsg As String,
+                                        ByVal opt1 As String, ByVal opt2 As String, ByVal opt3 As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Writes one per-user operating setting (MDL_DL18_001.vb:822).</summary>
+    Public Function FK01_WriteUnyoInfo(ByVal moduleNm As String, ByVal keyCd As String, ByVal paraCd As String,
+                                       ByVal value As String, ByRef errMsg As String,
+                                       ByVal flag1 As Boolean, ByVal flag2 As Boolean,
+                                       ByVal opt1 As String, ByVal opt2 As String, ByVal opt3 As String, ByVal opt4 As String) As Integer
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>Makes a printer the Windows default printer (FRM_DL18_001.3.vb:275).</summary>
+    Public Sub FK01_SetDefaultPrinter(ByVal printerName As String)
+        Throw New NotImplementedException()
+    End Sub
+
+End Module
