@@ -395,8 +395,8 @@ Partial Public Class CLS_D11_Uri
             iRet = Insert_R11_URINYUKN(PI_HdStruct.KAISYA_CD, PI_HdStruct.DATA_NO, PI_MntYmd, PO_ErrMsg)
             If iRet <> 0 Then Return InsertOneDenpyo
 
-            ' The billing record is written only for slips with closing type Tudo.
-            If PI_HdStruct.SIME_TYPE = FKDef.genmSimeType.Tudo Then
+            ' The billing record is written only for slips with closing type Tuki (0), as UpdateOneDenpyo does.
+            If PI_HdStruct.SIME_TYPE = FKDef.genmSimeType.Tuki Then
                 iRet = Insert_R12_SEIQ(PI_HdStruct.KAISYA_CD, PI_HdStruct.DATA_NO, PI_MntYmd, PO_ErrMsg)
                 If iRet <> 0 Then Return InsertOneDenpyo
             End If

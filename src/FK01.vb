@@ -93,7 +93,19 @@ Public Module FK01
         Public KET_KAISYU_CD() As String
         Public KET_KAISYU_NM() As String
         Public Sub Initialize()
-            Throw New NotImplementedException()
+            ' 締日・回収方法は 0～3、中決め・本決めは 0～1 を使う (FK23Uri.3.vb:119-143)
+            SIME_YMD = New String(3) {}
+            KAISYU_CD = New String(3) {}
+            KAISYU_NM = New String(3) {}
+            KET_MD = New String(1) {}
+            KET_KAISYU_CD = New String(1) {}
+            KET_KAISYU_NM = New String(1) {}
+            For i As Integer = 0 To 3
+                SIME_YMD(i) = "" : KAISYU_CD(i) = "" : KAISYU_NM(i) = ""
+            Next
+            For i As Integer = 0 To 1
+                KET_MD(i) = "" : KET_KAISYU_CD(i) = "" : KET_KAISYU_NM(i) = ""
+            Next
         End Sub
     End Structure
 
@@ -104,41 +116,201 @@ Public Module FK01
     End Function
 
     ' ---------------------------------------------------------------- numbering
-    ''' <summary>Allocates DATA_NO/DEN_NO for slip class denBnrCd on denYmd; returns the numbering method and
-    ''' the DATA_NO range. 0 = OK. ByRef types must match typSaiban (Strict On CLS_D11_Uri.5.vb:71).</summary>
+    ''' <summary>伝票分類 denBnrCd の採番テーブル C10_SAIBAN からデータNo と伝票No を採番する（isUpdate = True で
+    ''' テーブルを更新、False は次の番号を返すだけ）。saibanHou = 伝票No の採番方法（Nyuryoku = 入力した伝票No を
+    ''' 使うので伝票No は採番しない）、minNo/maxNo = データNo の範囲。データNo が maxNo を超えるとエラー。
+    ''' 伝票No は DEN_MAX_NO を超えると DEN_MIN_NO に戻る。denYmd は採番が日付に依らないので使わない。
+    ''' 0 = 正常、15 = 採番テーブルなし、-255 = エラー。gcnnMain（呼出し元のトランザクション内）で行をロックして更新する。</summary>
     Public Function FK01_GetSaiban(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                    ByRef saibanHou As FKDef.genmSaibanHou, ByRef dataNo As Integer, ByRef denNo As Integer,
                                    ByRef errMsg As String, Optional ByRef minNo As Integer = 0, Optional ByRef maxNo As Integer = 0) As Integer
-        Throw New NotImplementedException()
+        Dim w_Ds As New DataSet
+        Try
+            errMsg = ""
+            Dim w_Sql As String = "SELECT SAIBANHOU, DATA_NO, MIN_NO, MAX_NO, DEN_NO, DEN_MIN_NO, DEN_MAX_NO FROM C10_SAIBAN WITH (UPDLOCK) " &
+                                  "WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1"
+            Select Case gcnnMain.ExecuteAdapter(w_Sql, w_Ds, "", New Object() {gstrKaiCd, denBnrCd})
+                Case Com01Def.Com01Err.Ok
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "採番テーブルに伝票分類[" & denBnrCd & "]が登録されていません。"
+                    Return 15
+                Case Com01Def.Com01Err.LockErr
+                    errMsg = "採番テーブルは他の処理で使用中です。"
+                    Return -255
+                Case Else
+                    errMsg = "採番テーブルの読込に失敗しました。"
+                    Return -255
+            End Select
+            Dim w_Row As DataRow = w_Ds.Tables(0).Rows(0)
+            Dim w_MinNo As Integer = CInt(w_Row("MIN_NO"))
+            Dim w_MaxNo As Integer = CInt(w_Row("MAX_NO"))
+            Dim w_DataNo As Integer = Math.Max(CInt(w_Row("DATA_NO")) + 1, w_MinNo)
+            If w_MaxNo <> 0 AndAlso w_DataNo > w_MaxNo Then
+                errMsg = "伝票分類[" & denBnrCd & "]のデータNoが上限(" & w_MaxNo & ")に達しました。"
+                Return -255
+            End If
+            Dim w_Hou As FKDef.genmSaibanHou = CType(CInt(w_Row("SAIBANHOU")), FKDef.genmSaibanHou)
+            Dim w_DenNo As Integer = CInt(w_Row("DEN_NO"))
+            If w_Hou <> FKDef.genmSaibanHou.Nyuryoku Then
+                w_DenNo = Math.Max(w_DenNo + 1, CInt(w_Row("DEN_MIN_NO")))
+                If CInt(w_Row("DEN_MAX_NO")) <> 0 AndAlso w_DenNo > CInt(w_Row("DEN_MAX_NO")) Then w_DenNo = CInt(w_Row("DEN_MIN_NO"))
+            End If
+            If isUpdate Then
+                Dim w_Cnt As Integer = 0
+                If gcnnMain.RunSql("UPDATE C10_SAIBAN SET DATA_NO = @p2, DEN_NO = @p3 WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1",
+                                   New Object() {gstrKaiCd, denBnrCd, w_DataNo, w_DenNo}, w_Cnt) <> Com01Def.Com01Err.Ok OrElse w_Cnt <> 1 Then
+                    errMsg = "採番テーブルの更新に失敗しました。"
+                    Return -255
+                End If
+            End If
+            saibanHou = w_Hou
+            dataNo = w_DataNo
+            If w_Hou <> FKDef.genmSaibanHou.Nyuryoku Then denNo = w_DenNo
+            minNo = w_MinNo
+            maxNo = w_MaxNo
+            Return 0
+        Catch ex As Exception
+            errMsg = ex.Message & vbCrLf & "FK01_GetSaiban"
+            Return -255
+        Finally
+            w_Ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Allocates a parent number (shipment number, class "B"); 0 = OK (CLS_D11_Uri.4.vb:318).</summary>
+    ''' <summary>親番号（出荷データNo、伝票分類 "B"）を C10_SAIBAN のデータNo から採番する (CLS_D11_Uri.4.vb:318)。
+    ''' minNo/maxNo が 0 でなければその範囲に限る。0 = 正常、それ以外 = エラー。</summary>
     Public Function FK01_GetSaiban_Oya(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                        ByRef dataNo As Integer, ByRef errMsg As String,
                                        ByVal minNo As Integer, ByVal maxNo As Integer) As Integer
-        Throw New NotImplementedException()
+        Dim w_Hou As FKDef.genmSaibanHou
+        Dim w_No As Integer, w_DenNo As Integer, w_Min As Integer, w_Max As Integer
+        Dim w_Ret As Integer = FK01_GetSaiban(isUpdate, denBnrCd, denYmd, w_Hou, w_No, w_DenNo, errMsg, w_Min, w_Max)
+        If w_Ret <> 0 Then Return w_Ret
+        If (minNo <> 0 AndAlso w_No < minNo) OrElse (maxNo <> 0 AndAlso w_No > maxNo) Then
+            errMsg = "伝票分類[" & denBnrCd & "]の番号が範囲(" & minNo & "～" & maxNo & ")外です。"
+            Return -255
+        End If
+        dataNo = w_No
+        Return 0
     End Function
 
-    ''' <summary>Recalculates the current warehouse of single items (M57_TANPIN), for one item or for all
-    ''' items of a sales slip (CLS_D11_Uri.4.vb:411, .7.vb:505). 0 = OK.</summary>
+    ''' <summary>単品（M57_TANPIN、規格 = 管理No）の現在倉庫を在庫受払 R31_SOUKO_HIN から求め直す。
+    ''' 現在倉庫 = その管理No の数量合計が正の倉庫（なければ空 = 出庫中）。あわせて最後に動かした伝票
+    ''' （伝票分類・データNo）を記録する。hinCd/kikaku 指定時はその 1 品、空のときは最後に動かした伝票が
+    ''' denBnrNm（"売上"）の dataNo である単品すべて（伝票削除後に呼ばれるため明細は読まない）。
+    ''' 単品マスタにない品（規格が管理No でない品）は対象外。0 = 正常、-255 = エラー。</summary>
     Public Function FK01_Update_M57_TANPIN_SoukoNow(ByVal hinCd As String, ByVal kikaku As String, ByRef errMsg As String,
                                                     ByVal denBnrNm As String, ByVal dataNo As Integer) As Integer
-        Throw New NotImplementedException()
+        Dim w_Ds As New DataSet
+        Try
+            errMsg = ""
+            Dim w_Sql As String
+            Dim w_Prm() As Object
+            If If(hinCd, "").Trim() <> "" Then
+                w_Sql = "SELECT HIN_CD, KIKAKU FROM M57_TANPIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = @p2"
+                w_Prm = New Object() {gstrKaiCd, hinCd, If(kikaku, "")}
+            Else
+                Dim w_BnrCd As String
+                Select Case denBnrNm
+                    Case "売上" : w_BnrCd = "5"
+                    Case Else
+                        errMsg = "伝票分類[" & denBnrNm & "]は単品の現在倉庫更新に使えません。"
+                        Return -255
+                End Select
+                w_Sql = "SELECT HIN_CD, KIKAKU FROM M57_TANPIN WHERE KAISYA_CD = @p0 AND LAST_DEN_BNR_CD = @p1 AND LAST_DATA_NO = @p2"
+                w_Prm = New Object() {gstrKaiCd, w_BnrCd, dataNo}
+            End If
+            Select Case gcnnMain.ExecuteAdapter(w_Sql, w_Ds, "", w_Prm)
+                Case Com01Def.Com01Err.Ok
+                Case Com01Def.Com01Err.Inv
+                    Return 0
+                Case Else
+                    errMsg = "単品マスタの読込に失敗しました。"
+                    Return -255
+            End Select
+            For Each w_Row As DataRow In w_Ds.Tables(0).Rows
+                Dim w_Hin As String = CStr(w_Row("HIN_CD")).Trim()
+                Dim w_Kik As String = CStr(w_Row("KIKAKU")).Trim()
+                Dim w_Upd As String =
+                    "UPDATE M57_TANPIN SET " &
+                    " SOUKO_NOW_CD = COALESCE((SELECT MIN(R.SOUKO_CD) FROM (SELECT SOUKO_CD FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = @p2 GROUP BY SOUKO_CD HAVING SUM(SUR) > 0) AS R), ''), " &
+                    " LAST_DEN_BNR_CD = COALESCE((SELECT MAX(L.DEN_BNR_CD) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = @p2 AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = @p2)), ''), " &
+                    " LAST_DATA_NO = COALESCE((SELECT MAX(L.DATA_NO) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = @p2 AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = @p2)), 0), " &
+                    " INPMAN = @p3 " &
+                    "WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = @p2"
+                If gcnnMain.RunSql(w_Upd, New Object() {gstrKaiCd, w_Hin, w_Kik, gstrInpMan}) <> Com01Def.Com01Err.Ok Then
+                    errMsg = "単品マスタの現在倉庫の更新に失敗しました。" & vbCrLf & "(品目[" & w_Hin & "] 管理No[" & w_Kik & "])"
+                    Return -255
+                End If
+            Next
+            Return 0
+        Catch ex As Exception
+            errMsg = ex.Message & vbCrLf & "FK01_Update_M57_TANPIN_SoukoNow"
+            Return -255
+        Finally
+            w_Ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Collection due date = closing month + addMonth, given day; 0 (C_RTN_NORMAL) = OK (CLS_D11_Uri.8.vb:391).</summary>
+    ''' <summary>回収予定日 = 締日 simeYmd（yyyyMMdd / yyyyMM99）の月 + addMonth 月の day 日（99 またはその月の日数を超える日 =
+    ''' 月末）。yoteiYmd は実日付 yyyyMMdd。0 (C_RTN_NORMAL) = 正常、-255 = 日付不正 (CLS_D11_Uri.8.vb:391)。</summary>
     Public Function FK01_CalcYoteiYmd(ByVal simeYmd As String, ByVal addMonth As Integer, ByVal day As Integer, ByRef yoteiYmd As String) As Integer
-        Throw New NotImplementedException()
+        Dim w_Y As Integer, w_M As Integer
+        If simeYmd Is Nothing OrElse simeYmd.Length <> 8 OrElse Not Integer.TryParse(simeYmd.Substring(0, 4), w_Y) _
+           OrElse Not Integer.TryParse(simeYmd.Substring(4, 2), w_M) OrElse w_M < 1 OrElse w_M > 12 OrElse day < 1 OrElse addMonth < 0 Then
+            Return -255
+        End If
+        Dim w_First As New Date(w_Y, w_M, 1)
+        w_First = w_First.AddMonths(addMonth)
+        Dim w_Days As Integer = Date.DaysInMonth(w_First.Year, w_First.Month)
+        yoteiYmd = w_First.ToString("yyyyMM") & Math.Min(day, w_Days).ToString("00")
+        Return 0
     End Function
 
-    ''' <summary>Fiscal settlement date of a slip date; C_ERR_NONE = OK (Integer: Strict On FK23Uri.4.vb:53).</summary>
+    ''' <summary>伝票日付 ymd を含む決算期（販売年度 C03_HANBAI_NENDO）の決算日を setlYmd に返す。
+    ''' C_ERR_NONE (0) = 正常、15 = 該当する決算期なし、-255 = エラー (FK23Uri.4.vb:53)。</summary>
     Public Function FK01_CalcKessanYmd(ByVal ymd As String, ByRef setlYmd As String) As Integer
-        Throw New NotImplementedException()
+        Dim w_Row As DataRow = Nothing
+        Dim w_Ret As Integer = GetHanbaiNendo(ymd, w_Row)
+        If w_Ret = 0 Then setlYmd = CStr(w_Row("KESSAN_YMD")).Trim()
+        Return w_Ret
     End Function
 
-    ''' <summary>Monthly closing date of a slip date (result ignored by callers, FK23Uri.4.vb:62).</summary>
+    ''' <summary>伝票日付 ymd の月次締日を monSimYmd に返す。月次締日は販売年度の MON_SIME_DD（99 = 月末）で、
+    ''' 日付がその日を過ぎていれば翌月の締日。戻り値 0 = 正常、15 = 決算期なし、-255 = エラー (FK23Uri.4.vb:62)。</summary>
     Public Function FK01_CalcMonSimYmd(ByVal ymd As String, ByRef monSimYmd As String) As Integer
-        Throw New NotImplementedException()
+        Dim w_Row As DataRow = Nothing
+        Dim w_Ret As Integer = GetHanbaiNendo(ymd, w_Row)
+        If w_Ret <> 0 Then Return w_Ret
+        Dim w_Dd As Integer = CInt(w_Row("MON_SIME_DD"))
+        Dim w_Date As Date = Date.ParseExact(ymd, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+        Dim w_Month As New Date(w_Date.Year, w_Date.Month, 1)
+        If w_Dd < 99 AndAlso w_Date.Day > w_Dd Then w_Month = w_Month.AddMonths(1)
+        If w_Dd >= 99 OrElse w_Dd >= Date.DaysInMonth(w_Month.Year, w_Month.Month) Then
+            monSimYmd = w_Month.ToString("yyyyMM") & "99"
+        Else
+            monSimYmd = w_Month.ToString("yyyyMM") & w_Dd.ToString("00")
+        End If
+        Return 0
+    End Function
+
+    ''' <summary>ymd を含む販売年度（開始日 ≦ ymd ≦ 決算日）の行。0 = あり、15 = なし、-255 = エラー。</summary>
+    Private Function GetHanbaiNendo(ByVal ymd As String, ByRef row As DataRow) As Integer
+        Dim w_Ds As New DataSet
+        Try
+            Select Case gcnnMain.ExecuteAdapter("SELECT KESSAN_YMD, MON_SIME_DD FROM C03_HANBAI_NENDO WHERE KAISYA_CD = @p0 AND START_YMD <= @p1 AND KESSAN_YMD >= @p1",
+                                                w_Ds, "", New Object() {gstrKaiCd, ymd})
+                Case Com01Def.Com01Err.Ok
+                    row = w_Ds.Tables(0).Rows(0)
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    Return 15
+                Case Else
+                    Return -255
+            End Select
+        Catch ex As Exception
+            Return -255
+        End Try
     End Function
 
     ' ---------------------------------------------------------------- programs / permissions

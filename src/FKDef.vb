@@ -16,9 +16,11 @@ Public Module FKDef
 
     ''' <summary>Closing type of a customer/slip (M32/D06/D11.SIME_TYPE).</summary>
     Public Enum genmSimeType
-        Tuki = 0        ' monthly: SQL "SIME_TYPE = 0" '締処理区分 (MDL_FK26_SEIQ.vb:426, FK23Uri.2.vb:193)
-        SimeSyori = 0   ' same R12 rule as literal 0 (CLS_D11_Uri.5.vb:368 vs CLS_D11_Uri.7.vb:162)
-        Tudo = 1        ' GUESS (per-transaction closing; must differ from Tuki). Conflicts with CLS_D11_Uri.4.vb:399 vs .6.vb:487
+        Tuki = 0        ' 月締：請求書発行は R12_SEIQ を M32.SIME_TYPE = 0 で読む (MDL_FK26_SEIQ.vb:426/447)、D11 も H.SIME_TYPE = 0 (MDL_DL18_001.vb:1287)、FK23Uri.2.vb:193
+        SimeSyori = 0   ' 締処理あり = 月締。R12 を書く条件が一括税伝票の追加 (CLS_D11_Uri.5.vb:368) と変更 (.7.vb:162 "= 0") で一致する
+        Tudo = 1        ' 都度請求：月締と別の値 (FRM_FK26_SEIQ.vb:216 は既定 Tuki の条件を Tudo と比べて表示を変える、FK23Uri.7.vb:159)。
+                        ' 0,1 以外の値は使われないので 1。都度は締処理・請求確定チェック (CLS_D11_Uri.8.vb の Lock_M32_TOKSK) の対象外で
+                        ' R12 も書かない。CLS_D11_Uri.4.vb:399 の "= Tudo" は .6.vb:487 の "= 0" に合わせ Tuki に直した。
     End Enum
 
     ''' <summary>Default office for searches (FK01.gunyKNSK_INIT_JIGYOU).</summary>
@@ -84,13 +86,13 @@ Public Module FKDef
 
     ''' <summary>Rounding of tax. Cast to Com07_RoundKbn (FK23Uri.6.vb:580): values must match it.</summary>
     Public Enum genmTaxHsuFl
-        Down = 0 ' GUESS (must equal Com07_RoundKbn.Down)
+        Down = 0 ' 既定値 Down (CLS_D11_Uri.19.vb:484) と ISNULL(M32.TAX_HSU_FL, 0) (.2.vb:495) が一致。Com07_RoundKbn.Down と同値
     End Enum
 
     ''' <summary>Rounding of amounts. Cast to Com07_RoundKbn (FK23Uri.6.vb:196): values must match it.</summary>
     Public Enum genmKngHsuFl
-        Down = 0   ' GUESS (must equal Com07_RoundKbn.Down)
-        UpDown = 1 ' GUESS (must equal Com07_RoundKbn.UpDown)
+        Down = 0   ' 既定値 Down (CLS_D11_Uri.19.vb:483) と ISNULL(M32.KNG_HSU_FL, 0) (.2.vb:494) が一致。Com07_RoundKbn.Down と同値
+        UpDown = 1 ' 四捨五入 = Com07_RoundKbn.UpDown
     End Enum
 
     ''' <summary>Transfer flag (TENSO_FL). CLS_D11_Uri.14.vb:453 maps 1 -> 2 on delete.</summary>
@@ -124,7 +126,8 @@ Public Module FKDef
     Public Enum genmSyukkaFl
         Mi = 0    ' ISNULL(D07.SYUKKA_FL, 0) default (CLS_D11_Uri.2.vb:449)
         All = 1   ' CLS_D11_Uri.7.vb:433 comment "出荷済みフラグは１：全て"
-        Itibu = 2 ' GUESS (must be neither 0 nor 1)
+        Itibu = -1 ' 0・1 以外。CLS_D11_Uri.9.vb:492 は「件数 = SYUKKA_FL 合計」で全出荷済みとするので、正の値（例 2）だと
+                   ' {未, 一部} の組合せが全出荷済みになる。負の値だけがその式を正しくする
     End Enum
 
     ''' <summary>Item-kind classification (M62.HIN_SYU_BNR). Sales kinds &lt; 101, rental kinds &gt;= 101.</summary>
@@ -166,13 +169,14 @@ Public Module FKDef
 
     ''' <summary>Collection split method (CLS_M23_Kaisyu.gtypKaisyu.HAIBUN_HOU_FL).</summary>
     Public Enum genmHaibunHouFl
-        Over = 1 ' GUESS
-        Ritu = 2 ' GUESS
+        Nasi = 0 ' 分割なし（回収方法マスタ M23_KAISYU.HAIBUN_HOU_FL、src/db/30_d11.sql）：回収予定は A のみ
+        Over = 1 ' 基準額超過分を回収予定 B に（M23_KAISYU の区分値）
+        Ritu = 2 ' 売上金額 × 分割率(%) を回収予定 B に（M23_KAISYU の区分値）
     End Enum
 
     ''' <summary>Numbering method returned by FK01_GetSaiban.</summary>
     Public Enum genmSaibanHou
-        Nyuryoku = 1 ' GUESS (typed-in slip number)
+        Nyuryoku = 1 ' 伝票No は入力（採番テーブル C10_SAIBAN.SAIBANHOU、src/db/30_d11.sql。0 = 自動採番）
     End Enum
 
     Public Enum genmRirekiKbn
@@ -181,11 +185,11 @@ Public Module FKDef
 
     ''' <summary>Master usage flag (SIYO_KBN).</summary>
     Public Enum genmSiyoKbn
-        SiyoOn = 1 ' GUESS (MDL_FK26_SEIQ removes rows with SIYO_KBN = 0 = unused)
+        SiyoOn = 1 ' MDL_FK26_SEIQ は SIYO_KBN = 0（未使用）の行を除く → 使用中 = 1
     End Enum
 
     Public Enum genmDenFl
-        NotComplete = 0 ' GUESS
+        NotComplete = 0 ' 伝票未発行：gtypJyuSyukka.Initialize の DEN_FL 既定値 0 '伝票発行フラグ (CLS_D11_Uri.18.vb:708)
     End Enum
 
     Public Enum genmAkakuroTenkiKbn
