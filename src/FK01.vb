@@ -116,10 +116,10 @@ Public Module FK01
     End Function
 
     ' ---------------------------------------------------------------- numbering
-    ''' <summary>伝票分類 denBnrCd の採番テーブル C10_SAIBAN からデータNo と伝票No を採番する（isUpdate = True で
+    ''' <summary>伝票分類 denBnrCd の採番テーブル C16_SAIBAN からデータNo と伝票No を採番する（isUpdate = True で
     ''' テーブルを更新、False は次の番号を返すだけ）。saibanHou = 伝票No の採番方法（Nyuryoku = 入力した伝票No を
     ''' 使うので伝票No は採番しない）、minNo/maxNo = データNo の範囲。データNo が maxNo を超えるとエラー。
-    ''' 伝票No は DEN_MAX_NO を超えると DEN_MIN_NO に戻る。denYmd は採番が日付に依らないので使わない。
+    ''' denYmd は採番が日付に依らないので使わない。
     ''' 0 = 正常、15 = 採番テーブルなし、-255 = エラー。gcnnMain（呼出し元のトランザクション内）で行をロックして更新する。</summary>
     Public Function FK01_GetSaiban(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                    ByRef saibanHou As FKDef.genmSaibanHou, ByRef dataNo As Integer, ByRef denNo As Integer,
@@ -127,7 +127,7 @@ Public Module FK01
         Dim w_Ds As New DataSet
         Try
             errMsg = ""
-            Dim w_Sql As String = "SELECT SAIBANHOU, DATA_NO, MIN_NO, MAX_NO, DEN_NO, DEN_MIN_NO, DEN_MAX_NO FROM C10_SAIBAN WITH (UPDLOCK) " &
+            Dim w_Sql As String = "SELECT SAIBAN_HOU, DATA_NO, MIN_NO, MAX_NO, DEN_NO FROM C16_SAIBAN WITH (UPDLOCK) " &
                                   "WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1"
             Select Case gcnnMain.ExecuteAdapter(w_Sql, w_Ds, "", New Object() {gstrKaiCd, denBnrCd})
                 Case Com01Def.Com01Err.Ok
@@ -149,15 +149,14 @@ Public Module FK01
                 errMsg = "伝票分類[" & denBnrCd & "]のデータNoが上限(" & w_MaxNo & ")に達しました。"
                 Return -255
             End If
-            Dim w_Hou As FKDef.genmSaibanHou = CType(CInt(w_Row("SAIBANHOU")), FKDef.genmSaibanHou)
+            Dim w_Hou As FKDef.genmSaibanHou = CType(CInt(w_Row("SAIBAN_HOU")), FKDef.genmSaibanHou)
             Dim w_DenNo As Integer = CInt(w_Row("DEN_NO"))
             If w_Hou <> FKDef.genmSaibanHou.Nyuryoku Then
-                w_DenNo = Math.Max(w_DenNo + 1, CInt(w_Row("DEN_MIN_NO")))
-                If CInt(w_Row("DEN_MAX_NO")) <> 0 AndAlso w_DenNo > CInt(w_Row("DEN_MAX_NO")) Then w_DenNo = CInt(w_Row("DEN_MIN_NO"))
+                w_DenNo += 1
             End If
             If isUpdate Then
                 Dim w_Cnt As Integer = 0
-                If gcnnMain.RunSql("UPDATE C10_SAIBAN SET DATA_NO = @p2, DEN_NO = @p3 WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1",
+                If gcnnMain.RunSql("UPDATE C16_SAIBAN SET DATA_NO = @p2, DEN_NO = @p3, CNTER = CNTER + 1 WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1",
                                    New Object() {gstrKaiCd, denBnrCd, w_DataNo, w_DenNo}, w_Cnt) <> Com01Def.Com01Err.Ok OrElse w_Cnt <> 1 Then
                     errMsg = "採番テーブルの更新に失敗しました。"
                     Return -255
@@ -177,7 +176,7 @@ Public Module FK01
         End Try
     End Function
 
-    ''' <summary>親番号（出荷データNo、伝票分類 "B"）を C10_SAIBAN のデータNo から採番する (CLS_D11_Uri.4.vb:318)。
+    ''' <summary>親番号（出荷データNo、伝票分類 "B"）を C16_SAIBAN のデータNo から採番する (CLS_D11_Uri.4.vb:318)。
     ''' minNo/maxNo が 0 でなければその範囲に限る。0 = 正常、それ以外 = エラー。</summary>
     Public Function FK01_GetSaiban_Oya(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                        ByRef dataNo As Integer, ByRef errMsg As String,

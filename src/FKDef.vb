@@ -176,7 +176,7 @@ Public Module FKDef
 
     ''' <summary>Numbering method returned by FK01_GetSaiban.</summary>
     Public Enum genmSaibanHou
-        Nyuryoku = 1 ' 伝票No は入力（採番テーブル C10_SAIBAN.SAIBANHOU、src/db/30_d11.sql。0 = 自動採番）
+        Nyuryoku = 1 ' 伝票No は入力（採番テーブル C16_SAIBAN.SAIBAN_HOU、src/db/10_schema.sql。0 = 自動採番）
     End Enum
 
     Public Enum genmRirekiKbn
