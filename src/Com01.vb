@@ -22,6 +22,16 @@ Public Class Com01
         Throw New NotImplementedException()
     End Function
 
+    ''' <summary>ExecuteAdapter with parameters @p0, @p1, ... in array order (new SQL).</summary>
+    Public Function ExecuteAdapter(ByVal sql As String, ByRef ds As DataSet, ByVal tableName As String, ByVal prms() As Object) As Com01Def.Com01Err
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>RunSql with parameters @p0, @p1, ... in array order (new SQL).</summary>
+    Public Function RunSql(ByVal sql As String, ByVal prms() As Object, Optional ByRef affected As Integer = 0) As Com01Def.Com01Err
+        Throw New NotImplementedException()
+    End Function
+
     ''' <summary>Starts a transaction; 0 = started (compared "&lt;&gt; 0", "&lt;&gt; C_NORMAL").</summary>
     Public Function BeginTrans() As Integer
         Throw New NotImplementedException()

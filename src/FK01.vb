@@ -100,7 +100,114 @@ Public Module FK01
     ' ---------------------------------------------------------------- start-up
     ''' <summary>起動時の初期化：コマンドラインのログイン情報、フォルダ・INI パス、gcnnMain の接続、運用設定の読込。0 = OK</summary>
     Public Function FK01_Init(ByVal pgId As String, ByVal args() As String, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As DataSet
+        Dim W_UNYO As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        Try
+            errMsg = ""
+
+            '------------------------------------------------------------ ログイン情報（会社 入力者 端末 端末名）
+            If args Is Nothing OrElse args.Length < 4 Then
+                errMsg = "起動引数が不足しています。" & vbCrLf & "（会社コード 入力者 端末 端末名）"
+                Exit Try
+            End If
+            gstrKaiCd = args(0).Trim()
+            gstrInpMan = args(1).Trim()
+            gstrTanmatu = args(2).Trim()
+            gstrTanmatuName = args(3).Trim()
+            gstrPgID = pgId
+
+            '------------------------------------------------------------ フォルダと INI
+            gstrExeDirNm = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
+            gstrXlsDirNm = IO.Path.Combine(gstrExeDirNm, "Xls")
+            gstrMyTmpDirNm = IO.Path.Combine(gstrExeDirNm, "Tmp")
+            gstrMyPgIniFullPath = IO.Path.Combine(gstrExeDirNm, pgId & ".ini")
+            IO.Directory.CreateDirectory(gstrMyTmpDirNm)
+
+            '既定のプリンタ（印刷後に戻す）
+            gstrDefaultPrinterNm = New System.Drawing.Printing.PrinterSettings().PrinterName
+
+            '------------------------------------------------------------ 接続
+            gcnnMain = New Com01()
+
+            '------------------------------------------------------------ プログラム名
+            W_DS = New DataSet()
+            Select Case gcnnMain.ExecuteAdapter("SELECT PG_NM FROM C12_PROGRAM WHERE KAISYA_CD = @p0 AND PG_ID = @p1",
+                                                W_DS, "PG", New Object() {gstrKaiCd, pgId})
+                Case Com01Def.Com01Err.Ok
+                    gstrPgNm = CStr(W_DS.Tables("PG").Rows(0)("PG_NM")).Trim()
+                Case Com01Def.Com01Err.Inv
+                    gstrPgNm = ""   'プログラムマスタの確認は GetC12Program で行う
+                Case Else
+                    errMsg = "プログラムマスタの読み込みに失敗しました。"
+                    Exit Try
+            End Select
+
+            '------------------------------------------------------------ 入力者と所属事業所
+            W_DS = New DataSet()
+            Select Case gcnnMain.ExecuteAdapter("SELECT JIGYOU_CD FROM M29_TANTO WHERE KAISYA_CD = @p0 AND TAN_CD = @p1",
+                                                W_DS, "TAN", New Object() {gstrKaiCd, gstrInpMan})
+                Case Com01Def.Com01Err.Ok
+                    gstrInpJigyou = CStr(W_DS.Tables("TAN").Rows(0)("JIGYOU_CD")).Trim()
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "入力者が登録されていません。" & vbCrLf & "（会社コード[" & gstrKaiCd & "]　入力者[" & gstrInpMan & "]）"
+                    Exit Try
+                Case Else
+                    errMsg = "担当者マスタの読み込みに失敗しました。"
+                    Exit Try
+            End Select
+
+            '------------------------------------------------------------ 運用設定（C11_UNYO）
+            W_DS = New DataSet()
+            If gcnnMain.ExecuteAdapter("SELECT UNYO_CD, UNYO_VALUE FROM C11_UNYO WHERE KAISYA_CD = @p0",
+                                       W_DS, "UNYO", New Object() {gstrKaiCd}) < 0 Then
+                errMsg = "運用設定の読み込みに失敗しました。"
+                Exit Try
+            End If
+            For Each W_ROW As DataRow In W_DS.Tables("UNYO").Rows
+                W_UNYO(CStr(W_ROW("UNYO_CD")).Trim()) = CStr(W_ROW("UNYO_VALUE")).Trim()
+            Next
+
+            gunyWEB_REPORT_OPTION = CType(UnyoInt(W_UNYO, "WEB_REPORT_OPTION"), FKDef.genmWebReportOption)
+            gunyTAX_LAST_LINE_NO = UnyoInt(W_UNYO, "TAX_LAST_LINE_NO")
+            gunyKNSK_INIT_JIGYOU = CType(UnyoInt(W_UNYO, "KNSK_INIT_JIGYOU"), FKDef.genmKnskInitJigyou)
+            gunyZEI_CD = UnyoStr(W_UNYO, "ZEI_CD")
+            gunyRIREKI_KBN = CType(UnyoInt(W_UNYO, "RIREKI_KBN"), FKDef.genmRirekiKbn)
+            gunyHIWARI_TNK_HSU_HOU = UnyoInt(W_UNYO, "HIWARI_TNK_HSU_HOU")
+            gunyINP_MIN_YMD = UnyoStr(W_UNYO, "INP_MIN_YMD")
+            gunyINP_MAX_YMD = UnyoStr(W_UNYO, "INP_MAX_YMD")
+            gunyAKAKUROTENKI_KBN = CType(UnyoInt(W_UNYO, "AKAKUROTENKI_KBN"), FKDef.genmAkakuroTenkiKbn)
+            gKetaSUR_SYOSU_DISP = UnyoInt(W_UNYO, "SUR_SYOSU_DISP")
+            gKetaTANKA_SYOSU_DISP = UnyoInt(W_UNYO, "TANKA_SYOSU_DISP")
+            gKetaTANKA_SYOSU_CALC = UnyoInt(W_UNYO, "TANKA_SYOSU_CALC")
+
+            W_RTN = 0
+
+        Catch ex As Exception
+            errMsg = "起動処理でエラーが発生しました。" & vbCrLf & ex.Message
+            W_RTN = -255
+        End Try
+
+        Return W_RTN
+    End Function
+
+    ''' <summary>運用設定の文字列値（未登録は空文字）</summary>
+    Private Function UnyoStr(ByVal PI_Unyo As Dictionary(Of String, String), ByVal PI_Cd As String) As String
+        Dim W_VAL As String = ""
+        If PI_Unyo.TryGetValue(PI_Cd, W_VAL) Then Return W_VAL
+        Return ""
+    End Function
+
+    ''' <summary>運用設定の数値（未登録・空は 0、数値でなければ例外）</summary>
+    Private Function UnyoInt(ByVal PI_Unyo As Dictionary(Of String, String), ByVal PI_Cd As String) As Integer
+        Dim W_VAL As String = UnyoStr(PI_Unyo, PI_Cd)
+        If W_VAL = "" Then Return 0
+        Dim W_INT As Integer
+        If Not Integer.TryParse(W_VAL, W_INT) Then
+            Throw New FormatException("運用設定 " & PI_Cd & " の値が数値ではありません（" & W_VAL & "）。")
+        End If
+        Return W_INT
     End Function
 
     ' ---------------------------------------------------------------- numbering
@@ -142,20 +249,89 @@ Public Module FK01
     End Function
 
     ' ---------------------------------------------------------------- programs / permissions
-    ''' <summary>Checks that the program may run (program table C12?); 0 = allowed (FRM_DL18_001.2.vb:101).
-    ''' Home module guessed (used unqualified from a file importing only FK01 and CtlDef).</summary>
+    ''' <summary>プログラムマスタ（C12_PROGRAM）でプログラムが使用可能か確認し、m_PgTableInfo に設定する。
+    ''' 0 = 使用可、15 = 未登録、-255 = 使用不可・エラー（errMsg に理由）</summary>
     Public Function GetC12Program(ByVal pgId As String, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New DataSet()
+
+        Try
+            errMsg = ""
+            Select Case gcnnMain.ExecuteAdapter("SELECT PG_ID, PG_NM, SIYO_FL FROM C12_PROGRAM WHERE KAISYA_CD = @p0 AND PG_ID = @p1",
+                                                W_DS, "PG", New Object() {gstrKaiCd, pgId})
+                Case Com01Def.Com01Err.Ok
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "プログラムマスタに登録されていないプログラムです。" & vbCrLf & "（プログラムID[" & pgId & "]）"
+                    W_RTN = 15
+                    Exit Try
+                Case Else
+                    errMsg = "プログラムマスタの読み込みに失敗しました。"
+                    Exit Try
+            End Select
+
+            Dim W_ROW As DataRow = W_DS.Tables("PG").Rows(0)
+            If CInt(W_ROW("SIYO_FL")) <> 1 Then
+                errMsg = "使用できないプログラムです。" & vbCrLf & "（プログラムID[" & pgId & "]）"
+                Exit Try
+            End If
+
+            m_PgTableInfo.PG_ID = CStr(W_ROW("PG_ID")).Trim()
+            m_PgTableInfo.PG_NM = CStr(W_ROW("PG_NM")).Trim()
+            W_RTN = 0
+
+        Catch ex As Exception
+            errMsg = "プログラムの確認でエラーが発生しました。" & vbCrLf & ex.Message
+            W_RTN = -255
+        End Try
+
+        Return W_RTN
     End Function
 
-    ''' <summary>Registers the active screen (number, window handle); &lt; 0 = error (FRM_DL18_001.2.vb:187).</summary>
+    ''' <summary>起動中プログラム（C14_ACTIVE_PG）にこの端末のプログラムとウィンドウハンドルを登録する。0 = OK、-255 = エラー</summary>
     Public Function FK01_UpdateActivePG(ByVal pgId As String, ByVal hWnd As IntPtr, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_CNT As Integer = 0
+        Dim W_PRM As Object() = New Object() {gstrKaiCd, gstrTanmatu, pgId, hWnd.ToInt64(), gstrInpMan, DateTime.Now}
+
+        Try
+            errMsg = ""
+            If gcnnMain.RunSql("UPDATE C14_ACTIVE_PG SET HWND = @p3, INPMAN = @p4, MNT_YMD = @p5 " &
+                               "WHERE KAISYA_CD = @p0 AND TANID = @p1 AND PG_ID = @p2", W_PRM, W_CNT) <> Com01Def.Com01Err.Ok Then
+                errMsg = "起動プログラムの更新に失敗しました。"
+                Exit Try
+            End If
+            If W_CNT = 0 Then
+                If gcnnMain.RunSql("INSERT INTO C14_ACTIVE_PG (KAISYA_CD, TANID, PG_ID, HWND, INPMAN, MNT_YMD) " &
+                                   "VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", W_PRM) <> Com01Def.Com01Err.Ok Then
+                    errMsg = "起動プログラムの登録に失敗しました。"
+                    Exit Try
+                End If
+            End If
+            W_RTN = 0
+
+        Catch ex As Exception
+            errMsg = "起動プログラムの登録でエラーが発生しました。" & vbCrLf & ex.Message
+            W_RTN = -255
+        End Try
+
+        Return W_RTN
     End Function
 
-    ''' <summary>Brings the main (menu) screen to the front (FRM_DL18_001.3.vb:97).</summary>
+    ''' <summary>画面（hWnd のフォーム）を最前面に出す。</summary>
     Public Sub FK01_FncToTopGamen(ByVal hWnd As IntPtr, ByRef errMsg As String)
-        Throw New NotImplementedException()
+        Try
+            errMsg = ""
+            Dim W_FRM As Form = TryCast(Control.FromHandle(hWnd), Form)
+            If W_FRM Is Nothing Then
+                errMsg = "画面が見つかりません。"
+                Exit Try
+            End If
+            If W_FRM.WindowState = FormWindowState.Minimized Then W_FRM.WindowState = FormWindowState.Normal
+            W_FRM.BringToFront()
+            W_FRM.Activate()
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
     End Sub
 
     ''' <summary>Permission level of a user for a program; 0 = OK (Strict On FRM_FK26_SEIQ.vb:829).</summary>
@@ -184,35 +360,145 @@ Public Module FK01
         Throw New NotImplementedException()
     End Function
 
-    ''' <summary>Fills the title menu; items carry the program id in Tag (FRM_DL18_001.8.vb:511).</summary>
+    ''' <summary>タイトルメニューを作る：第1階層 = C12_PROGRAM.MENU_NM、第2階層 = プログラム（Tag = プログラムID）。</summary>
     Public Sub FK01_SetTitleMenu(ByVal menu As MenuStrip)
-        Throw New NotImplementedException()
+        Dim W_DS As New DataSet()
+        Dim W_TOP As ToolStripMenuItem = Nothing
+
+        If gcnnMain.ExecuteAdapter("SELECT PG_ID, PG_NM, MENU_NM FROM C12_PROGRAM " &
+                                   "WHERE KAISYA_CD = @p0 AND SIYO_FL = 1 AND MENU_NM <> '' " &
+                                   "ORDER BY MENU_NM, MENU_SEQ, PG_ID",
+                                   W_DS, "MENU", New Object() {gstrKaiCd}) < 0 Then
+            Throw New ApplicationException("メニューの読み込みに失敗しました。")
+        End If
+
+        For Each W_ROW As DataRow In W_DS.Tables("MENU").Rows
+            Dim W_MENU_NM As String = CStr(W_ROW("MENU_NM")).Trim()
+            If W_TOP Is Nothing OrElse W_TOP.Text <> W_MENU_NM Then
+                W_TOP = New ToolStripMenuItem(W_MENU_NM)
+                menu.Items.Add(W_TOP)
+            End If
+            Dim W_ITEM As New ToolStripMenuItem(CStr(W_ROW("PG_NM")).Trim())
+            W_ITEM.Tag = CStr(W_ROW("PG_ID")).Trim()
+            W_TOP.DropDownItems.Add(W_ITEM)
+        Next
     End Sub
 
-    ''' <summary>Starts another program by id (FRM_DL18_001.8.vb:542).</summary>
+    ''' <summary>プログラムIDのプログラムを、ログイン情報（会社 入力者 端末 端末名）を引数にして起動する。</summary>
     Public Sub FK01_OpenPg(ByVal pgId As String)
-        Throw New NotImplementedException()
+        Dim W_DS As New DataSet()
+
+        Select Case gcnnMain.ExecuteAdapter("SELECT EXE_NM FROM C12_PROGRAM WHERE KAISYA_CD = @p0 AND PG_ID = @p1 AND SIYO_FL = 1",
+                                            W_DS, "PG", New Object() {gstrKaiCd, pgId})
+            Case Com01Def.Com01Err.Ok
+            Case Com01Def.Com01Err.Inv
+                Throw New ApplicationException("起動できないプログラムです。（プログラムID[" & pgId & "]）")
+            Case Else
+                Throw New ApplicationException("プログラムマスタの読み込みに失敗しました。")
+        End Select
+
+        Dim W_EXE As String = IO.Path.Combine(gstrExeDirNm, CStr(W_DS.Tables("PG").Rows(0)("EXE_NM")).Trim())
+        If Not IO.File.Exists(W_EXE) Then
+            Throw New IO.FileNotFoundException("プログラムがありません。（" & W_EXE & "）", W_EXE)
+        End If
+        Dim W_ARGS As String = String.Join(" ", New String() {gstrKaiCd, gstrInpMan, gstrTanmatu, gstrTanmatuName})
+        Process.Start(New ProcessStartInfo(W_EXE, W_ARGS) With {.UseShellExecute = False, .WorkingDirectory = gstrExeDirNm})
     End Sub
 
     ' ---------------------------------------------------------------- log / settings / printer
-    ''' <summary>Writes the operation log (action, detail) (FRM_DL18_001.2.vb:205).</summary>
+    ''' <summary>操作ログ（C15_OPE_LOG）に操作と内容を書く。ログの失敗では業務を止めない。</summary>
     Public Sub FK01_WriteOpeLog(ByVal action As String, ByVal detail As String)
-        Throw New NotImplementedException()
+        Try
+            gcnnMain.RunSql("INSERT INTO C15_OPE_LOG (KAISYA_CD, LOG_YMD, PG_ID, INPMAN, TANID, MNT_PC_NM, SOUSA, NAIYOU) " &
+                            "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
+                            New Object() {gstrKaiCd, DateTime.Now, gstrPgID, gstrInpMan, gstrTanmatu, gstrTanmatuName, action, detail})
+        Catch ex As Exception
+            Trace.WriteLine("操作ログの書込みに失敗しました: " & ex.Message)
+        End Try
     End Sub
 
-    ''' <summary>Reads one per-user operating setting (module, key, parameter) into value (MDL_DL18_001.vb:652).</summary>
+    ''' <summary>運用情報（C13_UNYO_INFO）を1件読む。ログイン入力者の値を優先し、なければ共通（担当者 ''）の値。
+    ''' 0 = あり、15 = なし（value = ""）、-255 = エラー。opt1～opt3 は予備（呼び出し側はすべて空）。</summary>
     Public Function FK01_GetUnyoInfoOne(ByVal moduleNm As String, ByVal keyCd As String, ByVal paraCd As String,
                                         ByRef value As String, ByRef errMsg As String,
                                         ByVal opt1 As String, ByVal opt2 As String, ByVal opt3 As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New DataSet()
+
+        Try
+            errMsg = ""
+            value = ""
+            Select Case gcnnMain.ExecuteAdapter("SELECT TAN_CD, PARA_VALUE FROM C13_UNYO_INFO " &
+                                                "WHERE KAISYA_CD = @p0 AND (TAN_CD = @p1 OR TAN_CD = '') AND " &
+                                                "MODULE_NM = @p2 AND KEY_CD = @p3 AND PARA_CD = @p4 " &
+                                                "ORDER BY TAN_CD DESC",
+                                                W_DS, "UNYO", New Object() {gstrKaiCd, gstrInpMan, moduleNm, keyCd, paraCd})
+                Case Com01Def.Com01Err.Ok
+                    value = CStr(W_DS.Tables("UNYO").Rows(0)("PARA_VALUE"))
+                    W_RTN = 0
+                Case Com01Def.Com01Err.Inv
+                    W_RTN = 15
+                Case Else
+                    errMsg = "運用情報の読み込みに失敗しました。（" & moduleNm & " " & paraCd & "）"
+            End Select
+
+        Catch ex As Exception
+            errMsg = "運用情報の読み込みでエラーが発生しました。" & vbCrLf & ex.Message
+            W_RTN = -255
+        End Try
+
+        Return W_RTN
     End Function
 
-    ''' <summary>Writes one per-user operating setting (MDL_DL18_001.vb:822).</summary>
+    ''' <summary>運用情報（C13_UNYO_INFO）を1件書く（なければ追加）。flag1 = True: ログイン入力者の値、False: 共通の値。
+    ''' flag2 = True: ここでトランザクションを開始・確定する。0 = OK、-255 = エラー。opt1～opt4 は予備（呼び出し側はすべて空）。</summary>
     Public Function FK01_WriteUnyoInfo(ByVal moduleNm As String, ByVal keyCd As String, ByVal paraCd As String,
                                        ByVal value As String, ByRef errMsg As String,
                                        ByVal flag1 As Boolean, ByVal flag2 As Boolean,
                                        ByVal opt1 As String, ByVal opt2 As String, ByVal opt3 As String, ByVal opt4 As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_TRANS As Boolean = False
+        Dim W_CNT As Integer = 0
+        Dim W_PRM As Object() = New Object() {gstrKaiCd, If(flag1, gstrInpMan, ""), moduleNm, keyCd, paraCd, value, DateTime.Now}
+
+        Try
+            errMsg = ""
+            If flag2 Then
+                If gcnnMain.BeginTrans() <> 0 Then
+                    errMsg = "トランザクションを開始できませんでした。"
+                    Exit Try
+                End If
+                W_TRANS = True
+            End If
+
+            If gcnnMain.RunSql("UPDATE C13_UNYO_INFO SET PARA_VALUE = @p5, MNT_YMD = @p6 " &
+                               "WHERE KAISYA_CD = @p0 AND TAN_CD = @p1 AND MODULE_NM = @p2 AND KEY_CD = @p3 AND PARA_CD = @p4",
+                               W_PRM, W_CNT) <> Com01Def.Com01Err.Ok Then
+                errMsg = "運用情報の更新に失敗しました。（" & moduleNm & " " & paraCd & "）"
+                Exit Try
+            End If
+            If W_CNT = 0 Then
+                If gcnnMain.RunSql("INSERT INTO C13_UNYO_INFO (KAISYA_CD, TAN_CD, MODULE_NM, KEY_CD, PARA_CD, PARA_VALUE, MNT_YMD) " &
+                                   "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)", W_PRM) <> Com01Def.Com01Err.Ok Then
+                    errMsg = "運用情報の登録に失敗しました。（" & moduleNm & " " & paraCd & "）"
+                    Exit Try
+                End If
+            End If
+
+            If W_TRANS Then
+                gcnnMain.Commit()
+                W_TRANS = False
+            End If
+            W_RTN = 0
+
+        Catch ex As Exception
+            errMsg = "運用情報の書込みでエラーが発生しました。" & vbCrLf & ex.Message
+            W_RTN = -255
+        Finally
+            If W_TRANS Then gcnnMain.RollBack()
+        End Try
+
+        Return W_RTN
     End Function
 
     ''' <summary>Makes a printer the Windows default printer (FRM_DL18_001.3.vb:275).</summary>
