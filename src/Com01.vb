@@ -62,14 +62,4 @@ Public Class Com01
         Throw New NotImplementedException()
     End Sub
 
-    ''' <summary>TEMP (d11): parameter overload, replaced by db's Com01.</summary>
-    Public Function ExecuteAdapter(ByVal sql As String, ByRef ds As DataSet, ByVal tableName As String, ByVal prms() As Object) As Com01Def.Com01Err
-        Throw New NotImplementedException()
-    End Function
-
-    ''' <summary>TEMP (d11): parameter overload, replaced by db's Com01.</summary>
-    Public Function RunSql(ByVal sql As String, ByVal prms() As Object, Optional ByRef affected As Integer = 0) As Com01Def.Com01Err
-        Throw New NotImplementedException()
-    End Function
-
 End Class
