@@ -1,6 +1,5 @@
-' Com01Def — result codes of the Com01 DB wrapper . Must be a Module: Com01Err is used unqualified in
-' CLS_D11_Uri.14.vb:34 and the C_* constants unqualified in CLS_D11_Uri.8.vb. ' GUESS marks values without
-' evidence.
+' Com01Def — Com01（データベース接続）の結果コード。Com01Err は CLS_D11_Uri.14.vb:34 で、C_* 定数は
+' CLS_D11_Uri.8.vb で修飾なしに使われるので Module にする。
 Option Strict On
 Option Explicit On
 
@@ -21,6 +20,7 @@ Public Module Com01Def
         Inv = 15        ' no row. Must be > 0: readers treat "< 0" as failure (MDL_FK26_SEIQ.vb, CLS_D11_Uri.9.vb:652); 15 GUESS (codebase "no data" = 15)
         LockErr = -150  ' lock timeout/deadlock. Must be < 0 (CLS_D11_Uri.9.vb:652); -150 GUESS
         PrKeyErr = -100 ' duplicate key. Must be < 0; -100 GUESS
+        Err = -255      ' その他のエラー（コードベースの内部エラー -255）
     End Enum
 
     ''' <summary>Success code (CLS_D11_Uri.8.vb:92, unqualified). Home module guessed.</summary>
