@@ -65,6 +65,7 @@ Partial Public Class CLS_D11_Uri
                 Case Com01Def.Com01Err.LockErr
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" + _
                                 "(受注出荷履歴　返却済み数更新)"
+                    Exit Try
                 Case Com01Def.Com01Err.Sucess
                     If lngCnt = 0 Then
                         PO_ErrMsg = "更新データがありませんでした。" + _
@@ -98,6 +99,7 @@ Partial Public Class CLS_D11_Uri
                 Case Com01Def.Com01Err.LockErr
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" + _
                                 "(受注出荷履歴　返却済みフラグ更新)"
+                    Exit Try
                 Case Com01Def.Com01Err.Sucess
                     If lngCnt = 0 Then
                         PO_ErrMsg = "更新データがありませんでした。" + _
@@ -144,6 +146,7 @@ Partial Public Class CLS_D11_Uri
                 Case Com01Def.Com01Err.LockErr
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" + _
                                 "(受注出荷履歴　返却済日更新)"
+                    Exit Try
                 Case Com01Def.Com01Err.Sucess
                     If lngCnt = 0 Then
                         PO_ErrMsg = "更新データがありませんでした。" + _
@@ -182,6 +185,7 @@ Partial Public Class CLS_D11_Uri
                 Case Com01Def.Com01Err.LockErr
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" +
                             "(受注出荷履歴　入庫時距離)"
+                    Exit Try
                 Case Com01Def.Com01Err.Sucess
                     If lngCnt = 0 Then
                         PO_ErrMsg = "更新データがありませんでした。" +

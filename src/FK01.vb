@@ -313,7 +313,7 @@ Public Module FK01
             Dim w_Sql As String
             Dim w_Prm() As Object
             If If(hinCd, "").Trim() <> "" Then
-                w_Sql = "SELECT HIN_CD, KIKAKU FROM M57_TANPIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = @p2"
+                w_Sql = "SELECT HIN_CD, KIKAKU FROM M57_TANPIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = CAST(@p2 AS VARCHAR(200))"
                 w_Prm = New Object() {gstrKaiCd, hinCd, If(kikaku, "")}
             Else
                 Dim w_BnrCd As String
@@ -339,11 +339,11 @@ Public Module FK01
                 Dim w_Kik As String = CStr(w_Row("KIKAKU")).Trim()
                 Dim w_Upd As String =
                     "UPDATE M57_TANPIN SET " &
-                    " SOUKO_NOW_CD = COALESCE((SELECT MIN(R.SOUKO_CD) FROM (SELECT SOUKO_CD FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = @p2 GROUP BY SOUKO_CD HAVING SUM(SUR) > 0) AS R), ''), " &
-                    " LAST_DEN_BNR_CD = COALESCE((SELECT MAX(L.DEN_BNR_CD) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = @p2 AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = @p2)), ''), " &
-                    " LAST_DATA_NO = COALESCE((SELECT MAX(L.DATA_NO) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = @p2 AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = @p2)), 0), " &
+                    " SOUKO_NOW_CD = COALESCE((SELECT MIN(R.SOUKO_CD) FROM (SELECT SOUKO_CD FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = CAST(@p2 AS VARCHAR(200)) GROUP BY SOUKO_CD HAVING SUM(SUR) > 0) AS R), ''), " &
+                    " LAST_DEN_BNR_CD = COALESCE((SELECT MAX(L.DEN_BNR_CD) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = CAST(@p2 AS VARCHAR(200)) AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = CAST(@p2 AS VARCHAR(200)))), ''), " &
+                    " LAST_DATA_NO = COALESCE((SELECT MAX(L.DATA_NO) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = CAST(@p2 AS VARCHAR(200)) AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = CAST(@p2 AS VARCHAR(200)))), 0), " &
                     " INPMAN = @p3 " &
-                    "WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = @p2"
+                    "WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = CAST(@p2 AS VARCHAR(200))"
                 If gcnnMain.RunSql(w_Upd, New Object() {gstrKaiCd, w_Hin, w_Kik, gstrInpMan}) <> Com01Def.Com01Err.Ok Then
                     errMsg = "単品マスタの現在倉庫の更新に失敗しました。" & vbCrLf & "(品目[" & w_Hin & "] 管理No[" & w_Kik & "])"
                     Return -255

@@ -29,7 +29,7 @@ Public Class ClsD11UriTests
         For Each w In {"D12_URI_BD WHERE DATA_NO IN " & nos, "DR12_URI_BD_LOG WHERE DATA_NO IN " & nos, "R31_SOUKO_HIN WHERE DATA_NO IN " & nos,
                        "D08_JYU_SYUKKA WHERE (TOKSK_CD = @p0 OR URI_DATA_NO IN " & nos & ")", "DR11_URI_HD_LOG WHERE TOKSK_CD = @p0",
                        "D11_URI_HD WHERE TOKSK_CD = @p0", "R11_URINYUKN WHERE SEQSK_CD = @p0", "R12_SEIQ WHERE SEQSK_CD = @p0",
-                       "R13_KAISYU_YOTEI WHERE SEQSK_CD = @p0", "D13_URI_HENKYAK WHERE HENK_DATA_NO = 911", "R31_SOUKO_HIN WHERE DATA_NO = 911"}
+                       "R13_KAISYU_YOTEI WHERE SEQSK_CD = @p0", "D13_URI_HENKYAK WHERE HENK_DATA_NO = 911", "R31_SOUKO_HIN WHERE DATA_NO = 911", "M57_TANPIN WHERE HIN_CD = 'T11HIN'"}
             Run("DELETE FROM " & w & " AND KAISYA_CD = '001'", TOK)
         Next
     End Sub
@@ -109,8 +109,15 @@ Public Class ClsD11UriTests
 
     <Fact>
     Public Sub Delete_RemovesSlipAndLedgers_ThenVanishedRowIsNotFound()
-        Dim r = Insert(Hd(Bd(1, 2, 1000)))
+        ' 単品 K1 は倉庫 S1 に入庫済み：売上で出庫中になり、削除で S1 に戻る
+        Run("INSERT INTO M57_TANPIN (KAISYA_CD, HIN_CD, KIKAKU, SOUKO_NOW_CD) VALUES ('001', 'T11HIN', 'K1', 'S1') ON CONFLICT DO NOTHING")
+        Run("INSERT INTO R31_SOUKO_HIN (KAISYA_CD, SOUKO_CD, HIN_CD, DEN_BNR_CD, DATA_NO, KANRI_NO, SUR, MNT_YMD) VALUES ('001', 'S1', 'T11HIN', 'X', 911, 'K1', 1, '2020/01/01')")
+        Dim b = Bd(1, 1, 1000) : b.KIKAKU = "K1"
+        Dim r = Insert(Hd(b))
+        Dim tanpin = "SELECT COUNT(*) FROM M57_TANPIN WHERE KAISYA_CD = '001' AND HIN_CD = 'T11HIN' AND SOUKO_NOW_CD = @p0 AND LAST_DATA_NO = @p1"
+        Assert.Equal(1D, Num(tanpin, "", r.DATA_NO))
         Assert.Equal(0, m_Uri.DeleteOneDenpyo(r, Mnt(), True, m_Err))
+        Assert.Equal(1D, Num(tanpin, "S1", 911))
         For Each t In {"D11_URI_HD", "D12_URI_BD", "R11_URINYUKN", "R12_SEIQ", "R31_SOUKO_HIN"}
             Assert.Equal(0D, Num("SELECT COUNT(*) FROM " & t & " WHERE KAISYA_CD = '001' AND DATA_NO = @p0", r.DATA_NO))
         Next
@@ -202,6 +209,12 @@ Public Class ClsD11UriTests
         Assert.Equal(0, m_Uri.Insert_R31_SOUKO_HIN_Henkyak(h, Mnt(), m_Err))
         Assert.Equal(3D, Num("SELECT SUM(SUR) FROM R31_SOUKO_HIN WHERE KAISYA_CD = '001' AND DATA_NO = 911 AND DEN_BNR_CD = '8' AND SOUKO_CD = 'S2'"))
         Assert.Equal(-100, m_Uri.Lock_D13_URI_HENKYAKU("001", 911, m_Err, 5))
+        Using cn2 As New Com01()                           ' 出荷履歴を他がロック中なら失敗（成功と報告しない）
+            cn2.BeginTrans()
+            cn2.ExecuteAdapter("SELECT CNTER FROM D08_JYU_SYUKKA WITH (UPDLOCK) WHERE KAISYA_CD = '001' AND SYUKKA_DATA_NO = 911", New DataSet(), "")
+            Assert.Equal(-255, m_Uri.Update_D08_JYU_SYUKKA_Henkyaku("911", Mnt(), m_Err))
+            cn2.RollBack()
+        End Using
         Assert.Equal(0, m_Uri.Delete_R31_SOUKO_HIN_Henkyak("001", 911, m_Err))
         Assert.Equal(0, m_Uri.Delete_D13_URI_HENKYAK("001", 911, m_Err))
         Assert.Equal(0D, Num("SELECT COUNT(*) FROM R31_SOUKO_HIN WHERE KAISYA_CD = '001' AND DATA_NO = 911"))
