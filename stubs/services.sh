@@ -21,5 +21,5 @@ su_psql() { runuser -u postgres -- psql -X -q -v ON_ERROR_STOP=1 -tA "$@"; }
 export PGPASSWORD=miterio
 for f in stubs/SqlServerStandIn/standin.sql src/db/*.sql; do
   [ -f "$f" ] || continue
-  psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U miterio -d miterio -f "$f" >/dev/null
+  PGOPTIONS="-c client_min_messages=warning" psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U miterio -d miterio -f "$f" >/dev/null
 done

@@ -21,10 +21,10 @@ Public Class Com01Tests
                 "INSERT INTO m52 VALUES ('H1', '001')",
                 "INSERT INTO d32 VALUES ('H1', '20240101', 100), ('H1', '20240301', 300), ('H1', '20240201', 200)")
             ' FK08 の形：ORDER BY 付きの TOP 1 を LEFT JOIN する
-            Dim r = Rows(cn, "SELECT M52.HIN_CD, ISNULL(LST_T.TANKA_ZEIOFF,0) AS TANKA_ZEIOFF FROM m52 AS M52 LEFT JOIN (" & vbCrLf &
-                             "SELECT TOP 1 '001' AS KAISYA_CD, 'H1' AS HIN_CD, SB.TANKA_ZEIOFF FROM d32 AS SB WHERE SB.HIN_CD = 'H1'" & vbCrLf &
+            Dim r = Rows(cn, "SELECT M52.HIN_CD, ISNULL(LST_T.TANKA_ZEIOFF,0) AS TANKA_ZEIOFF FROM m52 AS M52 LEFT JOIN (" & Environment.NewLine &
+                             "SELECT TOP 1 '001' AS KAISYA_CD, 'H1' AS HIN_CD, SB.TANKA_ZEIOFF FROM d32 AS SB WHERE SB.HIN_CD = 'H1'" & Environment.NewLine &
                              "ORDER BY SB.DEN_YMD DESC ) AS LST_T ON LST_T.HIN_CD = M52.HIN_CD AND LST_T.KAISYA_CD = M52.KAISYA_CD")
-            Assert.Equal(300D, r(0)("TANKA_ZEIOFF"))
+            Assert.Equal(300D, CDec(r(0)("TANKA_ZEIOFF")))
         End Using
     End Sub
 
@@ -37,7 +37,7 @@ Public Class Com01Tests
                 Dim sql As String = "SELECT CNTER FROM tc01_lock WITH (UPDLOCK) WHERE JDATA_NO = 7 AND KAISYA_CD = '001' "
                 Assert.Equal(0, cn1.BeginTrans())
                 Assert.Equal(3, Rows(cn1, sql)(0)("CNTER"))
-                Dim sw = Stopwatch.StartNew()
+                Dim sw = Diagnostics.Stopwatch.StartNew()
                 Assert.Equal(Com01Def.Com01Err.LockErr, cn2.ExecuteAdapter(sql, New DataSet(), ""))
                 Assert.InRange(sw.Elapsed.TotalSeconds, 1, 10)
                 Assert.Equal(3, Rows(cn2, "SELECT CNTER FROM tc01_lock")(0)("CNTER"))   ' 読むだけなら待たない
@@ -74,7 +74,7 @@ Public Class Com01Tests
             ' 引用なしの会社コード、引用付きの数値、空白で埋まった CHAR と ''、パラメーター（@p0 …）
             Assert.Equal(1, Rows(cn, "SELECT * FROM d11 WHERE KAISYA_CD = 001 AND DEN_NO <> '999999999' AND KAISYA_CD = '001  '").Count)
             Assert.Equal(2, Rows(cn, "SELECT * FROM d11 WHERE KESSAN_SETL_YMD = '' AND TANKA < @p0", {"13"}).Count)
-            Assert.Equal(12.5D, Rows(cn, "SELECT TANKA FROM d11 WHERE DEN_NO = @p0 AND KAISYA_CD = @p1", {999999999, "001"})(0)(0))
+            Assert.Equal(12.5D, CDec(Rows(cn, "SELECT TANKA FROM d11 WHERE DEN_NO = @p0 AND KAISYA_CD = @p1", {999999999, "001"})(0)(0)))
         End Using
     End Sub
 
