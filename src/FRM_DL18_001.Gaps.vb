@@ -23,11 +23,4 @@ Partial Public Class FRM_DL18_001
         Throw New NotImplementedException()
     End Function
 
-    ''' <summary>Maps a payer code to its WebReport trading-partner user (wrTorihikisk) and must fill the private
-    ''' fields m_WRUploadTorihikiskCd/Nm1/Nm2 (they are cleared just before the call and read afterwards,
-    ''' FRM_DL18_001.4.vb:145-151/309-311), hence a form member. 0 = OK.</summary>
-    Private Function GetWRNmFromFKToksk(ByVal seqskCd As String, ByRef wrTorihikisk As String, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
-    End Function
-
 End Class

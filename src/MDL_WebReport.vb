@@ -1,72 +1,254 @@
-' the WebReport module (electronic-ledger upload; real module name unknown — "MDL_WebReport" is a guess). Its
-' members are called unqualified from FRM_DL18_001.4.vb / .aspx.vb, so it must be a Module.
+'=========================================================================================
+' MDL_WebReport : WebReport（電子帳簿）連携
+'   WebReport データベース（App.config の "WebReport"）から契約者・ストレージ・ユーザーを読み、
+'   請求書 PDF を契約者のコンテナへアップロードして、その登録を WebReport データベースに記録する。
+'=========================================================================================
 Option Strict On
 Option Explicit On
 
 Imports System
+Imports System.Data
+Imports Microsoft.WindowsAzure.Storage
+Imports Microsoft.WindowsAzure.Storage.Blob
 
 Public Module MDL_WebReport
 
-    ''' <summary>Upload record passed to WRUploadProcess (FRM_DL18_001.4.vb:302-322).</summary>
+    ''' <summary>WRUploadProcess に渡すアップロードファイル情報</summary>
     Public Structure gtypWRUploadData
-        ''' <summary>Ledger kind ("tk").</summary>
-        Public TKbn As String
-        ''' <summary>Data number ("S" + closing date).</summary>
-        Public DataNo As String
-        ''' <summary>Slip number ("" here; max 255 bytes).</summary>
-        Public DenNo As String
-        ''' <summary>Slip date (closing date).</summary>
-        Public DenYmd As String
-        Public TorihikiskCd As String
-        Public TorihikiskNm1 As String
-        Public TorihikiskNm2 As String
-        ''' <summary>Full path of the PDF to upload.</summary>
-        Public FilePath As String
+        Public TKbn As String           'チョボ回収形態（tk）
+        Public DataNo As String         'データＮｏ
+        Public DenNo As String          '伝票Ｎｏ
+        Public DenYmd As String         '伝票日付
+        Public TorihikiskCd As String   '取引先コード
+        Public TorihikiskNm1 As String  '取引先名１
+        Public TorihikiskNm2 As String  '取引先名２
+        Public FilePath As String       'アップロードするファイルのフルパス
         Public PgId As String
         Public PgNm As String
-        ''' <summary>Total amount of the document.</summary>
-        Public GokeiKin As Decimal
+        Public GokeiKin As Decimal      '合計金額
         Public Inpman As String
-        ''' <summary>Resets the fields (lower-case name as called at FRM_DL18_001.4.vb:303).</summary>
+
         Public Sub initialize()
-            Throw New NotImplementedException()
+            TKbn = ""
+            DataNo = ""
+            DenNo = ""
+            DenYmd = ""
+            TorihikiskCd = ""
+            TorihikiskNm1 = ""
+            TorihikiskNm2 = ""
+            FilePath = ""
+            PgId = ""
+            PgNm = ""
+            GokeiKin = 0D
+            Inpman = ""
         End Sub
     End Structure
 
-    ''' <summary>WebReport DB connection (BeginTrans/Commit/RollBack/Close/Dispose; FRM_DL18_001.4.vb:133-437).</summary>
+    ''' <summary>WebReport データベースの接続</summary>
     Public gcnnWReport As Com01
 
-    ''' <summary>Opens gcnnWReport (a new instance per call: callers Dispose it); 0 = OK (FRM_DL18_001.4.vb:39).</summary>
+    Private m_WRKeiyakuCd As String = ""     '契約者コード
+    Private m_WRContainerNm As String = ""   'ストレージのコンテナ名
+    Private m_WRStorageConnStr As String = "" 'ストレージの接続文字列
+
+    '=========================================================================================
+    ' 機能　　：WebReport データベースに接続する（呼出元が Close・Dispose する）
+    ' 返り値　：0 正常、-255 エラー
+    '=========================================================================================
     Public Function ConnectToWebReportDB(ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Try
+            errMsg = ""
+            gcnnWReport = New Com01("WebReport")
+            Return 0
+        Catch ex As Exception
+            errMsg = "WebReportデータベースに接続できません。" & vbNewLine & ex.Message
+            Return -255
+        End Try
     End Function
 
-    ''' <summary>Reads the WebReport contract information; 0 = OK (FRM_DL18_001.4.vb:48).</summary>
+    '=========================================================================================
+    ' 機能　　：ログイン会社の WebReport 契約者情報を取得する
+    ' 返り値　：0 正常、15 契約なし、-255 エラー
+    '=========================================================================================
     Public Function GetWRKeiyakuInfo(ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim ds As New DataSet
+        Try
+            errMsg = ""
+            m_WRKeiyakuCd = ""
+            m_WRContainerNm = ""
+            Select Case gcnnWReport.ExecuteAdapter("SELECT KEIYAKU_CD, CONTAINER_NM FROM WR_KEIYAKU WHERE KAISYA_CD = @p0 AND DEL_FL = 0",
+                                                   ds, "", New Object() {FK01.gstrKaiCd})
+                Case Com01Def.Com01Err.Ok
+                    m_WRKeiyakuCd = CStr(ds.Tables(0).Rows(0)("KEIYAKU_CD")).Trim
+                    m_WRContainerNm = CStr(ds.Tables(0).Rows(0)("CONTAINER_NM")).Trim
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "WebReportの契約がありません。"
+                    Return 15
+                Case Else
+                    errMsg = "WebReport契約者情報の取得に失敗しました。"
+                    Return -255
+            End Select
+        Catch ex As Exception
+            errMsg = ex.Message
+            Return -255
+        Finally
+            ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Reads the storage (Azure) settings; 0 = OK (FRM_DL18_001.4.vb:57).</summary>
+    '=========================================================================================
+    ' 機能　　：契約者のストレージ情報を取得する（GetWRKeiyakuInfo の後）
+    ' 返り値　：0 正常、15 なし、-255 エラー
+    '=========================================================================================
     Public Function GetWRAzureInfo(ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim ds As New DataSet
+        Try
+            errMsg = ""
+            m_WRStorageConnStr = ""
+            Select Case gcnnWReport.ExecuteAdapter("SELECT CONNECT_STR FROM WR_STORAGE WHERE KEIYAKU_CD = @p0",
+                                                   ds, "", New Object() {m_WRKeiyakuCd})
+                Case Com01Def.Com01Err.Ok
+                    m_WRStorageConnStr = CStr(ds.Tables(0).Rows(0)("CONNECT_STR")).Trim
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "WebReportストレージ情報がありません。"
+                    Return 15
+                Case Else
+                    errMsg = "WebReportストレージ情報の取得に失敗しました。"
+                    Return -255
+            End Select
+        Catch ex As Exception
+            errMsg = ex.Message
+            Return -255
+        Finally
+            ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Looks up a WebReport user: 0 = existing user, 15 = not linked, &lt; 0 = error
-    ''' (FRM_DL18_001.4.vb:74/162, .aspx.vb:127; callers pass an Object column value under Strict Off).</summary>
+    '=========================================================================================
+    ' 機能　　：WebReport ユーザーの存在確認（空白・'9'（削除）は連携なし）
+    ' 返り値　：0 既存ユーザー、15 連携なし、-255 エラー
+    '=========================================================================================
     Public Function GetWRUser(ByVal userName As String, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim ds As New DataSet
+        Try
+            errMsg = ""
+            If userName Is Nothing OrElse userName.Trim = "" OrElse userName.Trim = "9" Then Return 15
+            Select Case gcnnWReport.ExecuteAdapter("SELECT USER_NAME FROM WR_USER WHERE USER_NAME = @p0 AND DEL_FL = 0",
+                                                   ds, "", New Object() {userName.Trim})
+                Case Com01Def.Com01Err.Ok
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    Return 15
+                Case Else
+                    errMsg = "WebReportユーザーの取得に失敗しました。"
+                    Return -255
+            End Select
+        Catch ex As Exception
+            errMsg = ex.Message
+            Return -255
+        Finally
+            ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Checks/creates the ledger (帳簿) history record of a document; 0 = OK (FRM_DL18_001.4.vb:176).</summary>
+    '=========================================================================================
+    ' 機能　　：WebReport ユーザーの取引先コード・名称を取得する
+    ' 返り値　：0 正常、15 なし、-255 エラー
+    '=========================================================================================
+    Public Function GetWRTorihikisk(ByVal userName As String, ByRef PO_Cd As String, ByRef PO_Nm1 As String, ByRef PO_Nm2 As String,
+                                    ByRef errMsg As String) As Integer
+        Dim ds As New DataSet
+        Try
+            errMsg = ""
+            Select Case gcnnWReport.ExecuteAdapter("SELECT TORIHIKISK_CD, TORIHIKISK_NM1, TORIHIKISK_NM2 FROM WR_USER WHERE USER_NAME = @p0 AND DEL_FL = 0",
+                                                   ds, "", New Object() {userName.Trim})
+                Case Com01Def.Com01Err.Ok
+                    With ds.Tables(0).Rows(0)
+                        PO_Cd = CStr(.Item("TORIHIKISK_CD")).Trim
+                        PO_Nm1 = CStr(.Item("TORIHIKISK_NM1")).Trim
+                        PO_Nm2 = CStr(.Item("TORIHIKISK_NM2")).Trim
+                    End With
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "WebReportユーザー（" & userName.Trim & "）が登録されていません。"
+                    Return 15
+                Case Else
+                    errMsg = "WebReportユーザーの取得に失敗しました。"
+                    Return -255
+            End Select
+        Catch ex As Exception
+            errMsg = ex.Message
+            Return -255
+        Finally
+            ds.Dispose()
+        End Try
+    End Function
+
+    '=========================================================================================
+    ' 機能　　：帳簿（チョボ）履歴レコードの存在確認、なければ登録する（gcnnWReport のトランザクション内）
+    ' 返り値　：0 正常、-255 エラー
+    '=========================================================================================
     Public Function ChoboRecordCheck(ByVal tKbn As String, ByVal wrTorihikisk As String, ByVal pgId As String, ByVal dataNo As String,
                                      ByVal pgNm As String, ByVal inpMan As String, ByRef errMsg As String, ByVal mode As Integer) As Integer
-        Throw New NotImplementedException()
+        Dim ds As New DataSet
+        Try
+            errMsg = ""
+            Dim prms() As Object = {m_WRKeiyakuCd, tKbn, wrTorihikisk.Trim, pgId, dataNo}
+            Select Case gcnnWReport.ExecuteAdapter("SELECT DATA_NO FROM WR_CHOBO WHERE KEIYAKU_CD = @p0 AND T_KBN = @p1 AND USER_NAME = @p2 AND PG_ID = @p3 AND DATA_NO = @p4",
+                                                   ds, "", prms)
+                Case Com01Def.Com01Err.Ok
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    If gcnnWReport.RunSql("INSERT INTO WR_CHOBO (KEIYAKU_CD, T_KBN, USER_NAME, PG_ID, DATA_NO, PG_NM, INPMAN, INS_YMD) " &
+                                          "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
+                                          New Object() {m_WRKeiyakuCd, tKbn, wrTorihikisk.Trim, pgId, dataNo, pgNm, inpMan, Now}) = Com01Def.Com01Err.Ok Then
+                        Return 0
+                    End If
+                    errMsg = "帳簿履歴の登録に失敗しました。"
+                    Return -255
+                Case Else
+                    errMsg = "帳簿履歴の取得に失敗しました。"
+                    Return -255
+            End Select
+        Catch ex As Exception
+            errMsg = ex.Message
+            Return -255
+        Finally
+            ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Uploads the file and registers it; 0 = OK (FRM_DL18_001.4.vb:326).</summary>
+    '=========================================================================================
+    ' 機能　　：ファイルのアップロード登録（WebReport データベースに記録し、コンテナへアップロードする）
+    ' 返り値　：0 正常、-255 エラー（呼出元が gcnnWReport をロールバックする）
+    '=========================================================================================
     Public Function WRUploadProcess(ByVal data As gtypWRUploadData, ByVal mode As Integer, ByVal wrTorihikisk As String,
                                     ByRef errMsg As String, ByVal mode2 As Integer) As Integer
-        Throw New NotImplementedException()
+        Try
+            errMsg = ""
+            Dim blobNm As String = wrTorihikisk.Trim & "/" & System.IO.Path.GetFileName(data.FilePath.Replace("\", "/"))
+
+            If gcnnWReport.RunSql("INSERT INTO WR_UPLOAD (KEIYAKU_CD, USER_NAME, T_KBN, DATA_NO, DEN_NO, DEN_YMD, TORIHIKISK_CD, TORIHIKISK_NM1, " &
+                                  "TORIHIKISK_NM2, BLOB_NM, PG_ID, PG_NM, GOKEI_KIN, INPMAN, INS_YMD) " &
+                                  "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14)",
+                                  New Object() {m_WRKeiyakuCd, wrTorihikisk.Trim, data.TKbn, data.DataNo, data.DenNo, data.DenYmd, data.TorihikiskCd,
+                                                data.TorihikiskNm1, data.TorihikiskNm2, blobNm, data.PgId, data.PgNm, data.GokeiKin, data.Inpman, Now}) _
+                                  <> Com01Def.Com01Err.Ok Then
+                errMsg = "アップロードファイルの登録に失敗しました。"
+                Return -255
+            End If
+
+            Dim container As CloudBlobContainer = CloudStorageAccount.Parse(m_WRStorageConnStr).CreateCloudBlobClient().GetContainerReference(m_WRContainerNm)
+            container.CreateIfNotExists()
+            container.GetBlockBlobReference(blobNm).UploadFromFile(data.FilePath.Replace("\", "/"))
+            Return 0
+
+        Catch ex As Exception
+            errMsg = "ファイルのアップロードに失敗しました。" & vbNewLine & ex.Message
+            Return -255
+        End Try
     End Function
 
 End Module

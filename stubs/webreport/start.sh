@@ -1,0 +1,15 @@
+#!/usr/bin/env bash
+# 代替：WebReport サーバー。データベース webreport（PostgreSQL）を作り、ストレージとして
+# Azurite（npm）を 127.0.0.1:10000 で起動する（動いていなければ）。stubs/services.sh から呼ばれる。
+set -e
+cd "$(dirname "$0")"
+if ! su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname='webreport'\"" | grep -q 1; then
+  su postgres -c "createdb -O miterio webreport"
+fi
+PGPASSWORD=miterio psql -q -h 127.0.0.1 -U miterio -d webreport -v ON_ERROR_STOP=1 -f webreport.sql >/dev/null
+[ -x node_modules/.bin/azurite-blob ] || npm install --no-audit --no-fund --silent >/dev/null
+if ! (exec 3<>/dev/tcp/127.0.0.1/10000) 2>/dev/null; then
+  mkdir -p /tmp/miterio-azurite
+  nohup node_modules/.bin/azurite-blob --blobHost 127.0.0.1 --blobPort 10000 --location /tmp/miterio-azurite --skipApiVersionCheck --silent >/tmp/miterio-azurite.log 2>&1 &
+  for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/10000) 2>/dev/null && break; sleep 1; done
+fi
