@@ -23,3 +23,5 @@ for f in stubs/SqlServerStandIn/standin.sql src/db/*.sql; do
   [ -f "$f" ] || continue
   PGOPTIONS="-c client_min_messages=warning" psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U miterio -d miterio -f "$f" >/dev/null
 done
+# WebReport サーバーの代替（データベース webreport と Azurite）
+bash stubs/webreport/start.sh

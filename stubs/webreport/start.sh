@@ -3,10 +3,9 @@
 # Azurite（npm）を 127.0.0.1:10000 で起動する（動いていなければ）。stubs/services.sh から呼ばれる。
 set -e
 cd "$(dirname "$0")"
-if ! su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname='webreport'\"" | grep -q 1; then
-  su postgres -c "createdb -O miterio webreport"
-fi
-PGPASSWORD=miterio psql -q -h 127.0.0.1 -U miterio -d webreport -v ON_ERROR_STOP=1 -f webreport.sql >/dev/null
+[ "$(runuser -u postgres -- psql -X -tA -c "SELECT 1 FROM pg_database WHERE datname='webreport'")" = 1 ] ||
+  runuser -u postgres -- psql -X -q -c "CREATE DATABASE webreport OWNER miterio ENCODING 'UTF8' LC_COLLATE 'C' LC_CTYPE 'C' TEMPLATE template0"
+PGPASSWORD=miterio PGOPTIONS="-c client_min_messages=warning" psql -X -q -h 127.0.0.1 -U miterio -d webreport -v ON_ERROR_STOP=1 -f webreport.sql >/dev/null
 [ -x node_modules/.bin/azurite-blob ] || npm install --no-audit --no-fund --silent >/dev/null
 if ! (exec 3<>/dev/tcp/127.0.0.1/10000) 2>/dev/null; then
   mkdir -p /tmp/miterio-azurite
