@@ -451,8 +451,8 @@ Partial Public Class FRM_DL18_001
         Dim MsgStr As String = ""
         Dim RtnVal As Integer = -255
         Try
-            '事業部
-            Call Com05.Com05_IniSet(FK01.gstrMyPgIniFullPath, Me.Name, "JigyoCd", MDL_DL18_Main.m_Joken.Sort)
+            'ソート
+            Call Com05.Com05_IniSet(FK01.gstrMyPgIniFullPath, Me.Name, "SortKana", MDL_DL18_Main.m_Joken.Sort)
 
             '自社担当者名印字
             If MDL_DL18_Main.m_Joken.injiTokskTanNm Then

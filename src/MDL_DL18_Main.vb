@@ -19,9 +19,9 @@ Friend Module MDL_DL18_Main
     ''' <summary>Progress form while a long job runs; Nothing when idle.</summary>
     Public m_frmSyori As FRM_COM09_001
     ''' <summary>Ini keys of the 正/控 print check boxes (index 0/1) (FRM_DL18_001.8.vb:429).</summary>
-    Public m_iniKeyInsatuOn() As String
+    Public m_iniKeyInsatuOn() As String = {"InsatuOn_Sei", "InsatuOn_Hikae"}
     ''' <summary>Ini keys of the last printer per slot 正/控 (FRM_DL18_001.4.vb:465). Home module guessed.</summary>
-    Public m_iniKeyPrinterNm() As String
+    Public m_iniKeyPrinterNm() As String = {"PrinterNm_Sei", "PrinterNm_Hikae"}
     ''' <summary>Program-table entry of DL18 (home module guessed; probably filled by GetC12Program).</summary>
     Public m_PgTableInfo As typPgTableInfo
 
