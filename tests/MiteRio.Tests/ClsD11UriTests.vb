@@ -1,4 +1,10 @@
 ' CLS_D11_Uri：売上伝票の読込・追加・変更・削除・ロック・返却・回収予定・消費税行（画面と同じく New CLS_D11_Uri(FK01.gcnnMain)）
+' FK01 の大域変数（gcnnMain, gstrKaiCd …）を使うので、他のテストクラスと並行に走らせない
+<CollectionDefinition("ClsD11Uri", DisableParallelization:=True)>
+Public Class ClsD11UriCollection
+End Class
+
+<Collection("ClsD11Uri")>
 Public Class ClsD11UriTests
     Implements IDisposable
 
