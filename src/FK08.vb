@@ -577,7 +577,7 @@ Public Module FK08
                 ' consulted.
                 If iRet = 0 Then
                     uriTnk = TnkInfo.TRK_TNK_NUKI
-                    PO_SourceTable = FK08GetUriTnk_SorceTable.TokHinTnk
+                    PO_SourceTable = FK08GetUriTnk_SorceTable.GenHinTnk
                     IsTnkKakeTaisyou = True
                 ElseIf iRet = 15 Then
                     '処理なし
