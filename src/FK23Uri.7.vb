@@ -670,7 +670,7 @@ Partial Public Module FK23Uri
             End If
 
             '計算を行います。
-            If CalcNissu < (PI_JyuKirikaeNissu + AllOffYmdLst.Count) Then
+            If KikanTuki < (PI_JyuKirikaeNissu + AllOffYmdLst.Count) Then
 
                 PO_UriBd.TUKITANKA_KOTEI_FL = 0
 
