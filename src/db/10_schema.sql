@@ -823,7 +823,7 @@ CREATE TABLE IF NOT EXISTS M01_KAZEI_BD (
 -- 運用設定（会社ごと）: FK01_Init が guny*/gKeta* に読み込む。値は文字列で持つ。
 CREATE TABLE IF NOT EXISTS C11_UNYO (
     KAISYA_CD char(3) NOT NULL,
-    UNYO_CD varchar(40) NOT NULL,          -- 設定名（例 'TAX_LAST_LINE_NO'）
+    UNYO_CD char(40) NOT NULL,             -- 設定名（例 'TAX_LAST_LINE_NO'）
     UNYO_VALUE varchar(200) NOT NULL DEFAULT '',
     UNYO_RM varchar(200) NOT NULL DEFAULT '',
     PRIMARY KEY (KAISYA_CD, UNYO_CD)
@@ -845,9 +845,9 @@ CREATE TABLE IF NOT EXISTS C12_PROGRAM (
 CREATE TABLE IF NOT EXISTS C13_UNYO_INFO (
     KAISYA_CD char(3) NOT NULL,
     TAN_CD char(10) NOT NULL,
-    MODULE_NM varchar(40) NOT NULL,
-    KEY_CD varchar(40) NOT NULL,
-    PARA_CD varchar(40) NOT NULL,
+    MODULE_NM char(10) NOT NULL,
+    KEY_CD char(20) NOT NULL,
+    PARA_CD char(40) NOT NULL,
     PARA_VALUE varchar(200) NOT NULL DEFAULT '',
     MNT_YMD timestamp,
     PRIMARY KEY (KAISYA_CD, TAN_CD, MODULE_NM, KEY_CD, PARA_CD)

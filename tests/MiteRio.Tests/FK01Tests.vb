@@ -5,7 +5,7 @@ Public Class FK01Tests
 
     Private Shared Sub Login()
         Dim w_Err As String = ""
-        Assert.Equal(0, FK01.FK01_Init("DL18", {"001", "0001", "T01", "PC01"}, w_Err))
+        Assert.True(FK01.FK01_Init("DL18", {"001", "0001", "T01", "PC01"}, w_Err) = 0, w_Err)
     End Sub
 
     <Fact>
