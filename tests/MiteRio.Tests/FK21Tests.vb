@@ -41,4 +41,35 @@ Public Class FK21Tests
         Assert.Empty(FK21.Make_OffYmdList("   "))
     End Sub
 
+    <Fact>
+    Public Sub ShowSansyo_AddsAndRemovesOffDaysInsideThePeriodAndReturnsThemOnOk()
+        Dim w_Lst As New List(Of String) From {"20240403", "20240501"}
+        Dim w_Rows As Integer = -1
+        Dim w_Nissu As Decimal = -1D
+        FK08Tests.WhenShown(Of FRM_FK21_001)(
+            Sub(f)
+                Dim w_Sheet = FK08Tests.Sheet(f)
+                w_Rows = w_Sheet.RowCount                        ' 期間外の 5/1 は一覧に出ない
+                f.Controls.Find("txtOffYmd", True)(0).Text = "2024/04/05"
+                FK08Tests.Click(f, "btnAdd")
+                w_Sheet.Models.Selection.ClearSelection()
+                w_Sheet.AddSelection(0, 0, 1, 2)                 ' 4/3 を削除
+                FK08Tests.Click(f, "btnDel")
+                FK08Tests.Click(f, "btnOk")
+            End Sub)
+        Assert.Equal(0, FK21.ShowSansyo(Nothing, FKDef.genmHinSyuBnr.Rent_Higime, "20240401", "20240410", w_Lst, w_Nissu))
+        Assert.Equal(1, w_Rows)
+        Assert.Equal({"20240405", "20240501"}, w_Lst.ToArray())
+        Assert.Equal(9D, w_Nissu)                                ' 10 日 - 休み 1 日
+
+        FK08Tests.WhenShown(Of FRM_FK21_001)(
+            Sub(f)
+                f.Controls.Find("txtOffYmd", True)(0).Text = "20240406"
+                FK08Tests.Click(f, "btnAdd")
+                FK08Tests.Click(f, "btnCancel")
+            End Sub)
+        Assert.Equal(100, FK21.ShowSansyo(Nothing, FKDef.genmHinSyuBnr.Rent_Higime, "20240401", "20240410", w_Lst, w_Nissu))
+        Assert.Equal({"20240405", "20240501"}, w_Lst.ToArray())  ' キャンセルでは変えない
+    End Sub
+
 End Class
