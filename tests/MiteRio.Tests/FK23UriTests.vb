@@ -144,4 +144,54 @@ Public Class FK23UriTests
         Assert.Equal({1234D, 0D}, {w_Zeioff, w_Zei})
     End Sub
 
+    Private Shared Sub Run(PI_Sql As String, ParamArray PI_Prms() As Object)
+        Assert.True(FK01.gcnnMain.RunSql(PI_Sql, PI_Prms) = Com01Def.Com01Err.Ok, PI_Sql)
+    End Sub
+
+    Private Shared Function Rows(PI_Sql As String, ParamArray PI_Prms() As Object) As DataRowCollection
+        Dim w_Ds As DataSet = Nothing
+        Assert.True(FK01.gcnnMain.ExecuteAdapter(PI_Sql, w_Ds, "", PI_Prms) >= 0)
+        Return w_Ds.Tables(0).Rows
+    End Function
+
+    <Fact>
+    Public Sub AutoKeizokuProc_MakesOneSlipPerShipmentStillOnRent()
+        Const C_TOK As String = "FK23TOK"
+        If FK01.gcnnMain Is Nothing Then FK01.gcnnMain = New Com01()
+        FK01.gstrKaiCd = "001" : FK01.gstrInpMan = "0001" : FK01.gstrTanmatu = "T01" : FK01.gstrTanmatuName = "PC01"
+        Dim w_Nos As String = "(SELECT DATA_NO FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0)"
+        For Each w_Tbl As String In {"D12_URI_BD WHERE DATA_NO IN " & w_Nos, "DR12_URI_BD_LOG WHERE DATA_NO IN " & w_Nos, "R31_SOUKO_HIN WHERE DATA_NO IN " & w_Nos,
+                                     "DR11_URI_HD_LOG WHERE TOKSK_CD = @p0", "D11_URI_HD WHERE TOKSK_CD = @p0", "R12_SEIQ WHERE SEQSK_CD = @p0", "R13_KAISYU_YOTEI WHERE SEQSK_CD = @p0",
+                                     "D08_JYU_SYUKKA WHERE TOKSK_CD = @p0", "D07_JYU_BD WHERE JDATA_NO = 990201", "D06_JYU_HD WHERE JDATA_NO = 990201", "M32_TOKSK WHERE TOKSK_CD = @p0"}
+            Run("DELETE FROM " & w_Tbl & " AND KAISYA_CD = '001'", C_TOK)
+        Next
+        For Each w_Sql As String In {
+            "INSERT INTO M32_TOKSK (KAISYA_CD, TOKSK_CD, SEQSK_CD, TOKSK_RM, SIYO_KBN, SIME_YMD1, HOSYO_SEIQ_FL) VALUES ('001', @p0, @p0, 'T', 1, 99, 9)",
+            "INSERT INTO M62_HIN_SYU (KAISYA_CD, HIN_SYU_CD, HIN_SYU_BNR) VALUES ('001', 'F23', 111) ON CONFLICT DO NOTHING",
+            "INSERT INTO M52_HIN (KAISYA_CD, HIN_CD) VALUES ('001', 'FK23HIN') ON CONFLICT DO NOTHING",
+            "INSERT INTO C06_DENKU (KAISYA_CD, DENKU_CD, URIK_FUGO, SUR_FUGO, ZAIK_FUGO) VALUES ('001', '510', 1, 1, -1) ON CONFLICT DO NOTHING",
+            "INSERT INTO D06_JYU_HD (KAISYA_CD, JDATA_NO, JIGYOU_CD, SIME_TYPE, GENKAKE_FL, TAX_PROC_FL, CNTER) VALUES ('001', 990201, '001', 0, 1, 4, 0)",
+            "INSERT INTO D07_JYU_BD (KAISYA_CD, JDATA_NO, JMEI_SEQ, GYO_SYU_FL, LINE_NO, DENKU_CD, SUR, TANKA) VALUES ('001', 990201, 1, 0, 1, '510', 2, 1000)",
+            "INSERT INTO D08_JYU_SYUKKA (KAISYA_CD, SYUKKA_DATA_NO, JDATA_NO, JYU_NO, JMEI_SEQ, TOKSK_CD, HIN_CD, HIN_SYU_CD, URI_SUR, START_YMD, HAIT_YMD, OFF_YMD) VALUES ('001', 990201, 990201, '   990201', 1, @p0, 'FK23HIN', 'F23', 2, '20240410', '20240410', '20240505 20240610')"}
+            Run(w_Sql, C_TOK)
+        Next
+
+        Dim w_Msg As String = "", w_Wrn As String = ""
+        Assert.True(FK23Uri.Initialize(Nothing, Nothing, w_Msg) = 0, w_Msg)
+        Dim w_Joken As New FK23Uri.gtypKeizokuJoken
+        w_Joken.SIME_YMD = "20240531" : w_Joken.SEQSK_CD_List = New List(Of String) From {C_TOK} : w_Joken.SEQSK_CD_csv = "'" & C_TOK & "'"
+        Dim w_Cnt As Integer
+        Assert.True(FK23Uri.AutoKeizokuProc(Nothing, w_Joken, w_Cnt, w_Msg, w_Wrn) = FK01.RTN_OK, w_Msg)
+        Assert.Equal(1, w_Cnt)
+        ' 4/30 締め後の継続分：5/1-5/31 の 31 日 - 休み 1 日 = 30 日 × 2 台 × 1,000
+        Dim w_Bd = Rows("SELECT H.DEN_YMD, H.SIME_YMD, H.KEIZOKU_FL, B.KIKAN_FROM, B.KIKAN_TO, B.NISSU, B.KIN, B.OFF_YMD FROM D11_URI_HD H INNER JOIN D12_URI_BD B ON B.KAISYA_CD = H.KAISYA_CD AND B.DATA_NO = H.DATA_NO AND B.GYO_SYU_FL = 0 WHERE H.KAISYA_CD = '001' AND H.TOKSK_CD = @p0", C_TOK)
+        Assert.Equal(1, w_Bd.Count)
+        Assert.Equal({"20240531", "20240599", "1", "20240501", "20240531", "30", "60000", "20240505"},
+                     {CStr(w_Bd(0)(0)).Trim, CStr(w_Bd(0)(1)).Trim, CStr(w_Bd(0)(2)), CStr(w_Bd(0)(3)).Trim, CStr(w_Bd(0)(4)).Trim, CDec(w_Bd(0)(5)).ToString("0"), CDec(w_Bd(0)(6)).ToString("0"), CStr(w_Bd(0)(7)).Trim})
+        ' 同じ締日で再実行しても二重に作らない
+        Assert.Equal(FK01.RTN_OK, FK23Uri.AutoKeizokuProc(Nothing, w_Joken, w_Cnt, w_Msg, w_Wrn))
+        Assert.Equal(0, w_Cnt)
+        Assert.Equal(1, Rows("SELECT DATA_NO FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", C_TOK).Count)
+    End Sub
+
 End Class
