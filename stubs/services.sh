@@ -25,3 +25,5 @@ for f in stubs/SqlServerStandIn/standin.sql src/db/*.sql; do
 done
 # WebReport サーバーの代替（データベース webreport と Azurite）
 bash stubs/webreport/start.sh
+# プリンターの代替（CUPS の cups-pdf キュー PDF）
+bash stubs/printer.sh
