@@ -1,6 +1,4 @@
 ' FK01：起動（ログイン・運用設定）、プログラムマスタの確認、利用者ごとの運用情報
-' データベースの共有状態（gcnnMain と FK01 の大域変数）を使うので、コレクション "Database" で直列に実行する。
-<Collection("Database")>
 Public Class FK01Tests
 
     Private Shared Sub Login()
