@@ -51,7 +51,7 @@ DECLARE s text; n text; o text; i int; f text;
     tests text[] := ARRAY['= 0', '<> 0', '< 0', '> 0', '<= 0', '>= 0'];
     names text[] := ARRAY['eq', 'ne', 'lt', 'gt', 'le', 'ge'];
 BEGIN
-    FOREACH s IN ARRAY ARRAY['text', 'bpchar', 'varchar'] LOOP
+    FOREACH s IN ARRAY ARRAY['text', 'bpchar'] LOOP
         FOREACH n IN ARRAY ARRAY['integer', 'bigint', 'numeric'] LOOP
             FOR i IN 1..6 LOOP
                 f := format('standin_%s_%s_%s', names[i], s, n);
