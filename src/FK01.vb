@@ -160,28 +160,134 @@ Public Module FK01
 
     ''' <summary>Permission level of a user for a program; 0 = OK (Strict On FRM_FK26_SEIQ.vb:829).</summary>
     Public Function FK01_GetKengen(ByVal pgId As String, ByVal inpMan As String, ByRef kengen As Integer, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New System.Data.DataSet
+        kengen = C_KENGEN_NASI
+        errMsg = ""
+        Try
+            ' 利用者別の権限（C16_USER_KENGEN）を読む
+            Dim W_SQL As String = "SELECT KENGEN FROM C16_USER_KENGEN WHERE KAISYA_CD = @p0 AND INPMAN = @p1 AND PG_ID = @p2"
+            Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "KENGEN", New Object() {gstrKaiCd, inpMan, pgId})
+            If W_ERR = Com01Def.Com01Err.Inv OrElse (W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("KENGEN").Rows.Count = 0) Then
+                errMsg = "プログラム『" & pgId & "』の使用権限が登録されていません。"
+                W_RTN = 15
+                Exit Try
+            End If
+            If W_ERR <> Com01Def.Com01Err.Ok Then
+                errMsg = "権限テーブルの読み込みに失敗しました。"
+                Exit Try
+            End If
+            kengen = CInt(W_DS.Tables("KENGEN").Rows(0)("KENGEN"))
+            W_RTN = 0
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
+        Return W_RTN
     End Function
+
+    ''' <summary>権限：0 = なし、1 = 照会のみ、2 = 修正可（C16_USER_KENGEN.KENGEN）。</summary>
+    Public Const C_KENGEN_NASI As Integer = 0
+    Public Const C_KENGEN_SYOKAI As Integer = 1
+    Public Const C_KENGEN_EDIT As Integer = 2
 
     ''' <summary>Permission allows editing (FRM_FK26_SEIQ.vb:840).</summary>
     Public Function FK01_Kengen_CanEdit(ByVal kengen As Integer) As Boolean
-        Throw New NotImplementedException()
+        Return kengen = C_KENGEN_EDIT
     End Function
 
     ''' <summary>Permission allows inquiry (FRM_FK26_SEIQ.vb:840).</summary>
     Public Function FK01_Kengen_CanSyokai(ByVal kengen As Integer) As Boolean
-        Throw New NotImplementedException()
+        ' 修正できる者は照会もできる
+        Return kengen = C_KENGEN_SYOKAI OrElse kengen = C_KENGEN_EDIT
     End Function
 
     ''' <summary>Is the program already shown on this terminal? 15 = yes, &lt; 0 = error, else 0 (FRM_FK26_SEIQ.vb:857).</summary>
     Public Function FK01_FncCheckHyojiPG(ByVal pgId As String, ByRef hWnd As IntPtr, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New System.Data.DataSet
+        hWnd = IntPtr.Zero
+        errMsg = ""
+        Try
+            ' この端末で画面を表示中（HWND が 0 以外）の行を探す
+            Dim W_SQL As String = "SELECT HWND FROM C14_ACTIVE_PG WHERE HWND <> 0 AND PG_ID = @p0 AND TANID = @p1 AND KAISYA_CD = @p2"
+            Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "ACTIVE", New Object() {pgId, gstrTanmatu, gstrKaiCd})
+            If W_ERR = Com01Def.Com01Err.Inv OrElse (W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("ACTIVE").Rows.Count = 0) Then
+                W_RTN = 0
+                Exit Try
+            End If
+            If W_ERR <> Com01Def.Com01Err.Ok Then
+                errMsg = "起動PGテーブルの読み込みに失敗しました。"
+                Exit Try
+            End If
+            hWnd = New IntPtr(Convert.ToInt64(W_DS.Tables("ACTIVE").Rows(0)("HWND")))
+            W_RTN = 15
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
+        Return W_RTN
     End Function
 
     ''' <summary>Registers a program start; &gt; 0 = blocked by another terminal (pgFilNm = that program),
     ''' &lt; 0 = error, 0 = OK (FRM_FK26_SEIQ.vb:876).</summary>
-    Public Function FK01_FncEntry_PGID(ByVal pgId As String, ByRef pgFil As String, ByRef pgFilNm As String, ByRef errMsg As String, ByVal flag As Boolean) As Integer
-        Throw New NotImplementedException()
+    ''' <remarks>排他の組（C15_PG_HAITA：PG_ID は HAITA_PG_ID が他の端末で起動中なら起動できない）を調べ、
+    ''' 起動できるときはこの端末の C14_ACTIVE_PG に HWND = 0（起動中・画面未表示）で登録する。
+    ''' 起動したプログラムが画面を出すと FK01_UpdateActivePG が HWND を書く。checkOnly = True は調べるだけ。</remarks>
+    Public Function FK01_FncEntry_PGID(ByVal pgId As String, ByRef pgFil As String, ByRef pgFilNm As String, ByRef errMsg As String, ByVal checkOnly As Boolean) As Integer
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New System.Data.DataSet
+        pgFil = ""
+        pgFilNm = ""
+        errMsg = ""
+        Try
+            ' 他の端末で起動中の排他プログラム
+            Dim W_SQL As String = "SELECT A.PG_ID, A.TANID FROM C14_ACTIVE_PG AS A" &
+                                  " INNER JOIN C15_PG_HAITA AS H ON H.HAITA_PG_ID = A.PG_ID AND H.PG_ID = @p0" &
+                                  " WHERE A.KAISYA_CD = @p1 AND A.TANID <> @p2 ORDER BY A.PG_ID"
+            Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "HAITA", New Object() {pgId, gstrKaiCd, gstrTanmatu})
+            If W_ERR < 0 Then
+                errMsg = "起動PGテーブルの読み込みに失敗しました。"
+                Exit Try
+            End If
+            If W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("HAITA").Rows.Count > 0 Then
+                pgFil = CStr(W_DS.Tables("HAITA").Rows(0)("PG_ID")).Trim
+                pgFilNm = FncGetPgNm(pgFil)
+                W_RTN = 1
+                Exit Try
+            End If
+            If checkOnly Then
+                W_RTN = 0
+                Exit Try
+            End If
+
+            ' この端末の行を起動中（HWND = 0）にする。無ければ追加
+            Dim W_CNT As Integer = 0
+            Dim W_UPD As String = "UPDATE C14_ACTIVE_PG SET HWND = 0 WHERE KAISYA_CD = @p0 AND TANID = @p1 AND PG_ID = @p2"
+            If gcnnMain.RunSql(W_UPD, New Object() {gstrKaiCd, gstrTanmatu, pgId}, W_CNT) < 0 Then
+                errMsg = "起動PGテーブルの更新に失敗しました。"
+                Exit Try
+            End If
+            If W_CNT = 0 Then
+                Dim W_INS As String = "INSERT INTO C14_ACTIVE_PG (KAISYA_CD, TANID, PG_ID, HWND) VALUES (@p0, @p1, @p2, 0)"
+                If gcnnMain.RunSql(W_INS, New Object() {gstrKaiCd, gstrTanmatu, pgId}, W_CNT) < 0 Then
+                    errMsg = "起動PGテーブルの更新に失敗しました。"
+                    Exit Try
+                End If
+            End If
+            W_RTN = 0
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
+        Return W_RTN
+    End Function
+
+    ''' <summary>プログラム名（プログラムマスタ）。無ければ ID をそのまま返す。</summary>
+    Private Function FncGetPgNm(ByVal pgId As String) As String
+        Dim W_DS As New System.Data.DataSet
+        If gcnnMain.ExecuteAdapter("SELECT PG_NM FROM C12_PROGRAM WHERE PG_ID = @p0", W_DS, "PG", New Object() {pgId}) = Com01Def.Com01Err.Ok _
+            AndAlso W_DS.Tables("PG").Rows.Count > 0 Then
+            Return CStr(W_DS.Tables("PG").Rows(0)("PG_NM")).Trim
+        End If
+        Return pgId
     End Function
 
     ''' <summary>Fills the title menu; items carry the program id in Tag (FRM_DL18_001.8.vb:511).</summary>
@@ -217,7 +323,12 @@ Public Module FK01
 
     ''' <summary>Makes a printer the Windows default printer (FRM_DL18_001.3.vb:275).</summary>
     Public Sub FK01_SetDefaultPrinter(ByVal printerName As String)
-        Throw New NotImplementedException()
+        ' Mono には Windows の既定プリンタを変える API が無いので、このプログラムの印刷が使う
+        ' プリンタとして覚える（FRM_COM01_Preview は名前の無いときこれを使う）。
+        gstrNowPrinterNm = If(printerName, "").Trim
     End Sub
+
+    ''' <summary>このプログラムの印刷が今使うプリンタ（FK01_SetDefaultPrinter が設定）。</summary>
+    Public gstrNowPrinterNm As String = ""
 
 End Module
