@@ -5,6 +5,8 @@ cd "$(dirname "$0")/.."
 bash tools/setup.sh
 [ -f stubs/services.sh ] && bash stubs/services.sh
 dotnet build src/MiteRio.vbproj -c Debug -v q -nologo
+# 他のプログラムの代わり（stubs/SuiteProgram）を作り、出力フォルダに FkHb_<ID>.exe として複写する
+dotnet build stubs/SuiteProgram/SuiteProgram.vbproj -c Debug -v q -nologo
 args=("$@"); [ ${#args[@]} -eq 0 ] && args=(001 0001 T01 PC01)
 export MONO_IOMAP=all
 if [ -z "$DISPLAY" ]; then
