@@ -165,8 +165,8 @@ Public Module FK01
         kengen = C_KENGEN_NASI
         errMsg = ""
         Try
-            ' 利用者別の権限（C16_USER_KENGEN）を読む
-            Dim W_SQL As String = "SELECT KENGEN FROM C16_USER_KENGEN WHERE KAISYA_CD = @p0 AND INPMAN = @p1 AND PG_ID = @p2"
+            ' 利用者別の権限（C17_USER_KENGEN）を読む
+            Dim W_SQL As String = "SELECT KENGEN FROM C17_USER_KENGEN WHERE KAISYA_CD = @p0 AND INPMAN = @p1 AND PG_ID = @p2"
             Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "KENGEN", New Object() {gstrKaiCd, inpMan, pgId})
             If W_ERR = Com01Def.Com01Err.Inv OrElse (W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("KENGEN").Rows.Count = 0) Then
                 errMsg = "プログラム『" & pgId & "』の使用権限が登録されていません。"
@@ -185,7 +185,7 @@ Public Module FK01
         Return W_RTN
     End Function
 
-    ''' <summary>権限：0 = なし、1 = 照会のみ、2 = 修正可（C16_USER_KENGEN.KENGEN）。</summary>
+    ''' <summary>権限：0 = なし、1 = 照会のみ、2 = 修正可（C17_USER_KENGEN.KENGEN）。</summary>
     Public Const C_KENGEN_NASI As Integer = 0
     Public Const C_KENGEN_SYOKAI As Integer = 1
     Public Const C_KENGEN_EDIT As Integer = 2
@@ -229,7 +229,7 @@ Public Module FK01
 
     ''' <summary>Registers a program start; &gt; 0 = blocked by another terminal (pgFilNm = that program),
     ''' &lt; 0 = error, 0 = OK (FRM_FK26_SEIQ.vb:876).</summary>
-    ''' <remarks>排他の組（C15_PG_HAITA：PG_ID は HAITA_PG_ID が他の端末で起動中なら起動できない）を調べ、
+    ''' <remarks>排他の組（C18_PG_HAITA：PG_ID は HAITA_PG_ID が他の端末で起動中なら起動できない）を調べ、
     ''' 起動できるときはこの端末の C14_ACTIVE_PG に HWND = 0（起動中・画面未表示）で登録する。
     ''' 起動したプログラムが画面を出すと FK01_UpdateActivePG が HWND を書く。checkOnly = True は調べるだけ。</remarks>
     Public Function FK01_FncEntry_PGID(ByVal pgId As String, ByRef pgFil As String, ByRef pgFilNm As String, ByRef errMsg As String, ByVal checkOnly As Boolean) As Integer
@@ -241,7 +241,7 @@ Public Module FK01
         Try
             ' 他の端末で起動中の排他プログラム
             Dim W_SQL As String = "SELECT A.PG_ID, A.TANID FROM C14_ACTIVE_PG AS A" &
-                                  " INNER JOIN C15_PG_HAITA AS H ON H.HAITA_PG_ID = A.PG_ID AND H.PG_ID = @p0" &
+                                  " INNER JOIN C18_PG_HAITA AS H ON H.HAITA_PG_ID = A.PG_ID AND H.PG_ID = @p0" &
                                   " WHERE A.KAISYA_CD = @p1 AND A.TANID <> @p2 ORDER BY A.PG_ID"
             Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "HAITA", New Object() {pgId, gstrKaiCd, gstrTanmatu})
             If W_ERR < 0 Then
@@ -283,7 +283,7 @@ Public Module FK01
     ''' <summary>プログラム名（プログラムマスタ）。無ければ ID をそのまま返す。</summary>
     Private Function FncGetPgNm(ByVal pgId As String) As String
         Dim W_DS As New System.Data.DataSet
-        If gcnnMain.ExecuteAdapter("SELECT PG_NM FROM C12_PROGRAM WHERE PG_ID = @p0", W_DS, "PG", New Object() {pgId}) = Com01Def.Com01Err.Ok _
+        If gcnnMain.ExecuteAdapter("SELECT PG_NM FROM C12_PROGRAM WHERE KAISYA_CD = @p0 AND PG_ID = @p1", W_DS, "PG", New Object() {gstrKaiCd, pgId}) = Com01Def.Com01Err.Ok _
             AndAlso W_DS.Tables("PG").Rows.Count > 0 Then
             Return CStr(W_DS.Tables("PG").Rows(0)("PG_NM")).Trim
         End If
