@@ -239,10 +239,10 @@ Public Module FK01
         pgFilNm = ""
         errMsg = ""
         Try
-            ' 他の端末で起動中の排他プログラム
+            ' 他の端末で画面を表示中の排他プログラム
             Dim W_SQL As String = "SELECT A.PG_ID, A.TANID FROM C14_ACTIVE_PG AS A" &
                                   " INNER JOIN C18_PG_HAITA AS H ON H.HAITA_PG_ID = A.PG_ID AND H.PG_ID = @p0" &
-                                  " WHERE A.KAISYA_CD = @p1 AND A.TANID <> @p2 ORDER BY A.PG_ID"
+                                  " WHERE A.HWND <> 0 AND A.KAISYA_CD = @p1 AND A.TANID <> @p2 ORDER BY A.PG_ID"
             Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "HAITA", New Object() {pgId, gstrKaiCd, gstrTanmatu})
             If W_ERR < 0 Then
                 errMsg = "起動PGテーブルの読み込みに失敗しました。"
