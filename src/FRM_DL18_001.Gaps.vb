@@ -72,7 +72,7 @@ Partial Public Class FRM_DL18_001
     End Function
 
     ''' <summary>帳票の Page.Start に渡すページ範囲。</summary>
-    Private Const C_PAGE_RANGE As String = "1-9999"
+    Private Const C_PAGE_RANGE As String = "1-1"
 
     ''' <summary>出力中の文書が控（"請求書 控"）か。</summary>
     Private Function IsHikae() As Boolean
