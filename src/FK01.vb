@@ -93,7 +93,19 @@ Public Module FK01
         Public KET_KAISYU_CD() As String
         Public KET_KAISYU_NM() As String
         Public Sub Initialize()
-            Throw New NotImplementedException()
+            ' 締日・回収方法は 0～3、中決め・本決めは 0～1 を使う (FK23Uri.3.vb:119-143)
+            SIME_YMD = New String(3) {}
+            KAISYU_CD = New String(3) {}
+            KAISYU_NM = New String(3) {}
+            KET_MD = New String(1) {}
+            KET_KAISYU_CD = New String(1) {}
+            KET_KAISYU_NM = New String(1) {}
+            For i As Integer = 0 To 3
+                SIME_YMD(i) = "" : KAISYU_CD(i) = "" : KAISYU_NM(i) = ""
+            Next
+            For i As Integer = 0 To 1
+                KET_MD(i) = "" : KET_KAISYU_CD(i) = "" : KET_KAISYU_NM(i) = ""
+            Next
         End Sub
     End Structure
 
@@ -211,41 +223,200 @@ Public Module FK01
     End Function
 
     ' ---------------------------------------------------------------- numbering
-    ''' <summary>Allocates DATA_NO/DEN_NO for slip class denBnrCd on denYmd; returns the numbering method and
-    ''' the DATA_NO range. 0 = OK. ByRef types must match typSaiban (Strict On CLS_D11_Uri.5.vb:71).</summary>
+    ''' <summary>伝票分類 denBnrCd の採番テーブル C16_SAIBAN からデータNo と伝票No を採番する（isUpdate = True で
+    ''' テーブルを更新、False は次の番号を返すだけ）。saibanHou = 伝票No の採番方法（Nyuryoku = 入力した伝票No を
+    ''' 使うので伝票No は採番しない）、minNo/maxNo = データNo の範囲。データNo が maxNo を超えるとエラー。
+    ''' denYmd は採番が日付に依らないので使わない。
+    ''' 0 = 正常、15 = 採番テーブルなし、-255 = エラー。gcnnMain（呼出し元のトランザクション内）で行をロックして更新する。</summary>
     Public Function FK01_GetSaiban(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                    ByRef saibanHou As FKDef.genmSaibanHou, ByRef dataNo As Integer, ByRef denNo As Integer,
                                    ByRef errMsg As String, Optional ByRef minNo As Integer = 0, Optional ByRef maxNo As Integer = 0) As Integer
-        Throw New NotImplementedException()
+        Dim w_Ds As New DataSet
+        Try
+            errMsg = ""
+            Dim w_Sql As String = "SELECT SAIBAN_HOU, DATA_NO, MIN_NO, MAX_NO, DEN_NO FROM C16_SAIBAN WITH (UPDLOCK) " &
+                                  "WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1"
+            Select Case gcnnMain.ExecuteAdapter(w_Sql, w_Ds, "", New Object() {gstrKaiCd, denBnrCd})
+                Case Com01Def.Com01Err.Ok
+                Case Com01Def.Com01Err.Inv
+                    errMsg = "採番テーブルに伝票分類[" & denBnrCd & "]が登録されていません。"
+                    Return 15
+                Case Com01Def.Com01Err.LockErr
+                    errMsg = "採番テーブルは他の処理で使用中です。"
+                    Return -255
+                Case Else
+                    errMsg = "採番テーブルの読込に失敗しました。"
+                    Return -255
+            End Select
+            Dim w_Row As DataRow = w_Ds.Tables(0).Rows(0)
+            Dim w_MinNo As Integer = CInt(w_Row("MIN_NO"))
+            Dim w_MaxNo As Integer = CInt(w_Row("MAX_NO"))
+            Dim w_DataNo As Integer = Math.Max(CInt(w_Row("DATA_NO")) + 1, w_MinNo)
+            If w_MaxNo <> 0 AndAlso w_DataNo > w_MaxNo Then
+                errMsg = "伝票分類[" & denBnrCd & "]のデータNoが上限(" & w_MaxNo & ")に達しました。"
+                Return -255
+            End If
+            Dim w_Hou As FKDef.genmSaibanHou = CType(CInt(w_Row("SAIBAN_HOU")), FKDef.genmSaibanHou)
+            Dim w_DenNo As Integer = CInt(w_Row("DEN_NO"))
+            If w_Hou <> FKDef.genmSaibanHou.Nyuryoku Then
+                w_DenNo += 1
+            End If
+            If isUpdate Then
+                Dim w_Cnt As Integer = 0
+                If gcnnMain.RunSql("UPDATE C16_SAIBAN SET DATA_NO = @p2, DEN_NO = @p3, CNTER = CNTER + 1 WHERE KAISYA_CD = @p0 AND DEN_BNR_CD = @p1",
+                                   New Object() {gstrKaiCd, denBnrCd, w_DataNo, w_DenNo}, w_Cnt) <> Com01Def.Com01Err.Ok OrElse w_Cnt <> 1 Then
+                    errMsg = "採番テーブルの更新に失敗しました。"
+                    Return -255
+                End If
+            End If
+            saibanHou = w_Hou
+            dataNo = w_DataNo
+            If w_Hou <> FKDef.genmSaibanHou.Nyuryoku Then denNo = w_DenNo
+            minNo = w_MinNo
+            maxNo = w_MaxNo
+            Return 0
+        Catch ex As Exception
+            errMsg = ex.Message & vbCrLf & "FK01_GetSaiban"
+            Return -255
+        Finally
+            w_Ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Allocates a parent number (shipment number, class "B"); 0 = OK (CLS_D11_Uri.4.vb:318).</summary>
+    ''' <summary>親番号（出荷データNo、伝票分類 "B"）を C16_SAIBAN のデータNo から採番する (CLS_D11_Uri.4.vb:318)。
+    ''' minNo/maxNo が 0 でなければその範囲に限る。0 = 正常、それ以外 = エラー。</summary>
     Public Function FK01_GetSaiban_Oya(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                        ByRef dataNo As Integer, ByRef errMsg As String,
                                        ByVal minNo As Integer, ByVal maxNo As Integer) As Integer
-        Throw New NotImplementedException()
+        Dim w_Hou As FKDef.genmSaibanHou
+        Dim w_No As Integer, w_DenNo As Integer, w_Min As Integer, w_Max As Integer
+        Dim w_Ret As Integer = FK01_GetSaiban(isUpdate, denBnrCd, denYmd, w_Hou, w_No, w_DenNo, errMsg, w_Min, w_Max)
+        If w_Ret <> 0 Then Return w_Ret
+        If (minNo <> 0 AndAlso w_No < minNo) OrElse (maxNo <> 0 AndAlso w_No > maxNo) Then
+            errMsg = "伝票分類[" & denBnrCd & "]の番号が範囲(" & minNo & "～" & maxNo & ")外です。"
+            Return -255
+        End If
+        dataNo = w_No
+        Return 0
     End Function
 
-    ''' <summary>Recalculates the current warehouse of single items (M57_TANPIN), for one item or for all
-    ''' items of a sales slip (CLS_D11_Uri.4.vb:411, .7.vb:505). 0 = OK.</summary>
+    ''' <summary>単品（M57_TANPIN、規格 = 管理No）の現在倉庫を在庫受払 R31_SOUKO_HIN から求め直す。
+    ''' 現在倉庫 = その管理No の数量合計が正の倉庫（なければ空 = 出庫中）。あわせて最後に動かした伝票
+    ''' （伝票分類・データNo）を記録する。hinCd/kikaku 指定時はその 1 品、空のときは最後に動かした伝票が
+    ''' denBnrNm（"売上"）の dataNo である単品すべて（伝票削除後に呼ばれるため明細は読まない）。
+    ''' 単品マスタにない品（規格が管理No でない品）は対象外。0 = 正常、-255 = エラー。</summary>
     Public Function FK01_Update_M57_TANPIN_SoukoNow(ByVal hinCd As String, ByVal kikaku As String, ByRef errMsg As String,
                                                     ByVal denBnrNm As String, ByVal dataNo As Integer) As Integer
-        Throw New NotImplementedException()
+        Dim w_Ds As New DataSet
+        Try
+            errMsg = ""
+            Dim w_Sql As String
+            Dim w_Prm() As Object
+            If If(hinCd, "").Trim() <> "" Then
+                w_Sql = "SELECT HIN_CD, KIKAKU FROM M57_TANPIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = CAST(@p2 AS VARCHAR(200))"
+                w_Prm = New Object() {gstrKaiCd, hinCd, If(kikaku, "")}
+            Else
+                Dim w_BnrCd As String
+                Select Case denBnrNm
+                    Case "売上" : w_BnrCd = "5"
+                    Case Else
+                        errMsg = "伝票分類[" & denBnrNm & "]は単品の現在倉庫更新に使えません。"
+                        Return -255
+                End Select
+                w_Sql = "SELECT HIN_CD, KIKAKU FROM M57_TANPIN WHERE KAISYA_CD = @p0 AND LAST_DEN_BNR_CD = @p1 AND LAST_DATA_NO = @p2"
+                w_Prm = New Object() {gstrKaiCd, w_BnrCd, dataNo}
+            End If
+            Select Case gcnnMain.ExecuteAdapter(w_Sql, w_Ds, "", w_Prm)
+                Case Com01Def.Com01Err.Ok
+                Case Com01Def.Com01Err.Inv
+                    Return 0
+                Case Else
+                    errMsg = "単品マスタの読込に失敗しました。"
+                    Return -255
+            End Select
+            For Each w_Row As DataRow In w_Ds.Tables(0).Rows
+                Dim w_Hin As String = CStr(w_Row("HIN_CD")).Trim()
+                Dim w_Kik As String = CStr(w_Row("KIKAKU")).Trim()
+                Dim w_Upd As String =
+                    "UPDATE M57_TANPIN SET " &
+                    " SOUKO_NOW_CD = COALESCE((SELECT MIN(R.SOUKO_CD) FROM (SELECT SOUKO_CD FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = CAST(@p2 AS VARCHAR(200)) GROUP BY SOUKO_CD HAVING SUM(SUR) > 0) AS R), ''), " &
+                    " LAST_DEN_BNR_CD = COALESCE((SELECT MAX(L.DEN_BNR_CD) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = CAST(@p2 AS VARCHAR(200)) AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = CAST(@p2 AS VARCHAR(200)))), ''), " &
+                    " LAST_DATA_NO = COALESCE((SELECT MAX(L.DATA_NO) FROM R31_SOUKO_HIN AS L WHERE L.KAISYA_CD = @p0 AND L.HIN_CD = @p1 AND L.KANRI_NO = CAST(@p2 AS VARCHAR(200)) AND L.MNT_YMD = (SELECT MAX(MNT_YMD) FROM R31_SOUKO_HIN WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KANRI_NO = CAST(@p2 AS VARCHAR(200)))), 0), " &
+                    " INPMAN = @p3 " &
+                    "WHERE KAISYA_CD = @p0 AND HIN_CD = @p1 AND KIKAKU = CAST(@p2 AS VARCHAR(200))"
+                If gcnnMain.RunSql(w_Upd, New Object() {gstrKaiCd, w_Hin, w_Kik, gstrInpMan}) <> Com01Def.Com01Err.Ok Then
+                    errMsg = "単品マスタの現在倉庫の更新に失敗しました。" & vbCrLf & "(品目[" & w_Hin & "] 管理No[" & w_Kik & "])"
+                    Return -255
+                End If
+            Next
+            Return 0
+        Catch ex As Exception
+            errMsg = ex.Message & vbCrLf & "FK01_Update_M57_TANPIN_SoukoNow"
+            Return -255
+        Finally
+            w_Ds.Dispose()
+        End Try
     End Function
 
-    ''' <summary>Collection due date = closing month + addMonth, given day; 0 (C_RTN_NORMAL) = OK (CLS_D11_Uri.8.vb:391).</summary>
+    ''' <summary>回収予定日 = 締日 simeYmd（yyyyMMdd / yyyyMM99）の月 + addMonth 月の day 日（99 またはその月の日数を超える日 =
+    ''' 月末）。yoteiYmd は実日付 yyyyMMdd。0 (C_RTN_NORMAL) = 正常、-255 = 日付不正 (CLS_D11_Uri.8.vb:391)。</summary>
     Public Function FK01_CalcYoteiYmd(ByVal simeYmd As String, ByVal addMonth As Integer, ByVal day As Integer, ByRef yoteiYmd As String) As Integer
-        Throw New NotImplementedException()
+        Dim w_Y As Integer, w_M As Integer
+        If simeYmd Is Nothing OrElse simeYmd.Length <> 8 OrElse Not Integer.TryParse(simeYmd.Substring(0, 4), w_Y) _
+           OrElse Not Integer.TryParse(simeYmd.Substring(4, 2), w_M) OrElse w_M < 1 OrElse w_M > 12 OrElse day < 1 OrElse addMonth < 0 Then
+            Return -255
+        End If
+        Dim w_First As New Date(w_Y, w_M, 1)
+        w_First = w_First.AddMonths(addMonth)
+        Dim w_Days As Integer = Date.DaysInMonth(w_First.Year, w_First.Month)
+        yoteiYmd = w_First.ToString("yyyyMM") & Math.Min(day, w_Days).ToString("00")
+        Return 0
     End Function
 
-    ''' <summary>Fiscal settlement date of a slip date; C_ERR_NONE = OK (Integer: Strict On FK23Uri.4.vb:53).</summary>
+    ''' <summary>伝票日付 ymd を含む決算期（販売年度 C03_HANBAI_NENDO）の決算日を setlYmd に返す。
+    ''' C_ERR_NONE (0) = 正常、15 = 該当する決算期なし、-255 = エラー (FK23Uri.4.vb:53)。</summary>
     Public Function FK01_CalcKessanYmd(ByVal ymd As String, ByRef setlYmd As String) As Integer
-        Throw New NotImplementedException()
+        Dim w_Row As DataRow = Nothing
+        Dim w_Ret As Integer = GetHanbaiNendo(ymd, w_Row)
+        If w_Ret = 0 Then setlYmd = CStr(w_Row("KESSAN_YMD")).Trim()
+        Return w_Ret
     End Function
 
-    ''' <summary>Monthly closing date of a slip date (result ignored by callers, FK23Uri.4.vb:62).</summary>
+    ''' <summary>伝票日付 ymd の月次締日を monSimYmd に返す。月次締日は販売年度の MON_SIME_DD（99 = 月末）で、
+    ''' 日付がその日を過ぎていれば翌月の締日。戻り値 0 = 正常、15 = 決算期なし、-255 = エラー (FK23Uri.4.vb:62)。</summary>
     Public Function FK01_CalcMonSimYmd(ByVal ymd As String, ByRef monSimYmd As String) As Integer
-        Throw New NotImplementedException()
+        Dim w_Row As DataRow = Nothing
+        Dim w_Ret As Integer = GetHanbaiNendo(ymd, w_Row)
+        If w_Ret <> 0 Then Return w_Ret
+        Dim w_Dd As Integer = CInt(w_Row("MON_SIME_DD"))
+        Dim w_Date As Date = Date.ParseExact(ymd, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+        Dim w_Month As New Date(w_Date.Year, w_Date.Month, 1)
+        If w_Dd < 99 AndAlso w_Date.Day > w_Dd Then w_Month = w_Month.AddMonths(1)
+        If w_Dd >= 99 OrElse w_Dd >= Date.DaysInMonth(w_Month.Year, w_Month.Month) Then
+            monSimYmd = w_Month.ToString("yyyyMM") & "99"
+        Else
+            monSimYmd = w_Month.ToString("yyyyMM") & w_Dd.ToString("00")
+        End If
+        Return 0
+    End Function
+
+    ''' <summary>ymd を含む販売年度（開始日 ≦ ymd ≦ 決算日）の行。0 = あり、15 = なし、-255 = エラー。</summary>
+    Private Function GetHanbaiNendo(ByVal ymd As String, ByRef row As DataRow) As Integer
+        Dim w_Ds As New DataSet
+        Try
+            Select Case gcnnMain.ExecuteAdapter("SELECT KESSAN_YMD, MON_SIME_DD FROM C03_HANBAI_NENDO WHERE KAISYA_CD = @p0 AND START_YMD <= @p1 AND KESSAN_YMD >= @p1",
+                                                w_Ds, "", New Object() {gstrKaiCd, ymd})
+                Case Com01Def.Com01Err.Ok
+                    row = w_Ds.Tables(0).Rows(0)
+                    Return 0
+                Case Com01Def.Com01Err.Inv
+                    Return 15
+                Case Else
+                    Return -255
+            End Select
+        Catch ex As Exception
+            Return -255
+        End Try
     End Function
 
     ' ---------------------------------------------------------------- programs / permissions
@@ -336,28 +507,134 @@ Public Module FK01
 
     ''' <summary>Permission level of a user for a program; 0 = OK (Strict On FRM_FK26_SEIQ.vb:829).</summary>
     Public Function FK01_GetKengen(ByVal pgId As String, ByVal inpMan As String, ByRef kengen As Integer, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New System.Data.DataSet
+        kengen = C_KENGEN_NASI
+        errMsg = ""
+        Try
+            ' 利用者別の権限（C17_USER_KENGEN）を読む
+            Dim W_SQL As String = "SELECT KENGEN FROM C17_USER_KENGEN WHERE KAISYA_CD = @p0 AND INPMAN = @p1 AND PG_ID = @p2"
+            Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "KENGEN", New Object() {gstrKaiCd, inpMan, pgId})
+            If W_ERR = Com01Def.Com01Err.Inv OrElse (W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("KENGEN").Rows.Count = 0) Then
+                errMsg = "プログラム『" & pgId & "』の使用権限が登録されていません。"
+                W_RTN = 15
+                Exit Try
+            End If
+            If W_ERR <> Com01Def.Com01Err.Ok Then
+                errMsg = "権限テーブルの読み込みに失敗しました。"
+                Exit Try
+            End If
+            kengen = CInt(W_DS.Tables("KENGEN").Rows(0)("KENGEN"))
+            W_RTN = 0
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
+        Return W_RTN
     End Function
+
+    ''' <summary>権限：0 = なし、1 = 照会のみ、2 = 修正可（C17_USER_KENGEN.KENGEN）。</summary>
+    Public Const C_KENGEN_NASI As Integer = 0
+    Public Const C_KENGEN_SYOKAI As Integer = 1
+    Public Const C_KENGEN_EDIT As Integer = 2
 
     ''' <summary>Permission allows editing (FRM_FK26_SEIQ.vb:840).</summary>
     Public Function FK01_Kengen_CanEdit(ByVal kengen As Integer) As Boolean
-        Throw New NotImplementedException()
+        Return kengen = C_KENGEN_EDIT
     End Function
 
     ''' <summary>Permission allows inquiry (FRM_FK26_SEIQ.vb:840).</summary>
     Public Function FK01_Kengen_CanSyokai(ByVal kengen As Integer) As Boolean
-        Throw New NotImplementedException()
+        ' 修正できる者は照会もできる
+        Return kengen = C_KENGEN_SYOKAI OrElse kengen = C_KENGEN_EDIT
     End Function
 
     ''' <summary>Is the program already shown on this terminal? 15 = yes, &lt; 0 = error, else 0 (FRM_FK26_SEIQ.vb:857).</summary>
     Public Function FK01_FncCheckHyojiPG(ByVal pgId As String, ByRef hWnd As IntPtr, ByRef errMsg As String) As Integer
-        Throw New NotImplementedException()
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New System.Data.DataSet
+        hWnd = IntPtr.Zero
+        errMsg = ""
+        Try
+            ' この端末で画面を表示中（HWND が 0 以外）の行を探す
+            Dim W_SQL As String = "SELECT HWND FROM C14_ACTIVE_PG WHERE HWND <> 0 AND PG_ID = @p0 AND TANID = @p1 AND KAISYA_CD = @p2"
+            Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "ACTIVE", New Object() {pgId, gstrTanmatu, gstrKaiCd})
+            If W_ERR = Com01Def.Com01Err.Inv OrElse (W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("ACTIVE").Rows.Count = 0) Then
+                W_RTN = 0
+                Exit Try
+            End If
+            If W_ERR <> Com01Def.Com01Err.Ok Then
+                errMsg = "起動PGテーブルの読み込みに失敗しました。"
+                Exit Try
+            End If
+            hWnd = New IntPtr(Convert.ToInt64(W_DS.Tables("ACTIVE").Rows(0)("HWND")))
+            W_RTN = 15
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
+        Return W_RTN
     End Function
 
     ''' <summary>Registers a program start; &gt; 0 = blocked by another terminal (pgFilNm = that program),
     ''' &lt; 0 = error, 0 = OK (FRM_FK26_SEIQ.vb:876).</summary>
-    Public Function FK01_FncEntry_PGID(ByVal pgId As String, ByRef pgFil As String, ByRef pgFilNm As String, ByRef errMsg As String, ByVal flag As Boolean) As Integer
-        Throw New NotImplementedException()
+    ''' <remarks>排他の組（C18_PG_HAITA：PG_ID は HAITA_PG_ID が他の端末で起動中なら起動できない）を調べ、
+    ''' 起動できるときはこの端末の C14_ACTIVE_PG に HWND = 0（起動中・画面未表示）で登録する。
+    ''' 起動したプログラムが画面を出すと FK01_UpdateActivePG が HWND を書く。checkOnly = True は調べるだけ。</remarks>
+    Public Function FK01_FncEntry_PGID(ByVal pgId As String, ByRef pgFil As String, ByRef pgFilNm As String, ByRef errMsg As String, ByVal checkOnly As Boolean) As Integer
+        Dim W_RTN As Integer = -255
+        Dim W_DS As New System.Data.DataSet
+        pgFil = ""
+        pgFilNm = ""
+        errMsg = ""
+        Try
+            ' 他の端末で画面を表示中の排他プログラム
+            Dim W_SQL As String = "SELECT A.PG_ID, A.TANID FROM C14_ACTIVE_PG AS A" &
+                                  " INNER JOIN C18_PG_HAITA AS H ON H.HAITA_PG_ID = A.PG_ID AND H.PG_ID = @p0" &
+                                  " WHERE A.HWND <> 0 AND A.KAISYA_CD = @p1 AND A.TANID <> @p2 ORDER BY A.PG_ID"
+            Dim W_ERR As Com01Def.Com01Err = gcnnMain.ExecuteAdapter(W_SQL, W_DS, "HAITA", New Object() {pgId, gstrKaiCd, gstrTanmatu})
+            If W_ERR < 0 Then
+                errMsg = "起動PGテーブルの読み込みに失敗しました。"
+                Exit Try
+            End If
+            If W_ERR = Com01Def.Com01Err.Ok AndAlso W_DS.Tables("HAITA").Rows.Count > 0 Then
+                pgFil = CStr(W_DS.Tables("HAITA").Rows(0)("PG_ID")).Trim
+                pgFilNm = FncGetPgNm(pgFil)
+                W_RTN = 1
+                Exit Try
+            End If
+            If checkOnly Then
+                W_RTN = 0
+                Exit Try
+            End If
+
+            ' この端末の行を起動中（HWND = 0）にする。無ければ追加
+            Dim W_CNT As Integer = 0
+            Dim W_UPD As String = "UPDATE C14_ACTIVE_PG SET HWND = 0 WHERE KAISYA_CD = @p0 AND TANID = @p1 AND PG_ID = @p2"
+            If gcnnMain.RunSql(W_UPD, New Object() {gstrKaiCd, gstrTanmatu, pgId}, W_CNT) < 0 Then
+                errMsg = "起動PGテーブルの更新に失敗しました。"
+                Exit Try
+            End If
+            If W_CNT = 0 Then
+                Dim W_INS As String = "INSERT INTO C14_ACTIVE_PG (KAISYA_CD, TANID, PG_ID, HWND) VALUES (@p0, @p1, @p2, 0)"
+                If gcnnMain.RunSql(W_INS, New Object() {gstrKaiCd, gstrTanmatu, pgId}, W_CNT) < 0 Then
+                    errMsg = "起動PGテーブルの更新に失敗しました。"
+                    Exit Try
+                End If
+            End If
+            W_RTN = 0
+        Catch ex As Exception
+            errMsg = ex.Message
+        End Try
+        Return W_RTN
+    End Function
+
+    ''' <summary>プログラム名（プログラムマスタ）。無ければ ID をそのまま返す。</summary>
+    Private Function FncGetPgNm(ByVal pgId As String) As String
+        Dim W_DS As New System.Data.DataSet
+        If gcnnMain.ExecuteAdapter("SELECT PG_NM FROM C12_PROGRAM WHERE KAISYA_CD = @p0 AND PG_ID = @p1", W_DS, "PG", New Object() {gstrKaiCd, pgId}) = Com01Def.Com01Err.Ok _
+            AndAlso W_DS.Tables("PG").Rows.Count > 0 Then
+            Return CStr(W_DS.Tables("PG").Rows(0)("PG_NM")).Trim
+        End If
+        Return pgId
     End Function
 
     ''' <summary>タイトルメニューを作る：第1階層 = C12_PROGRAM.MENU_NM、第2階層 = プログラム（Tag = プログラムID）。</summary>
@@ -503,7 +780,12 @@ Public Module FK01
 
     ''' <summary>Makes a printer the Windows default printer (FRM_DL18_001.3.vb:275).</summary>
     Public Sub FK01_SetDefaultPrinter(ByVal printerName As String)
-        Throw New NotImplementedException()
+        ' Mono には Windows の既定プリンタを変える API が無いので、このプログラムの印刷が使う
+        ' プリンタとして覚える（FRM_COM01_Preview は名前の無いときこれを使う）。
+        gstrNowPrinterNm = If(printerName, "").Trim
     End Sub
+
+    ''' <summary>このプログラムの印刷が今使うプリンタ（FK01_SetDefaultPrinter が設定）。</summary>
+    Public gstrNowPrinterNm As String = ""
 
 End Module
