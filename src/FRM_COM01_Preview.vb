@@ -32,10 +32,11 @@ Public Class FRM_COM01_Preview
         Me.Size = New Size(900, 700)
         Me.KeyPreview = True
 
-        pnlTop = New Panel With {.Dock = DockStyle.Top, .Height = 36}
-        btnPrint = New Button With {.Text = "印刷(&P)", .Location = New Point(6, 6), .Size = New Size(90, 24)}
-        btnClose = New Button With {.Text = "閉じる(Esc)", .Location = New Point(102, 6), .Size = New Size(90, 24)}
-        lblPrinter = New Label With {.AutoSize = True, .Location = New Point(204, 11), .Text = "プリンタ：" & m_printerNm}
+        ' 高さ 24 では日本語の文字（CJK フォント）が Mono で描かれないので 28 とする
+        pnlTop = New Panel With {.Dock = DockStyle.Top, .Height = 40}
+        btnPrint = New Button With {.Text = "印刷(&P)", .Location = New Point(6, 6), .Size = New Size(90, 28)}
+        btnClose = New Button With {.Text = "閉じる(Esc)", .Location = New Point(102, 6), .Size = New Size(90, 28)}
+        lblPrinter = New Label With {.AutoSize = True, .Location = New Point(204, 13), .Text = "プリンタ：" & m_printerNm}
         pnlTop.Controls.AddRange(New Control() {btnPrint, btnClose, lblPrinter})
 
         ppcMain = New PrintPreviewControl With {.Dock = DockStyle.Fill, .Zoom = 1.0, .UseAntiAlias = True}
