@@ -185,4 +185,122 @@ Public Class DL18JobsTests
             DelData()
         End Try
     End Sub
+    ' F11：保存先（ini の PDFPath から始まるフォルダ選択を OK）に 正 の PDF を書く
+    Private Shared Function PdfRun(ByVal frm As FRM_DL18_001) As String()
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "e2e_pdf")
+        If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
+        IO.Directory.CreateDirectory(dir)
+        Com05_IniSet(FK01.gstrMyPgIniFullPath, frm.Name, "PDFPath", dir)
+        frm.chkInsatuOn_Hikae.Checked = False
+        Assert.Empty(Drive(Sub() Invoke(frm, "SubF11Syori"), Sub(f) f.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()))
+        Return IO.Directory.GetFiles(dir).Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Pdf_F11WritesOneFilePerPayerAndMarksIssued()
+        Dim frm As FRM_DL18_001 = Start()
+        Try
+            Search(frm, C_SIME)
+            Assert.Equal({"請求書_20230620_E2E01試験E2E01_13160.pdf", "請求書_20230620_E2E02試験E2E02_3300.pdf"}, PdfRun(frm))
+            Assert.Equal(1, SeiqFl("E2E01"))
+            Assert.Equal(1, SeiqFl("E2E02"))
+        Finally
+            frm.Close()
+            DelData()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PaymentGroup_PayersOfOneGroupShareOneInvoiceFile()
+        Dim frm As FRM_DL18_001 = Start()
+        Try
+            Run("UPDATE M32_TOKSK SET NYUKIN_GRP_KBN = 'G1' WHERE SEQSK_CD IN ('E2E01','E2E02')")
+            Search(frm, C_SIME)
+            Dim files As String() = PdfRun(frm)
+            Assert.Equal({"請求書_20230620_E2E02G1.pdf"}, files)
+            Dim txt As String = IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetTempPath(), "e2e_pdf", files(0)))
+            Assert.Contains("<" & String.Concat("【合計請求書】".Select(Function(c) AscW(c).ToString("X4"))), txt)   ' PDF の文字は UCS-2 の 16 進
+        Finally
+            frm.Close()
+            DelData()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Print_F10DirectPutsOriginalAndCopyOnThePdfQueue()
+        Dim frm As FRM_DL18_001 = Start()
+        Try
+            Search(frm, C_SIME)
+            frm.chkPreview.Checked = False
+            frm.chkInsatuOn_Sei.Checked = True
+            frm.chkInsatuOn_Hikae.Checked = True
+            Dim before As Integer = Jobs()
+            Assert.Empty(Drive(Sub() Invoke(frm, "SubF10Syori")))
+            Assert.Equal(before + 2, Jobs())                                          ' 正 と 控
+            Assert.Equal(1, SeiqFl("E2E01"))
+        Finally
+            frm.Close()
+            DelData()
+        End Try
+    End Sub
+
+    ' CUPS のキュー PDF が受けた印刷の数（終わったものも含む）
+    Private Shared Function Jobs() As Integer
+        Using p As Process = Process.Start(New ProcessStartInfo("lpstat", "-W all -o PDF") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim out As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return out.Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).Length
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Upload_F7PutsLinkedPayersInvoiceIntoWebReport()
+        Dim frm As FRM_DL18_001 = Start()
+        Const C_BLOB As String = "wruser01/T0001__請求書発行__20230620__13160__サンプル商事株式会社.pdf"
+        Dim blob = CloudStorageAccount.Parse("UseDevelopmentStorage=true").CreateCloudBlobClient().GetContainerReference("wr-k000000001").GetBlockBlobReference(C_BLOB)
+        Dim wr As New Com01("WebReport")
+        Try
+            frm.chkWRRenkei.Checked = True
+            Search(frm, C_SIME)
+            Assert.Equal(1, frm.spdBody_Sheet1.RowCount)                              ' 連携している請求先だけ
+            Assert.Equal({"電子帳簿「請求書（正）」をアップロードしました"}, Drive(Sub() Invoke(frm, "SubF7Syori")).ToArray())
+            Assert.True(blob.Exists())
+            Dim ds As DataSet = Nothing
+            wr.ExecuteAdapter("SELECT COUNT(*) FROM WR_UPLOAD WHERE DATA_NO = 'S20230620' AND GOKEI_KIN = 13160 AND BLOB_NM = @p0", ds, "", {C_BLOB})
+            Assert.Equal(1, CInt(ds.Tables(0).Rows(0)(0)))
+            Assert.Equal(1, SeiqFl("E2E01"))
+        Finally
+            frm.Close()
+            DelData()
+            blob.DeleteIfExists()
+            wr.RunSql("DELETE FROM WR_UPLOAD WHERE DATA_NO = 'S20230620'")
+            wr.RunSql("DELETE FROM WR_CHOBO WHERE DATA_NO = 'S20230620'")
+            wr.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CheckSimeGoKousin_RefusesUnclosedChangedAndReclosedPayers()
+        Dim frm As FRM_DL18_001 = Start()
+        Dim msg As String = ""
+        Try
+            Search(frm, C_SIME)
+            MDL_DL18_001.m_dtPrintOn = gdtFK26_Seqsk.Copy()
+            Assert.Equal(0, MDL_DL18_001.CheckSimeGoKousin(msg))
+            Run("UPDATE M32_TOKSK SET SIME_GO_HENKO_FL = 1 WHERE TOKSK_CD = 'E2E11'")   ' 得意先の伝票が締切後に変わった
+            Assert.Equal(-255, MDL_DL18_001.CheckSimeGoKousin(msg))
+            Assert.Contains("最終締切後に伝票更新している請求先があります", msg)
+            Assert.Contains("E2E01 試験E2E01", msg)
+            Run("UPDATE M32_TOKSK SET SIME_GO_HENKO_FL = 0 WHERE TOKSK_CD = 'E2E11'")
+            Run("UPDATE M32_TOKSK SET SIME_TIME = '2023-06-22 10:00:00' WHERE TOKSK_CD = 'E2E02'")
+            Assert.Equal(-255, MDL_DL18_001.CheckSimeGoKousin(msg))                  ' 検索の後に締め直した
+            Assert.Contains("試験E2E02" & vbNewLine & "は検索後に締切処理が行われています", msg)
+            MDL_DL18_001.m_dtPrintOn.Rows(0)("SEIQ_SIM_YMD") = "20230520"             ' 今回の締切をしていない
+            Assert.Equal(-255, MDL_DL18_001.CheckSimeGoKousin(msg))
+            Assert.Contains("締切処理を行っていない請求先があります", msg)
+        Finally
+            frm.Close()
+            DelData()
+        End Try
+    End Sub
 End Class
