@@ -335,7 +335,7 @@ Partial Public Class FRM_DL18_001
                     .Cell("**御買上額税抜", 0, cy).Value = CDec(PI_dr(i)("URI_KIN")) - CDec(PI_dr(i)("IKKATUZEI")) '御買上額(税抜)
                     ' When TAX_PROC_FL is 2, the tax is written as text in parentheses, so no
                     ' number format is set on that cell.
-                    If CInt(m_drSeqsk("TAX_PROC_FL")) = 2 Then
+                    If CInt(PI_dr(i)("TAX_PROC_FL")) = 2 Then
                         .Cell("**消費税", 0, cy).Value = "(" & Com06.ToCurrency(PI_dr(i)("IKKATUZEI")) & ")" '消費税
                     Else
                         .Cell("**消費税", 0, cy).Attr.Format = "#,##0"

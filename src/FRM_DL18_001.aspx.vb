@@ -96,7 +96,7 @@ Partial Public Class FRM_DL18_001
 
             Me.spdBody.Visible = False
 
-            If m_frmSyori Is Nothing Then
+            If m_frmSyori IsNot Nothing Then
             Else
                 m_frmSyori = New FRM_COM09_001(Me, True, _
                     {"データ取得中", "データ表示中"})
