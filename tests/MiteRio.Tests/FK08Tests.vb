@@ -6,7 +6,7 @@ Public Class FK08Tests
 
     ''' <summary>試験データ（会社 001、品 FK08TEST、得意先 T1/現場 G1、仕入先 S1）を作り直す</summary>
     Private Shared Sub Prepare()
-        FK01.gstrKaiCd = "001"
+        FK01.gstrKaiCd = "001" : FK01.gKetaTANKA_SYOSU_DISP = 0 : FK01.gKetaTANKA_SYOSU_CALC = 0
         If FK01.gcnnMain Is Nothing Then FK01.gcnnMain = New Com01()
         For Each w_Tbl As String In {"M52_HIN", "M54_TOKSK_HIN_TNK", "M65_GENBA_HIN_TNK", "M55_SIRSK_HIN_TNK", "D32_SIR_BD"}
             Assert.Equal(Com01Def.Com01Err.Ok, FK01.gcnnMain.RunSql("DELETE FROM " & w_Tbl & " WHERE KAISYA_CD = @p0 AND HIN_CD = @p1", {"001", C_HIN}))

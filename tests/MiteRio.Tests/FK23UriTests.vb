@@ -55,14 +55,15 @@ Public Class FK23UriTests
     Public Sub ProRatedMonth_DayPriceRoundedFirstOrNot()
         ' 月単価 10,000、1 か月 + 10 日
         Dim w_Bd = NewBd("510", FKDef.genmHinSyuBnr.Rent_TukigimeHiwariNew, 1D, 10000D, 1D, 10D)
-        Dim w_Save As Integer = FK01.gunyHIWARI_TNK_HSU_HOU
+        Dim w_Save As Integer = FK01.gunyHIWARI_TNK_HSU_HOU, w_Keta As Integer = FK01.gKetaTANKA_SYOSU_DISP
         Try
+            FK01.gKetaTANKA_SYOSU_DISP = 0
             FK01.gunyHIWARI_TNK_HSU_HOU = 0      ' 日割単価 333.33→333 を先に丸める：10,000 + 3,330
             Assert.Equal(13330D, Kin(NewHd(FKDef.genmKngHsuFl.Down), w_Bd))
             FK01.gunyHIWARI_TNK_HSU_HOU = 1      ' 金額で丸める：10,000 + 3,333.33 → 13,333
             Assert.Equal(13333D, Kin(NewHd(FKDef.genmKngHsuFl.Down), w_Bd))
         Finally
-            FK01.gunyHIWARI_TNK_HSU_HOU = w_Save
+            FK01.gunyHIWARI_TNK_HSU_HOU = w_Save : FK01.gKetaTANKA_SYOSU_DISP = w_Keta
         End Try
     End Sub
 
