@@ -124,7 +124,7 @@ Public Module FK02
                AndAlso CInt(w_Row("SIYO_KBN")) <> FKDef.genmSiyoKbn.SiyoOn Then
                 Return 15
             End If
-            Dim w_Box As Object = rec
+            Dim w_Box As ValueType = CType(CObj(rec), ValueType)
             For Each w_Fld As FieldInfo In GetType(T).GetFields(BindingFlags.Public Or BindingFlags.Instance)
                 If Not w_Row.Table.Columns.Contains(w_Fld.Name) OrElse IsDBNull(w_Row(w_Fld.Name)) Then Continue For
                 Dim w_Val As Object = w_Row(w_Fld.Name)
@@ -136,7 +136,7 @@ Public Module FK02
                     w_Fld.SetValue(w_Box, Convert.ChangeType(w_Val, w_Fld.FieldType))
                 End If
             Next
-            rec = CType(w_Box, T)
+            rec = CType(CObj(w_Box), T)
             Return 0
         Catch ex As Exception
             Return -255
