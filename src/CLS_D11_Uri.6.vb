@@ -409,11 +409,11 @@ Partial Public Class CLS_D11_Uri
 
                             '受注明細に対する出荷前処理（出荷可能数の増算）
                             If PI_AutoUpdate_JyuSyukkaFl Then
-                                Ret = GetSyukkaSur_OtherDataNo(PI_HdStruct.KAISYA_CD, PI_HdStruct.JDATA_NO, bd.JMEI_SEQ, PI_HdStruct.DATA_NO, other_syukka_sur, other_syukka_kin, PO_ErrMsg)
+                                Ret = GetSyukkaSur_OtherDataNo(PI_HdStruct.KAISYA_CD, bd.JDATA_NO, bd.JMEI_SEQ, PI_HdStruct.DATA_NO, other_syukka_sur, other_syukka_kin, PO_ErrMsg)
                                 If Ret <> CommonConst.STATUS_NORMAL_END Then
                                     Exit Try
                                 End If
-                                Ret = GetSyukkaSur_MyBd(PI_HdStruct.Bd, PI_HdStruct.JDATA_NO, bd.JMEI_SEQ, my_syukka_sur, my_syukka_kin, PO_ErrMsg)
+                                Ret = GetSyukkaSur_MyBd(PI_HdStruct.Bd, bd.JDATA_NO, bd.JMEI_SEQ, my_syukka_sur, my_syukka_kin, PO_ErrMsg)
                                 If Ret <> CommonConst.STATUS_NORMAL_END Then
                                     Exit Try
                                 End If

@@ -421,7 +421,7 @@ Partial Public Class CLS_D11_Uri
                         ' reflects the order as if this slip were already gone.
                         iRtn = GetSyukkaSur_OtherDataNo(
                                 PI_HdStruct.KAISYA_CD,
-                                PI_HdStruct.JDATA_NO,
+                                w_Sr.JDATA_NO,
                                 PI_HdStruct.Bd(i).JMEI_SEQ,
                                 PI_HdStruct.DATA_NO,
                                 A_syukka_sur,

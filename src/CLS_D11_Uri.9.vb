@@ -164,7 +164,7 @@ Partial Public Class CLS_D11_Uri
                     'データセットテーブルへ退避
                     With dsRec.Tables(0).Rows(0)
                         PO_SyukkaCnt_Other = .Item("SYUKKA_CNT")
-                        PO_SyukkaSur_Other = CInt(.Item("URI_SUR_TOTAL"))
+                        PO_SyukkaSur_Other = CDec(.Item("URI_SUR_TOTAL"))
                     End With
 
                 ' Reached only if the adapter reports no rows. It returns success with both
