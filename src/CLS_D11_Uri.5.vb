@@ -295,6 +295,7 @@ Exit_Function:
             PI_HdStruct.DATA_NO = w_Saiban.DATA_NO
 
 
+            If Not PI_NeedTokskLock Then GoTo ROCK_Success_Label    '呼出し側で得意先ロック済み
             '計上済み指定の場合
             If PI_HdStruct.KEIJO_FL = FKDef.genmKeijoFl.Sumi Then
                 'ここで引数「締区分　＝　締処理」に伴うロックを掛けている（各関数内で、IF文により制御）

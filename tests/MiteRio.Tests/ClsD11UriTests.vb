@@ -21,7 +21,9 @@ Public Class ClsD11UriTests
                        "INSERT INTO M33_GENBA (KAISYA_CD, TOKSK_CD, GENBA_CD, SIYO_KBN) VALUES ('001', @p0, 'G1', 1), ('001', @p0, 'G0', 0)",
                        "INSERT INTO M52_HIN (KAISYA_CD, HIN_CD, ZAIKO_YOUHI) VALUES ('001', 'T11HIN', 1)",
                        "INSERT INTO M62_HIN_SYU (KAISYA_CD, HIN_SYU_CD, HIN_SYU_BNR) VALUES ('001', 'T01', 0), ('001', 'T11', 111)",
-                       "INSERT INTO C06_DENKU (KAISYA_CD, DENKU_CD, URIK_FUGO, SUR_FUGO, ZAIK_FUGO) VALUES ('001', '510', 1, 1, -1), ('001', '961', 1, 0, 0), ('001', '991', 1, 0, 0), ('001', '810', 0, 1, 1)",
+                       "INSERT INTO C06_DENKU (KAISYA_CD, DENKU_CD, URIK_FUGO, SUR_FUGO, ZAIK_FUGO) VALUES ('001', '510', 1, 1, -1), ('001', '961', 1, 0, 0), ('001', '991', 1, 0, 0), ('001', '810', 0, 1, 1), ('001', 'B10', 0, 1, -1)",
+                       "INSERT INTO D06_JYU_HD (KAISYA_CD, JDATA_NO) VALUES ('001', 9112)",
+                       "INSERT INTO D07_JYU_BD (KAISYA_CD, JDATA_NO, JMEI_SEQ, GYO_SYU_FL, DENKU_CD, SUR) VALUES ('001', 9112, 1, 0, '410', 2.5)",
                        "INSERT INTO M23_KAISYU (KAISYA_CD, KAISYU_CD, HAIBUN_HOU_FL, HAIBUN_RITU, KAISYU_MON_1, KAISYU_DAY_1, KAISYU_MON_2, KAISYU_DAY_2) VALUES ('001', 'T11K', 2, 30, 1, 99, 2, 10)"}
             Run(s & " ON CONFLICT DO NOTHING", TOK)
         Next
@@ -92,6 +94,10 @@ Public Class ClsD11UriTests
         Assert.Equal(-3D, Num("SELECT SUM(SUR) FROM R31_SOUKO_HIN WHERE KAISYA_CD = '001' AND DATA_NO = @p0 AND DEN_BNR_CD = '5'", r.DATA_NO))
         Assert.Equal(1D, Num("SELECT COUNT(*) FROM DR11_URI_HD_LOG WHERE KAISYA_CD = '001' AND DATA_NO = @p0", r.DATA_NO))
         Assert.Equal(15, m_Uri.GetOneDenpyo(-1, r, m_Err))
+        For Each f In {0, 1}                              ' 納品書印刷する品目の売上明細があるか
+            Run("UPDATE M52_HIN SET NOUHIN_PRIN_FL = @p0 WHERE KAISYA_CD = '001' AND HIN_CD = 'T11HIN'", f)
+            Assert.Equal(15 - 15 * f, m_Uri.Seek_D12_URI_BD_for_KasiwatasiSokuden(r.DATA_NO, m_Err))
+        Next
         Dim lst As New List(Of CLS_D11_Uri.gtypUriHd)
         m_Uri.m_Joken.Initialize() : m_Uri.m_Joken.TokskCd_Fr = TOK : m_Uri.m_Joken.TokskCd_To = TOK
         Assert.Equal(0, m_Uri.GetDenpyoLst(lst, m_Err, True))
@@ -177,7 +183,8 @@ Public Class ClsD11UriTests
         Dim b = Bd(1, 0, 0) : b.DENKU_CD = "991" : b.IKKATUZEI = 500
         Dim h = Hd(b) : h.DEN_NO = 999999999
         Assert.Equal(-255, m_Uri.InsertOneDenpyo(h, Mnt(), True, m_Err, m_Wrn))     ' 通常の追加は一括税伝票を断る
-        Assert.Equal(0, m_Uri.InsertOneDenpyo_IkkatuZei(h, Mnt(), True, m_Err, m_Wrn))
+        h.M32_CNTER = 9                                    ' 得意先ロック不要（呼出し側で済み）ならカウンタも見ない
+        Assert.Equal(0, m_Uri.InsertOneDenpyo_IkkatuZei(h, Mnt(), True, m_Err, m_Wrn, False))
         Dim r As CLS_D11_Uri.gtypUriHd
         Assert.Equal(0, m_Uri.GetOneDenpyo(h.DATA_NO, r, m_Err))
         Assert.Equal(999999999, r.DEN_NO)
@@ -215,6 +222,12 @@ Public Class ClsD11UriTests
         Assert.Equal(0, m_Uri.Insert_R31_SOUKO_HIN_Henkyak(h, Mnt(), m_Err))
         Assert.Equal(3D, Num("SELECT SUM(SUR) FROM R31_SOUKO_HIN WHERE KAISYA_CD = '001' AND DATA_NO = 911 AND DEN_BNR_CD = '8' AND SOUKO_CD = 'S2'"))
         Assert.Equal(-100, m_Uri.Lock_D13_URI_HENKYAKU("001", 911, m_Err, 5))
+        Assert.Equal(0, m_Uri.Lock_D13_URI_HENKYAKU("001", 911, m_Err, 0))
+        h.SOUKO_CD_Syukka = "S1"                           ' 帳簿上 S1 から出庫し S2 へ入庫、出荷分は S1 から出庫
+        Assert.Equal(0, m_Uri.Insert_R31_SOUKO_HIN_Chobo(h, Mnt(), m_Err))
+        Assert.Equal(0, m_Uri.Insert_R31_SOUKO_HIN_Rental("001", 911, Mnt(), m_Err))
+        Assert.Equal({-3D, 3D, -3D}, {"813' AND SOUKO_CD = 'S1", "812' AND SOUKO_CD = 'S2", "B10' AND SOUKO_CD = 'S1"}.Select(Function(w) Num("SELECT SUM(SUR) FROM R31_SOUKO_HIN WHERE KAISYA_CD = '001' AND DATA_NO = 911 AND DENKU_CD = '" & w & "'")).ToArray())
+        Assert.Equal(0, m_Uri.Delete_R31_SOUKO_HIN_Rental("001", 911, m_Err))
         Using cn2 As New Com01()                           ' 出荷履歴を他がロック中なら失敗（成功と報告しない）
             cn2.BeginTrans()
             cn2.ExecuteAdapter("SELECT CNTER FROM D08_JYU_SYUKKA WITH (UPDLOCK) WHERE KAISYA_CD = '001' AND SYUKKA_DATA_NO = 911", New DataSet(), "")
@@ -224,6 +237,7 @@ Public Class ClsD11UriTests
         Assert.Equal(0, m_Uri.Delete_R31_SOUKO_HIN_Henkyak("001", 911, m_Err))
         Assert.Equal(0, m_Uri.Delete_D13_URI_HENKYAK("001", 911, m_Err))
         Assert.Equal(0D, Num("SELECT COUNT(*) FROM R31_SOUKO_HIN WHERE KAISYA_CD = '001' AND DATA_NO = 911"))
+        Assert.Equal(-150, m_Uri.Lock_D13_URI_HENKYAKU("001", 911, m_Err))
     End Sub
 
     <Fact>
@@ -239,6 +253,49 @@ Public Class ClsD11UriTests
         Assert.Equal({1548D, 663D}, {"20250299", "20250310"}.Select(Function(y) Num("SELECT SUM(KAISYU_KIN) FROM R13_KAISYU_YOTEI WHERE KAISYA_CD = '001' AND DATA_NO = @p0 AND KAISYU_YMD = @p1", r.DATA_NO, y)).ToArray())
         Assert.Equal(0, m_Uri.Delete_R13_KAISYU_YOTEI_SIMEHANI("001", TOK, "20250131", "20241231", m_Err))
         Assert.Equal(0D, Num("SELECT COUNT(*) FROM R13_KAISYU_YOTEI WHERE KAISYA_CD = '001' AND DATA_NO = @p0", r.DATA_NO))
+    End Sub
+
+    <Fact>
+    Public Sub WriteFromList_BatchIsOneTransaction()
+        Dim lst As New List(Of CLS_D11_Uri.gtypUriHd) From {Hd(Bd(1, 1, 100)), Hd(Bd(1, 2, 200))}
+        Assert.Equal(0, m_Uri.WriteFromList(lst, Mnt(), True, m_Err, m_Wrn))
+        Assert.Equal(500D, Num("SELECT SUM(TOTAL_KIN) FROM D11_URI_HD WHERE KAISYA_CD = '001' AND DATA_NO IN (@p0, @p1)", lst(0).DATA_NO, lst(1).DATA_NO))
+        Dim bad = Hd(Bd(1, 1, 100)) : bad.GENBA_CD = "G0"  ' 2 伝票目（使用しない現場）で失敗すれば 1 伝票目の削除も戻る
+        Dim d = lst(0) : d.KousinSiji = CLS_D11_Uri.enmKouSiji.Del
+        Assert.Equal(-255, m_Uri.WriteFromList(New List(Of CLS_D11_Uri.gtypUriHd) From {d, bad}, Mnt(), True, m_Err, m_Wrn))
+        Assert.Equal(2D, Num("SELECT COUNT(*) FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", TOK))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteIkkatuRental_DeletesEverySlipOfTheList()
+        Dim lst As New List(Of CLS_D11_Uri.gtypUriHd)
+        For i = 1 To 2
+            Dim b = Bd(1, 1, 0, "T11") : b.RENTAL_FL = 1
+            Dim h = Hd(b) : h.RENTAL_FL = 1 : h.KEIZOKU_FL = 1
+            lst.Add(Insert(h))
+        Next
+        Assert.Equal(0, m_Uri.DeleteOneDenpyo_IkkatuRental(lst(0), lst, Mnt(), True, m_Err))
+        Assert.Equal(0D, Num("SELECT COUNT(*) FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", TOK))
+    End Sub
+
+    <Fact>
+    Public Sub OrderLines_ShippedTotalsAndFlagsFollowTheLinesOrder()
+        For Each q In {1D, 1.5D, 1D}                       ' ヘッダは受注なし、明細が受注 9112-1（受注数 2.5）を出荷
+            Dim b = Bd(1, q, 100) : b.JDATA_NO = 9112 : b.JYU_NO = "9112" : b.JMEI_SEQ = 1 : b.SYUKKA_FL = FKDef.genmSyukkaFl.All
+            Assert.Equal(0, m_Uri.InsertOneDenpyo(Hd(b), Mnt(), True, m_Err, m_Wrn, True, False))
+        Next
+        Dim lst As New List(Of CLS_D11_Uri.gtypUriHd)
+        m_Uri.m_Joken.Initialize() : m_Uri.m_Joken.TokskCd_Fr = TOK : m_Uri.m_Joken.TokskCd_To = TOK
+        Assert.Equal(0, m_Uri.GetDenpyoLst(lst, m_Err))
+        Assert.Equal({2D, 2.5D}, {CDec(lst(0).Bd(0).SyukkaCnt_Other), lst(0).Bd(0).SyukkaSur_Other})   ' 他伝票の出荷は 2 件 2.5
+        Dim flg = "SELECT SYUKKA_FL FROM D07_JYU_BD WHERE KAISYA_CD = '001' AND JDATA_NO = 9112"
+        Assert.Equal(0, m_Uri.DeleteOneDenpyo(lst(0), Mnt(), True, m_Err))
+        Assert.Equal(CDec(FKDef.genmSyukkaFl.All), Num(flg))       ' 残り 1.5 + 1 = 2.5
+        Dim r As CLS_D11_Uri.gtypUriHd
+        Assert.Equal(0, m_Uri.GetOneDenpyo(lst(1).DATA_NO, r, m_Err))
+        Dim d = r.Bd(0) : d.KousinSiji = CLS_D11_Uri.enmKouSiji.Del : r.Bd(0) = d
+        Assert.Equal(0, m_Uri.UpdateOneDenpyo(r, Mnt(), True, m_Err))
+        Assert.Equal(CDec(FKDef.genmSyukkaFl.Itibu), Num(flg))     ' 残り 1
     End Sub
 
 End Class
