@@ -1390,7 +1390,7 @@ PROC_END:
                                 End With
 
                                 '   初期カーソル位置
-                                Select Case PI_UriTnkArg.TKA_SYURUI
+                                Select Case PI_UriTnkArg.TKA_SYURUI_RENT
                                     Case genmTokskTkaSyurui.HyojunUri
                                         m_FK08Info.InitRowIdx = rowId_Uri_Rental.HURI_TNK
                                         m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
@@ -1412,7 +1412,7 @@ PROC_END:
                                         m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
                                         Exit Select
                                     Case Else
-                                        ' An unlisted TKA_SYURUI starts on the standard sales
+                                        ' An unlisted TKA_SYURUI_RENT starts on the standard sales
                                         ' price row.
                                         m_FK08Info.InitRowIdx = rowId_Uri_Rental.HURI_TNK
                                         m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
@@ -1461,7 +1461,7 @@ PROC_END:
                                 End With
 
                                 '   初期カーソル位置
-                                Select Case PI_UriTnkArg.TKA_SYURUI
+                                Select Case PI_UriTnkArg.TKA_SYURUI_RENT
                                     Case genmTokskTkaSyurui.HyojunUri
                                         m_FK08Info.InitRowIdx = rowId_Uri_Rental.HURI_TNK
                                         m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
@@ -1530,7 +1530,7 @@ PROC_END:
                                 End With
 
                                 '   初期カーソル位置
-                                Select Case PI_UriTnkArg.TKA_SYURUI
+                                Select Case PI_UriTnkArg.TKA_SYURUI_RENT
                                     Case genmTokskTkaSyurui.HyojunUri
                                         m_FK08Info.InitRowIdx = rowId_Uri_Rental.HURI_TNK
                                         m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
@@ -1595,7 +1595,7 @@ PROC_END:
                                     End With
 
                                     '   初期カーソル位置
-                                    Select Case PI_UriTnkArg.TKA_SYURUI
+                                    Select Case PI_UriTnkArg.TKA_SYURUI_RENT
                                         Case genmTokskTkaSyurui.HyojunUri
                                             m_FK08Info.InitRowIdx = rowId_Uri_Kihon.HURI_TNK
                                             m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
@@ -1656,7 +1656,7 @@ PROC_END:
                                     End With
 
                                     '   初期カーソル位置
-                                    Select Case PI_UriTnkArg.TKA_SYURUI
+                                    Select Case PI_UriTnkArg.TKA_SYURUI_RENT
                                         Case genmTokskTkaSyurui.HyojunUri
                                             m_FK08Info.InitRowIdx = rowId_Uri_Hosyo.HURI_TNK
                                             m_FK08Info.InitColIdx = FK08ColIdx.TrkTnk
@@ -1702,6 +1702,7 @@ PROC_END:
             '/------------------------------------------------------------------------------
             '   現場別品単価情報取得
             '------------------------------------------------------------------------------
+            Dim w_InitRowHin As Integer = m_FK08Info.InitRowIdx
             iRet = Read_M65_GENBA_HIN_TNK(PI_UriTnkArg.TOKSK_CD, _
                                           PI_UriTnkArg.GENBA_CD, _
                                           PI_HinCd, _
@@ -1786,12 +1787,13 @@ PROC_END:
                 GoTo PROC_END
             End If
 
+            Dim w_InitRowGenba As Integer = m_FK08Info.InitRowIdx
             '------------------------------------------------------------------------------
             '   得意先別品単価情報取得
             '------------------------------------------------------------------------------
             If PI_UriTnkArg.TOKHIN_TANKA_KBN >= genmTokhinTankaKbn.TokHin Then
-                ' The customer price is read after the site price. When both are non-zero, the
-                ' customer price ends up with the initial cursor.
+                ' The customer price is read after the site price. A non-zero site price keeps
+                ' the initial cursor (restored below), as in GetUriTnk_Rental.
                 iRet = Read_M54_TOKSK_HIN_TNK(PI_UriTnkArg.TOKSK_CD, _
                                               PI_HinCd, _
                                               TnkInfo, _
@@ -1872,6 +1874,7 @@ PROC_END:
                     GoTo PROC_END
                 End If
             End If
+            If w_InitRowGenba <> w_InitRowHin Then m_FK08Info.InitRowIdx = w_InitRowGenba    '現場別単価を優先
 
             '/------------------------------------------------------------------------------
             '/   初期化チェック

@@ -143,4 +143,45 @@ Public Class FK08Tests
         Assert.False(FK08.m_FK08Info.IsSelected)
     End Sub
 
+    <Fact>
+    Public Sub ShowUriTnkBox_Rental_StartsOnThePriceTheLookupPicks()
+        Prepare()
+        Dim w_InitRow As Integer = -1
+        Dim w_Tnk As Decimal
+        WhenShown(Of FRM_FK08)(Sub(f)
+                                   w_InitRow = Sheet(f).GetSelections()(0).Row
+                                   Click(f, "btnOk")
+                               End Sub)
+        Assert.Equal(0, FK08.ShowUriTnkBox_Rental(Nothing, UriArg("T1", "G1"), C_HIN, FKDef.genmHinSyuBnr.Rent_TukigimeOnly, w_Tnk))
+        Assert.Equal((7, 27000D), (w_InitRow, w_Tnk))         ' 現場別単価（GetUriTnk_Rental と同じ）
+        ' 単価の登録がない得意先：レンタルの単価種類（売上単価1）の行から始まる
+        WhenShown(Of FRM_FK08)(Sub(f)
+                                   w_InitRow = Sheet(f).GetSelections()(0).Row
+                                   Click(f, "btnCancel")
+                               End Sub)
+        Assert.Equal(100, FK08.ShowUriTnkBox_Rental(Nothing, UriArg("T9", ""), C_HIN, FKDef.genmHinSyuBnr.Rent_TukigimeOnly, w_Tnk))
+        Assert.Equal(0, w_InitRow)
+    End Sub
+
+    <Fact>
+    Public Sub ShowSirTnkBox_StartsOnSupplierPriceAndReturnsRatedStandardPrice()
+        Prepare()
+        Dim w_Arg As New FK08.gtypFK08SirTnkArg
+        w_Arg.Initialize()
+        w_Arg.SIRSK_CD = "S1" : w_Arg.TKA_SYURUI = FKDef.genmSirskTkaSyurui.HyojunSir : w_Arg.TKA_KAKE_RATE = 110
+        Dim w_Rows As Integer = -1, w_InitRow As Integer = -1
+        WhenShown(Of FRM_FK08)(
+            Sub(f)
+                w_Rows = Sheet(f).RowCount : w_InitRow = Sheet(f).GetSelections()(0).Row
+                Sheet(f).Models.Selection.ClearSelection()
+                Sheet(f).AddSelection(1, 0, 1, 2)                      ' 標準仕入単価
+                Click(f, "btnOk")
+            End Sub)
+        Dim w_Tnk As Decimal
+        Assert.Equal(0, FK08.ShowSirTnkBox(Nothing, w_Arg, C_HIN, w_Tnk))
+        Assert.Equal((4, 3, 880D), (w_Rows, w_InitRow, w_Tnk))   ' 仕入先別 780 の行から始まり、800 × 110%
+        WhenShown(Of FRM_FK08)(Sub(f) Click(f, "btnCancel"))
+        Assert.Equal(100, FK08.ShowSirTnkBox(Nothing, w_Arg, C_HIN, w_Tnk))
+    End Sub
+
 End Class

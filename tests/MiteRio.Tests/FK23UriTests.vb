@@ -1,4 +1,5 @@
 ' FK23Uri：継続売上の金額・日数計算（手計算の値と照合）
+Imports System.Windows.Forms
 Public Class FK23UriTests
 
     Private Shared Function NewHd(PI_KngHsuFl As FKDef.genmKngHsuFl) As CLS_D11_Uri.gtypUriHd
@@ -155,34 +156,55 @@ Public Class FK23UriTests
         Return w_Ds.Tables(0).Rows
     End Function
 
-    <Fact>
-    Public Sub AutoKeizokuProc_MakesOneSlipPerShipmentStillOnRent()
-        Const C_TOK As String = "FK23TOK"
+    ''' <summary>得意先 PI_Tok（請求先も自分、月末締め、本決算日 PI_HonketMd）の伝票・出荷・受注 PI_JNo を消して作り直す</summary>
+    Private Shared Sub NewToksk(PI_Tok As String, PI_JNo As Integer, Optional PI_HonketMd As String = "")
         If FK01.gcnnMain Is Nothing Then FK01.gcnnMain = New Com01()
         FK01.gstrKaiCd = "001" : FK01.gstrInpMan = "0001" : FK01.gstrTanmatu = "T01" : FK01.gstrTanmatuName = "PC01"
         Dim w_Nos As String = "(SELECT DATA_NO FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0)"
         For Each w_Tbl As String In {"D12_URI_BD WHERE DATA_NO IN " & w_Nos, "DR12_URI_BD_LOG WHERE DATA_NO IN " & w_Nos, "R31_SOUKO_HIN WHERE DATA_NO IN " & w_Nos,
                                      "DR11_URI_HD_LOG WHERE TOKSK_CD = @p0", "D11_URI_HD WHERE TOKSK_CD = @p0", "R12_SEIQ WHERE SEQSK_CD = @p0", "R13_KAISYU_YOTEI WHERE SEQSK_CD = @p0",
-                                     "D08_JYU_SYUKKA WHERE TOKSK_CD = @p0", "D07_JYU_BD WHERE JDATA_NO = 990201", "D06_JYU_HD WHERE JDATA_NO = 990201", "M32_TOKSK WHERE TOKSK_CD = @p0"}
-            Run("DELETE FROM " & w_Tbl & " AND KAISYA_CD = '001'", C_TOK)
+                                     "D08_JYU_SYUKKA WHERE TOKSK_CD = @p0", "D07_JYU_BD WHERE JDATA_NO = @p1", "D06_JYU_HD WHERE JDATA_NO = @p1", "M32_TOKSK WHERE TOKSK_CD = @p0"}
+            Run("DELETE FROM " & w_Tbl & " AND KAISYA_CD = '001'", PI_Tok, PI_JNo)
         Next
         For Each w_Sql As String In {
-            "INSERT INTO M32_TOKSK (KAISYA_CD, TOKSK_CD, SEQSK_CD, TOKSK_RM, SIYO_KBN, SIME_YMD1, HOSYO_SEIQ_FL) VALUES ('001', @p0, @p0, 'T', 1, 99, 9)",
-            "INSERT INTO M62_HIN_SYU (KAISYA_CD, HIN_SYU_CD, HIN_SYU_BNR) VALUES ('001', 'F23', 111) ON CONFLICT DO NOTHING",
-            "INSERT INTO M52_HIN (KAISYA_CD, HIN_CD) VALUES ('001', 'FK23HIN') ON CONFLICT DO NOTHING",
+            "INSERT INTO M32_TOKSK (KAISYA_CD, TOKSK_CD, SEQSK_CD, TOKSK_RM, SIYO_KBN, SIME_YMD1, HOSYO_SEIQ_FL, HONKET_MD) VALUES ('001', @p0, @p0, 'T', 1, 99, 9, @p2)",
+            "INSERT INTO M62_HIN_SYU (KAISYA_CD, HIN_SYU_CD, HIN_SYU_BNR) VALUES ('001', 'F23', 111), ('001', 'F21', 121), ('001', 'F51', 151) ON CONFLICT DO NOTHING",
+            "INSERT INTO M52_HIN (KAISYA_CD, HIN_CD, HOSYO_TYPE_FL) VALUES ('001', 'FK23HIN', 0), ('001', 'FK23HOS', 1) ON CONFLICT DO NOTHING",
             "INSERT INTO C06_DENKU (KAISYA_CD, DENKU_CD, URIK_FUGO, SUR_FUGO, ZAIK_FUGO) VALUES ('001', '510', 1, 1, -1) ON CONFLICT DO NOTHING",
-            "INSERT INTO D06_JYU_HD (KAISYA_CD, JDATA_NO, JIGYOU_CD, SIME_TYPE, GENKAKE_FL, TAX_PROC_FL, CNTER) VALUES ('001', 990201, '001', 0, 1, 4, 0)",
-            "INSERT INTO D07_JYU_BD (KAISYA_CD, JDATA_NO, JMEI_SEQ, GYO_SYU_FL, LINE_NO, DENKU_CD, SUR, TANKA) VALUES ('001', 990201, 1, 0, 1, '510', 2, 1000)",
-            "INSERT INTO D08_JYU_SYUKKA (KAISYA_CD, SYUKKA_DATA_NO, JDATA_NO, JYU_NO, JMEI_SEQ, TOKSK_CD, HIN_CD, HIN_SYU_CD, URI_SUR, START_YMD, HAIT_YMD, OFF_YMD) VALUES ('001', 990201, 990201, '   990201', 1, @p0, 'FK23HIN', 'F23', 2, '20240410', '20240410', '20240505 20240610')"}
-            Run(w_Sql, C_TOK)
+            "INSERT INTO D06_JYU_HD (KAISYA_CD, JDATA_NO, JIGYOU_CD, SIME_TYPE, GENKAKE_FL, TAX_PROC_FL, CNTER) VALUES ('001', @p1, '001', 0, 1, 4, 0)"}
+            Run(w_Sql, PI_Tok, PI_JNo, PI_HonketMd)
         Next
+    End Sub
 
-        Dim w_Msg As String = "", w_Wrn As String = ""
-        Assert.True(FK23Uri.Initialize(Nothing, Nothing, w_Msg) = 0, w_Msg)
+    ''' <summary>受注明細 1（2 台）とその出荷（出荷データNo = 受注データNo）を作る</summary>
+    Private Shared Sub AddSyukka(PI_Tok As String, PI_JNo As Integer, PI_HinSyu As String, PI_Start As String, PI_Tanka As Decimal,
+                                 Optional PI_Off As String = "", Optional PI_Hin As String = "FK23HIN", Optional PI_TankaHi As Decimal = 0, Optional PI_Kirikae As Integer = 0)
+        Run("INSERT INTO D07_JYU_BD (KAISYA_CD, JDATA_NO, JMEI_SEQ, GYO_SYU_FL, LINE_NO, DENKU_CD, SUR, TANKA, TANKA_HIWARI, KIRIKAE_NISSU) VALUES ('001', @p0, 1, 0, 1, '510', 2, @p1, @p2, @p3)", PI_JNo, PI_Tanka, PI_TankaHi, PI_Kirikae)
+        Run("INSERT INTO D08_JYU_SYUKKA (KAISYA_CD, SYUKKA_DATA_NO, JDATA_NO, JYU_NO, JMEI_SEQ, TOKSK_CD, HIN_CD, HIN_SYU_CD, URI_SUR, START_YMD, HAIT_YMD, OFF_YMD) VALUES ('001', @p0, @p0, @p6, 1, @p1, @p2, @p3, 2, @p4, @p4, @p5)",
+            PI_JNo, PI_Tok, PI_Hin, PI_HinSyu, PI_Start, PI_Off, CStr(PI_JNo))
+    End Sub
+
+    Private Shared Function Keizoku(PI_Tok As String, PI_SimeYmd As String, ByRef PO_Cnt As Integer, ByRef PO_Msg As String) As Integer
+        Dim w_Wrn As String = ""
+        Assert.True(FK23Uri.Initialize(Nothing, Nothing, PO_Msg) = 0, PO_Msg)
         Dim w_Joken As New FK23Uri.gtypKeizokuJoken
-        w_Joken.SIME_YMD = "20240531" : w_Joken.SEQSK_CD_List = New List(Of String) From {C_TOK} : w_Joken.SEQSK_CD_csv = "'" & C_TOK & "'"
-        Dim w_Cnt As Integer
-        Assert.True(FK23Uri.AutoKeizokuProc(Nothing, w_Joken, w_Cnt, w_Msg, w_Wrn) = FK01.RTN_OK, w_Msg)
+        w_Joken.SIME_YMD = PI_SimeYmd : w_Joken.SEQSK_CD_List = New List(Of String) From {PI_Tok} : w_Joken.SEQSK_CD_csv = "'" & PI_Tok & "'"
+        Return FK23Uri.AutoKeizokuProc(Nothing, w_Joken, PO_Cnt, PO_Msg, w_Wrn)
+    End Function
+
+    ''' <summary>得意先の売上明細（0 円の付随行を除く）を「伝票日付 行種別 金額 備考」で</summary>
+    Private Shared Function Lines(PI_Tok As String) As String()
+        Return Rows("SELECT H.DEN_YMD, B.GYO_SYU_FL, B.KIN, B.BIKOU FROM D11_URI_HD H INNER JOIN D12_URI_BD B ON B.KAISYA_CD = H.KAISYA_CD AND B.DATA_NO = H.DATA_NO WHERE H.KAISYA_CD = '001' AND H.TOKSK_CD = @p0 AND (B.GYO_SYU_FL = 0 OR B.KIN <> 0) ORDER BY H.DEN_YMD, B.KIN DESC, B.GYO_SYU_FL", PI_Tok).
+            Cast(Of DataRow).Select(Function(r) (CStr(r(0)).Trim & " " & CStr(r(1)) & " " & CDec(r(2)).ToString("0") & " " & CStr(r(3))).Trim).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub AutoKeizokuProc_MakesOneSlipPerShipmentStillOnRent()
+        Const C_TOK As String = "FK23TOK"
+        NewToksk(C_TOK, 990201)
+        AddSyukka(C_TOK, 990201, "F23", "20240410", 1000D, "20240505 20240610")
+        Dim w_Msg As String = "", w_Cnt As Integer
+        Assert.True(Keizoku(C_TOK, "20240531", w_Cnt, w_Msg) = FK01.RTN_OK, w_Msg)
         Assert.Equal(1, w_Cnt)
         ' 4/30 締め後の継続分：5/1-5/31 の 31 日 - 休み 1 日 = 30 日 × 2 台 × 1,000
         Dim w_Bd = Rows("SELECT H.DEN_YMD, H.SIME_YMD, H.KEIZOKU_FL, B.KIKAN_FROM, B.KIKAN_TO, B.NISSU, B.KIN, B.OFF_YMD FROM D11_URI_HD H INNER JOIN D12_URI_BD B ON B.KAISYA_CD = H.KAISYA_CD AND B.DATA_NO = H.DATA_NO AND B.GYO_SYU_FL = 0 WHERE H.KAISYA_CD = '001' AND H.TOKSK_CD = @p0", C_TOK)
@@ -190,9 +212,122 @@ Public Class FK23UriTests
         Assert.Equal({"20240531", "20240599", "1", "20240501", "20240531", "30", "60000", "20240505"},
                      {CStr(w_Bd(0)(0)).Trim, CStr(w_Bd(0)(1)).Trim, CStr(w_Bd(0)(2)), CStr(w_Bd(0)(3)).Trim, CStr(w_Bd(0)(4)).Trim, CDec(w_Bd(0)(5)).ToString("0"), CDec(w_Bd(0)(6)).ToString("0"), CStr(w_Bd(0)(7)).Trim})
         ' 同じ締日で再実行しても二重に作らない
-        Assert.Equal(FK01.RTN_OK, FK23Uri.AutoKeizokuProc(Nothing, w_Joken, w_Cnt, w_Msg, w_Wrn))
+        Assert.Equal(FK01.RTN_OK, Keizoku(C_TOK, "20240531", w_Cnt, w_Msg))
         Assert.Equal(0, w_Cnt)
         Assert.Equal(1, Rows("SELECT DATA_NO FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", C_TOK).Count)
+    End Sub
+
+    <Fact>
+    Public Sub AutoKeizokuProc_AfterSettlementClose_ReversesSettlementSlipsAndZeroesMonthlyOnly()
+        Const C_TOK As String = "FK23KES"
+        NewToksk(C_TOK, 990211, "0515")
+        AddSyukka(C_TOK, 990211, "F21", "20240401", 30000D)                 ' 月極のみ
+        Dim w_Msg As String = "", w_Cnt As Integer
+        Assert.True(Keizoku(C_TOK, "20240515", w_Cnt, w_Msg) = FK01.RTN_OK, w_Msg)   ' 本決算日の締め
+        ' 決算時に売上画面で請求した日極の伝票（得意先決算分）
+        Dim w_Hd As New CLS_D11_Uri.gtypUriHd, w_Bd As New CLS_D11_Uri.gtypUriBd
+        w_Hd.Initialize() : w_Bd.Initialize()
+        w_Hd.KAISYA_CD = "001" : w_Hd.DEN_YMD = "20240515" : w_Hd.SIME_YMD = "20240515" : w_Hd.KEIJO_FL = FKDef.genmKeijoFl.Sumi : w_Hd.TOKSK_KESSAN_FL = 1
+        w_Hd.SEQSK_CD = C_TOK : w_Hd.TOKSK_CD = C_TOK : w_Hd.JIGYOU_CD = "001" : w_Hd.INPMAN = "0001" : w_Hd.KousinSiji = CLS_D11_Uri.enmKouSiji.Add
+        w_Bd.KousinSiji = CLS_D11_Uri.enmKouSiji.Add : w_Bd.MEI_SEQ = 1 : w_Bd.LINE_NO = 1 : w_Bd.DENKU_CD = "510" : w_Bd.HIN_CD = "FK23HIN" : w_Bd.HIN_SYU_CD = "F23"
+        w_Bd.SUR = 1 : w_Bd.TANKA = 5000 : w_Bd.KIN = 5000 : w_Bd.ZEIOFF = 5000 : w_Bd.RENTAL_FL = 1
+        w_Hd.Bd.Add(w_Bd)
+        Assert.Equal(0, New CLS_D11_Uri(FK01.gcnnMain).InsertOneDenpyo(w_Hd, Now.ToString("yyyy/MM/dd HH:mm:ss.fff"), True, w_Msg, ""))
+        Assert.True(Keizoku(C_TOK, "20240531", w_Cnt, w_Msg) = FK01.RTN_OK, w_Msg)
+        Assert.Equal(1, w_Cnt)
+        ' 月極のみは決算日に 1 か月分請求済みなので 0 円、決算伝票は月末の締日で赤伝
+        Assert.Equal({"20240515 0 60000", "20240515 0 5000", "20240531 0 0 前回ご請求済み", "20240531 0 -5000 決算時請求分"}, Lines(C_TOK))
+    End Sub
+
+    <Fact>
+    Public Sub AutoKeizokuProc_SwitchOverContinued_DeductsDayAmountBilledLastMonth()
+        Const C_TOK As String = "FK23KRK"
+        NewToksk(C_TOK, 990221)
+        AddSyukka(C_TOK, 990221, "F51", "20240425", 30000D, "", "FK23HOS", 1500D, 10)      ' 切替 10 日、日額 1,500、月額 30,000
+        Run("INSERT INTO D07_JYU_BD (KAISYA_CD, JDATA_NO, JMEI_SEQ, GYO_SYU_FL, LINE_NO, DENKU_CD, SUR, TANKA) VALUES ('001', 990221, 1, 1, 1, '510', 2, 2000), ('001', 990221, 1, 2, 1, '510', 2, 100)")
+        Dim w_Msg As String = "", w_Cnt As Integer
+        Assert.True(Keizoku(C_TOK, "20240430", w_Cnt, w_Msg) = FK01.RTN_OK, w_Msg)
+        Assert.True(Keizoku(C_TOK, "20240531", w_Cnt, w_Msg) = FK01.RTN_OK, w_Msg)
+        ' 4 月：6 日 × 2 × 1,500、基本料 2 × 2,000、保証 6 日 × 2 × 100
+        ' 5 月：応当日 5/24 まで 1 か月 + 7 日割（2 × 30,000 + 2 × 7 × 1,000）- 前月分 18,000、保証 31 日 × 2 × 100
+        Assert.Equal({"20240430 0 18000", "20240430 1 4000", "20240430 2 1200", "20240531 0 56000 前回請求済み差引", "20240531 2 6200 前回請求済み差引"}, Lines(C_TOK))
+    End Sub
+
+    ''' <summary>他端末（別接続）が受注 PI_JNo の行を PI_Sql で押さえたまま継続処理を走らせ、
+    ''' 継続処理がその行のロック待ちになったら PI_Act を実行してから他端末を確定する</summary>
+    Private Shared Function KeizokuWhileLocked(PI_Tok As String, PI_JNo As Integer, PI_Sql As String, PI_Act As Action, ByRef PO_Msg As String) As Integer
+        Using w_Cn As New Com01(), w_Mon As New Com01()
+            Assert.Equal(0, w_Cn.BeginTrans())
+            Assert.Equal(Com01Def.Com01Err.Ok, w_Cn.RunSql(PI_Sql, {PI_JNo}))
+            Dim w_Th As New Threading.Thread(
+                Sub()
+                    For w_Try As Integer = 1 To 300
+                        Threading.Thread.Sleep(10)
+                        If w_Mon.ExecuteAdapter("SELECT 1 FROM pg_stat_activity WHERE wait_event_type = 'Lock' AND query LIKE @p0", New DataSet, "", {"%" & PI_JNo & "%"}) = Com01Def.Com01Err.Ok Then Exit For
+                    Next
+                    PI_Act()
+                    w_Cn.Commit()
+                End Sub)
+            w_Th.Start()
+            Dim w_Cnt As Integer
+            KeizokuWhileLocked = Keizoku(PI_Tok, "20240531", w_Cnt, PO_Msg)
+            w_Th.Join()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AutoKeizokuProc_CancelOrOrderChangedElsewhere_LeavesNothing()
+        Const C_TOK As String = "FK23CAN"
+        NewToksk(C_TOK, 990231)
+        AddSyukka(C_TOK, 990231, "F23", "20240410", 1000D)
+        Dim w_Msg As String = ""
+        ' 受注のロック待ちの間に中止を押す：受注の更新も巻き戻して何も残さない
+        Assert.Equal(FK01.RTN_CANCEL, KeizokuWhileLocked(C_TOK, 990231, "SELECT CNTER FROM D06_JYU_HD WITH (UPDLOCK) WHERE KAISYA_CD = '001' AND JDATA_NO = @p0",
+            Sub()
+                Dim w_Frm As Form = Application.OpenForms.OfType(Of FRM_COM09_001).First()
+                w_Frm.BeginInvoke(New Action(Sub() w_Frm.Controls.OfType(Of Button).First().PerformClick()))
+            End Sub, w_Msg))
+        Assert.Equal("処理を中止しました。", w_Msg)
+        Assert.Empty(Lines(C_TOK))
+        Assert.Equal(0, CInt(Rows("SELECT CNTER FROM D06_JYU_HD WHERE KAISYA_CD = '001' AND JDATA_NO = 990231")(0)(0)))
+        ' 読込後に他端末が受注を更新：ロック時にカウンター不一致
+        Assert.Equal(FK01.RTN_NODATA, KeizokuWhileLocked(C_TOK, 990231, "UPDATE D06_JYU_HD SET CNTER = CNTER + 1 WHERE KAISYA_CD = '001' AND JDATA_NO = @p0", Sub() Return, w_Msg))
+        Assert.Contains("他処理から更新", w_Msg)
+        Assert.Empty(Lines(C_TOK))
+    End Sub
+
+    <Fact>
+    Public Sub TudoClosing_DayCountsAndSwitchOver()
+        Dim w_Tuki, w_Nissu As Decimal
+        Dim w_Msg As String = ""
+        ' 4/15-5/24 から休み 2 日分だけ終わりを戻す：4/15-5/22 = 1 か月 + 8 日
+        Assert.Equal(0, FK23Uri.SetNissu_Hiwari_Tudo("20240415", "20240524", New List(Of String) From {"20240420", "20240501"}, w_Tuki, w_Nissu, w_Msg))
+        Assert.Equal({1D, 8D}, {w_Tuki, w_Nissu})
+        ' 切替 20 日・休み 4/5：4/15 までは日額 15 - 1 日、5/10 までなら応当日 5/1 まで 1 か月 + 5/2-5/10 の 9 日
+        Dim w_Bd As New CLS_D11_Uri.gtypUriBd
+        Assert.Equal(0, FK23Uri.SetNissuTanka_Kirikae_Tudo("20240401", "20240415", "20240405", FKDef.genmHosyoSeiqFl.Nyu, 20, 0D, 30000D, 1500D, w_Bd, w_Msg))
+        Assert.Equal({0D, 14D, 1500D}, {w_Bd.TUKISU, w_Bd.NISSU, w_Bd.TANKA})
+        Assert.Equal(0, FK23Uri.SetNissuTanka_Kirikae_Tudo("20240401", "20240510", "20240405", FKDef.genmHosyoSeiqFl.Nyu, 20, 0D, 30000D, 1500D, w_Bd, w_Msg))
+        Assert.Equal({1D, 9D, 30000D}, {w_Bd.TUKISU, w_Bd.NISSU, w_Bd.TANKA})
+    End Sub
+
+    <Fact>
+    Public Sub UpdateUriStruct_RenumbersLinesAndSetsTudoCollectionAmount()
+        NewToksk("FK23UPD", 990241)
+        Run("INSERT INTO M23_KAISYU (KAISYA_CD, KAISYU_CD, HAIBUN_HOU_FL, KAISYU_MON_1, KAISYU_DAY_1) VALUES ('001', 'F23K', 1, 0, 99) ON CONFLICT DO NOTHING")
+        Dim w_Msg As String = ""
+        Assert.Equal(0, FK23Uri.Initialize(Nothing, Nothing, w_Msg))
+        Dim w_Hd = NewHd(FKDef.genmKngHsuFl.Down)
+        w_Hd.SIME_TYPE = FKDef.genmSimeType.Tudo : w_Hd.M32_KAISYU_CD_TUDO = "F23K" : w_Hd.TAX_PROC_FL = FKDef.genmTaxProcFl.GyoSoto
+        w_Hd.GENKAKE_FL = FKDef.genmGenKakeFl.Kake : w_Hd.KEIJO_FL = FKDef.genmKeijoFl.Sumi
+        For Each w_Seq In {7, 3}
+            Dim w_Bd = NewBd("510", FKDef.genmHinSyuBnr.Rent_Higime, 1D, 1000D)
+            w_Bd.MEI_SEQ = w_Seq : w_Bd.KIN = 1000 : w_Bd.ZEIOFF = 1000 : w_Bd.ZEI = 100 : w_Bd.ZEIRIT = 10
+            w_Hd.Bd.Add(w_Bd)
+        Next
+        Assert.True(FK23Uri.UpdateUriStruct(w_Hd, w_Msg) = 0, w_Msg)
+        Assert.Equal({1, 2}, w_Hd.Bd.Select(Function(b) b.LINE_NO).ToArray())
+        Assert.Equal(2200D, w_Hd.GokeiKin_for_KaisyuYoteiData)
     End Sub
 
 End Class
