@@ -378,8 +378,8 @@ Partial Public Module FK23Uri
                                     , SyukkaDataLst _
                                     , PO_ErrMsg _
                                     )
-            ' Only results 0 and 15 continue. Any other result returns RTN_NG with the message set
-            ' by ReadSyukkaData.
+            ' Only results 0 and 15 continue. A cancel (100) returns RTN_CANCEL; any other result
+            ' returns RTN_NG with the message set by ReadSyukkaData.
             If lc_Ret = 100 Then lc_RtnCode = RTN_CANCEL : PO_ErrMsg = "処理を中止しました。"
             If lc_Ret = 0 OrElse lc_Ret = 15 Then
 
