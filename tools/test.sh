@@ -5,7 +5,7 @@ cd "$(dirname "$0")/.."
 bash tools/setup.sh
 [ -f stubs/services.sh ] && bash stubs/services.sh
 dotnet build tests/MiteRio.Tests/MiteRio.Tests.vbproj -c Debug -v q -nologo
-runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
+runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 out=$(mktemp -d)
 set +e
 MONO_IOMAP=all xvfb-run -a mono "$runner" tests/MiteRio.Tests/bin/Debug/net48/MiteRio.Tests.dll -noshadow -xml "$out/result.xml"
