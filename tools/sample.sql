@@ -9,6 +9,9 @@
 --   請求先 T0002 見本商店
 --     売上 1003 10%：8,000、消費税 800 → 今回売上 8,800、今回請求 8,800
 -- =====================================================================================
+
+-- この会社は WebReport 連携を契約している例（ｱｯﾌﾟﾛｰﾄﾞ F7 と「WebReport連携得意先のみ」が出る）
+UPDATE C11_UNYO SET UNYO_VALUE = '1' WHERE KAISYA_CD = '001' AND UNYO_CD = 'WEB_REPORT_OPTION';
 DELETE FROM R12_SEIQ WHERE KAISYA_CD = '001' AND SEQSK_CD IN ('T0001', 'T0002');
 DELETE FROM D12_URI_BD WHERE KAISYA_CD = '001' AND DATA_NO IN (1001, 1002, 1003);
 DELETE FROM D11_URI_HD WHERE KAISYA_CD = '001' AND DATA_NO IN (1001, 1002, 1003);

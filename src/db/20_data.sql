@@ -34,7 +34,7 @@ ON CONFLICT DO NOTHING;
 
 -- 運用設定（FK01_Init が読む）
 INSERT INTO C11_UNYO (KAISYA_CD, UNYO_CD, UNYO_VALUE, UNYO_RM) VALUES
-    ('001', 'WEB_REPORT_OPTION',     '1',   'WebReport 連携（1 = あり）'),
+    ('001', 'WEB_REPORT_OPTION',     '0',   'WebReport 連携（1 = あり。契約した会社だけが 1 にする）'),
     ('001', 'TAX_LAST_LINE_NO',      '900', '売上伝票の消費税行の先頭行No'),
     ('001', 'KNSK_INIT_JIGYOU',      '1',   '検索の初期事業所（1 = ログイン事業所）'),
     ('001', 'ZEI_CD',                'ZEI', '消費税の商品コード'),

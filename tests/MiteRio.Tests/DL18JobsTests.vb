@@ -47,9 +47,10 @@ Public Class DL18JobsTests
     End Sub
 
     ' 起動（Sub Main と同じく FK01_Init の後に画面を作って表示する）。データを入れてから
-    Friend Shared Function Start() As FRM_DL18_001
+    Friend Shared Function Start(Optional ByVal PI_WebReport As Boolean = False) As FRM_DL18_001
         Dim w_Err As String = ""
         Assert.True(FK01.FK01_Init("DL18", {"001", "0001", "T01", "PC01"}, w_Err) = 0, w_Err)
+        If PI_WebReport Then FK01.gunyWEB_REPORT_OPTION = FKDef.genmWebReportOption.Ari   'WebReport 連携を契約した会社として
         PutData()
         Dim frm As New FRM_DL18_001()
         frm.Show()
@@ -255,7 +256,7 @@ Public Class DL18JobsTests
 
     <Fact>
     Public Sub Upload_F7PutsLinkedPayersInvoiceIntoWebReport()
-        Dim frm As FRM_DL18_001 = Start()
+        Dim frm As FRM_DL18_001 = Start(True)
         Const C_BLOB As String = "wruser01/T0001__請求書発行__20230620__13160__サンプル商事株式会社.pdf"
         Dim blob = CloudStorageAccount.Parse("UseDevelopmentStorage=true").CreateCloudBlobClient().GetContainerReference("wr-k000000001").GetBlockBlobReference(C_BLOB)
         Dim wr As New Com01("WebReport")
