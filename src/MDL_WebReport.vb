@@ -131,26 +131,12 @@ Public Module MDL_WebReport
     ' 返り値　：0 既存ユーザー、15 連携なし、-255 エラー
     '=========================================================================================
     Public Function GetWRUser(ByVal userName As String, ByRef errMsg As String) As Integer
-        Dim ds As New DataSet
-        Try
-            errMsg = ""
-            If userName Is Nothing OrElse userName.Trim = "" OrElse userName.Trim = "9" Then Return 15
-            Select Case gcnnWReport.ExecuteAdapter("SELECT USER_NAME FROM WR_USER WHERE USER_NAME = @p0 AND DEL_FL = 0",
-                                                   ds, "", New Object() {userName.Trim})
-                Case Com01Def.Com01Err.Ok
-                    Return 0
-                Case Com01Def.Com01Err.Inv
-                    Return 15
-                Case Else
-                    errMsg = "WebReportユーザーの取得に失敗しました。"
-                    Return -255
-            End Select
-        Catch ex As Exception
-            errMsg = ex.Message
-            Return -255
-        Finally
-            ds.Dispose()
-        End Try
+        Dim w_Cd As String = "", w_Nm1 As String = "", w_Nm2 As String = ""
+        errMsg = ""
+        If userName Is Nothing OrElse userName.Trim = "" OrElse userName.Trim = "9" Then Return 15
+        Dim w_Rtn As Integer = GetWRTorihikisk(userName, w_Cd, w_Nm1, w_Nm2, errMsg)
+        If w_Rtn = 15 Then errMsg = ""      '連携なしはメッセージなし
+        Return w_Rtn
     End Function
 
     '=========================================================================================
