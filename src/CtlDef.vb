@@ -16,6 +16,19 @@ Public Module CtlDef
     Public ReadOnly focusBackColor As Color = Color.FromArgb(255, 255, 192)
 
     '******************************************************************
+    '機能：フォーカスのある間、コントロールの背景を focusBackColor にする（離れると元の色に戻す）。
+    '      Ctl_Color* / Ctl_Gc* がコンストラクタで呼ぶ。
+    '******************************************************************
+    Public Sub SetFocusBackColor(ByVal PI_Ctl As Control)
+        Dim W_Back As Color = PI_Ctl.BackColor
+        AddHandler PI_Ctl.Enter, Sub(sender As Object, e As EventArgs)
+                                     W_Back = PI_Ctl.BackColor
+                                     PI_Ctl.BackColor = focusBackColor
+                                 End Sub
+        AddHandler PI_Ctl.Leave, Sub(sender As Object, e As EventArgs) PI_Ctl.BackColor = W_Back
+    End Sub
+
+    '******************************************************************
     '機能：コントロールのドロップダウン（コンボの一覧など）が開いているか。
     '      開いている間、フォームはファンクションキーを処理しない。
     '******************************************************************

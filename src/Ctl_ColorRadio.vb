@@ -2,27 +2,11 @@
 Option Strict On
 Option Explicit On
 
-Imports System
-Imports System.Drawing
-
 Public Class Ctl_ColorRadio
     Inherits System.Windows.Forms.RadioButton
 
-    'フォーカスを受ける前の背景色
-    Private m_colBack As Color
-
     Public Sub New()
-    End Sub
-
-    Protected Overrides Sub OnEnter(ByVal e As EventArgs)
-        m_colBack = Me.BackColor
-        Me.BackColor = CtlDef.focusBackColor
-        MyBase.OnEnter(e)
-    End Sub
-
-    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
-        Me.BackColor = m_colBack
-        MyBase.OnLeave(e)
+        CtlDef.SetFocusBackColor(Me)
     End Sub
 
 End Class

@@ -7,7 +7,6 @@ Option Explicit On
 Imports System
 Imports System.ComponentModel
 Imports System.Data
-Imports System.Drawing
 Imports System.Windows.Forms
 
 Public Class Ctl_GcCdBox
@@ -19,12 +18,10 @@ Public Class Ctl_GcCdBox
         Seqsk = 1   '請求先
     End Enum
 
-    'フォーカスを受ける前の背景色
-    Private m_colBack As Color
-
     Public Sub New(ByVal container As IContainer)
         MyBase.New()
         If container IsNot Nothing Then container.Add(Me)
+        CtlDef.SetFocusBackColor(Me)
     End Sub
 
     ''' <summary>連動する現場コードボックス（DL18 では Nothing）</summary>
@@ -141,17 +138,6 @@ Public Class Ctl_GcCdBox
         If orgLabelNm1 IsNot Nothing Then orgLabelNm1.Text = If(PI_Dr Is Nothing, "", CStr(PI_Dr("NM1")).Trim())
         If orgLabelNm2 IsNot Nothing Then orgLabelNm2.Text = If(PI_Dr Is Nothing, "", CStr(PI_Dr("NM2")).Trim())
         If orgLabelRm IsNot Nothing Then orgLabelRm.Text = If(PI_Dr Is Nothing, "", CStr(PI_Dr("RM")).Trim())
-    End Sub
-
-    Protected Overrides Sub OnEnter(ByVal e As EventArgs)
-        m_colBack = Me.BackColor
-        Me.BackColor = CtlDef.focusBackColor
-        MyBase.OnEnter(e)
-    End Sub
-
-    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
-        Me.BackColor = m_colBack
-        MyBase.OnLeave(e)
     End Sub
 
     Protected Overrides Sub OnValidating(ByVal e As CancelEventArgs)

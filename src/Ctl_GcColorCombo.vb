@@ -5,28 +5,14 @@ Option Explicit On
 
 Imports System
 Imports System.ComponentModel
-Imports System.Drawing
 
 Public Class Ctl_GcColorCombo
     Inherits GrapeCity.Win.Editors.GcComboBox
 
-    'フォーカスを受ける前の背景色
-    Private m_colBack As Color
-
     Public Sub New(ByVal container As IContainer)
         MyBase.New()
         If container IsNot Nothing Then container.Add(Me)
-    End Sub
-
-    Protected Overrides Sub OnEnter(ByVal e As EventArgs)
-        m_colBack = Me.BackColor
-        Me.BackColor = CtlDef.focusBackColor
-        MyBase.OnEnter(e)
-    End Sub
-
-    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
-        Me.BackColor = m_colBack
-        MyBase.OnLeave(e)
+        CtlDef.SetFocusBackColor(Me)
     End Sub
 
 End Class

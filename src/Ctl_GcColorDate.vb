@@ -7,19 +7,18 @@ Option Explicit On
 
 Imports System
 Imports System.ComponentModel
-Imports System.Drawing
 Imports System.Globalization
 
 Public Class Ctl_GcColorDate
     Inherits GrapeCity.Win.Editors.GcDate
 
-    'フォーカスを受ける前の背景色・値
-    Private m_colBack As Color
+    'フォーカスを受けたときの値
     Private m_datOld As Nullable(Of DateTime)
 
     Public Sub New(ByVal container As IContainer)
         MyBase.New()
         If container IsNot Nothing Then container.Add(Me)
+        CtlDef.SetFocusBackColor(Me)
     End Sub
 
     ''' <summary>範囲外の値を確定しようとしたときの処理</summary>
@@ -30,15 +29,8 @@ Public Class Ctl_GcColorDate
     Public Property orgMinValue As String = "0001/01/01"
 
     Protected Overrides Sub OnEnter(ByVal e As EventArgs)
-        m_colBack = Me.BackColor
         m_datOld = Me.Value
-        Me.BackColor = CtlDef.focusBackColor
         MyBase.OnEnter(e)
-    End Sub
-
-    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
-        Me.BackColor = m_colBack
-        MyBase.OnLeave(e)
     End Sub
 
     Protected Overrides Sub OnValidating(ByVal e As CancelEventArgs)
