@@ -71,30 +71,17 @@ Public Module MDL_WebReport
     ' 返り値　：0 正常、15 契約なし、-255 エラー
     '=========================================================================================
     Public Function GetWRKeiyakuInfo(ByRef errMsg As String) As Integer
-        Dim ds As New DataSet
-        Try
-            errMsg = ""
-            m_WRKeiyakuCd = ""
-            m_WRContainerNm = ""
-            Select Case gcnnWReport.ExecuteAdapter("SELECT KEIYAKU_CD, CONTAINER_NM FROM WR_KEIYAKU WHERE KAISYA_CD = @p0 AND DEL_FL = 0",
-                                                   ds, "", New Object() {FK01.gstrKaiCd})
-                Case Com01Def.Com01Err.Ok
-                    m_WRKeiyakuCd = CStr(ds.Tables(0).Rows(0)("KEIYAKU_CD")).Trim
-                    m_WRContainerNm = CStr(ds.Tables(0).Rows(0)("CONTAINER_NM")).Trim
-                    Return 0
-                Case Com01Def.Com01Err.Inv
-                    errMsg = "WebReportの契約がありません。"
-                    Return 15
-                Case Else
-                    errMsg = "WebReport契約者情報の取得に失敗しました。"
-                    Return -255
-            End Select
-        Catch ex As Exception
-            errMsg = ex.Message
-            Return -255
-        Finally
-            ds.Dispose()
-        End Try
+        Dim w_Row As DataRow = Nothing
+        m_WRKeiyakuCd = ""
+        m_WRContainerNm = ""
+        Dim w_Rtn As Integer = ReadOneRow("SELECT KEIYAKU_CD, CONTAINER_NM FROM WR_KEIYAKU WHERE KAISYA_CD = @p0 AND DEL_FL = 0",
+                                          New Object() {FK01.gstrKaiCd}, "WebReportの契約がありません。",
+                                          "WebReport契約者情報の取得に失敗しました。", w_Row, errMsg)
+        If w_Rtn = 0 Then
+            m_WRKeiyakuCd = CStr(w_Row("KEIYAKU_CD")).Trim
+            m_WRContainerNm = CStr(w_Row("CONTAINER_NM")).Trim
+        End If
+        Return w_Rtn
     End Function
 
     '=========================================================================================
@@ -102,28 +89,13 @@ Public Module MDL_WebReport
     ' 返り値　：0 正常、15 なし、-255 エラー
     '=========================================================================================
     Public Function GetWRAzureInfo(ByRef errMsg As String) As Integer
-        Dim ds As New DataSet
-        Try
-            errMsg = ""
-            m_WRStorageConnStr = ""
-            Select Case gcnnWReport.ExecuteAdapter("SELECT CONNECT_STR FROM WR_STORAGE WHERE KEIYAKU_CD = @p0",
-                                                   ds, "", New Object() {m_WRKeiyakuCd})
-                Case Com01Def.Com01Err.Ok
-                    m_WRStorageConnStr = CStr(ds.Tables(0).Rows(0)("CONNECT_STR")).Trim
-                    Return 0
-                Case Com01Def.Com01Err.Inv
-                    errMsg = "WebReportストレージ情報がありません。"
-                    Return 15
-                Case Else
-                    errMsg = "WebReportストレージ情報の取得に失敗しました。"
-                    Return -255
-            End Select
-        Catch ex As Exception
-            errMsg = ex.Message
-            Return -255
-        Finally
-            ds.Dispose()
-        End Try
+        Dim w_Row As DataRow = Nothing
+        m_WRStorageConnStr = ""
+        Dim w_Rtn As Integer = ReadOneRow("SELECT CONNECT_STR FROM WR_STORAGE WHERE KEIYAKU_CD = @p0",
+                                          New Object() {m_WRKeiyakuCd}, "WebReportストレージ情報がありません。",
+                                          "WebReportストレージ情報の取得に失敗しました。", w_Row, errMsg)
+        If w_Rtn = 0 Then m_WRStorageConnStr = CStr(w_Row("CONNECT_STR")).Trim
+        Return w_Rtn
     End Function
 
     '=========================================================================================
@@ -145,23 +117,36 @@ Public Module MDL_WebReport
     '=========================================================================================
     Public Function GetWRTorihikisk(ByVal userName As String, ByRef PO_Cd As String, ByRef PO_Nm1 As String, ByRef PO_Nm2 As String,
                                     ByRef errMsg As String) As Integer
+        Dim w_Row As DataRow = Nothing
+        Dim w_Rtn As Integer = ReadOneRow("SELECT TORIHIKISK_CD, TORIHIKISK_NM1, TORIHIKISK_NM2 FROM WR_USER WHERE USER_NAME = @p0 AND DEL_FL = 0",
+                                          New Object() {userName.Trim}, "WebReportユーザー（" & userName.Trim & "）が登録されていません。",
+                                          "WebReportユーザーの取得に失敗しました。", w_Row, errMsg)
+        If w_Rtn = 0 Then
+            PO_Cd = CStr(w_Row("TORIHIKISK_CD")).Trim
+            PO_Nm1 = CStr(w_Row("TORIHIKISK_NM1")).Trim
+            PO_Nm2 = CStr(w_Row("TORIHIKISK_NM2")).Trim
+        End If
+        Return w_Rtn
+    End Function
+
+    '=========================================================================================
+    ' 機能　　：WebReport データベースから 1 行を読む
+    ' 返り値　：0 正常（PO_Row にその行）、15 なし（PI_NoneMsg）、-255 エラー（PI_FailMsg）
+    '=========================================================================================
+    Private Function ReadOneRow(ByVal PI_Sql As String, ByVal PI_Prms() As Object, ByVal PI_NoneMsg As String, ByVal PI_FailMsg As String,
+                                ByRef PO_Row As DataRow, ByRef errMsg As String) As Integer
         Dim ds As New DataSet
         Try
             errMsg = ""
-            Select Case gcnnWReport.ExecuteAdapter("SELECT TORIHIKISK_CD, TORIHIKISK_NM1, TORIHIKISK_NM2 FROM WR_USER WHERE USER_NAME = @p0 AND DEL_FL = 0",
-                                                   ds, "", New Object() {userName.Trim})
+            Select Case gcnnWReport.ExecuteAdapter(PI_Sql, ds, "", PI_Prms)
                 Case Com01Def.Com01Err.Ok
-                    With ds.Tables(0).Rows(0)
-                        PO_Cd = CStr(.Item("TORIHIKISK_CD")).Trim
-                        PO_Nm1 = CStr(.Item("TORIHIKISK_NM1")).Trim
-                        PO_Nm2 = CStr(.Item("TORIHIKISK_NM2")).Trim
-                    End With
+                    PO_Row = ds.Tables(0).Rows(0)
                     Return 0
                 Case Com01Def.Com01Err.Inv
-                    errMsg = "WebReportユーザー（" & userName.Trim & "）が登録されていません。"
+                    errMsg = PI_NoneMsg
                     Return 15
                 Case Else
-                    errMsg = "WebReportユーザーの取得に失敗しました。"
+                    errMsg = PI_FailMsg
                     Return -255
             End Select
         Catch ex As Exception
