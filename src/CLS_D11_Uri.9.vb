@@ -63,7 +63,7 @@ Partial Public Class CLS_D11_Uri
                             '他処理で先に更新されている
                             RtnCd = -100
                             PO_ErrMsg = "対象の" & strGyo_SyuName & "返却データに対して、他処理から更新が行われています。" & vbNewLine _
-                                        & "(売上返却データ" & Chr(12288) & "返却データNo[" & PI_DataNo & "])"
+                                        & "(売上返却データ" & ChrW(12288) & "返却データNo[" & PI_DataNo & "])"
                             Exit Try
                         End If
                     End If
@@ -73,7 +73,7 @@ Partial Public Class CLS_D11_Uri
                     '他処理で先に更新されて（明細が）存在しない
                     RtnCd = -150
                     PO_ErrMsg = "対象の" & strGyo_SyuName & "返却データは既に削除されています。" & vbNewLine _
-                                & "(売上返却データ" & Chr(12288) & "返却データNo[" & PI_DataNo & "])"
+                                & "(売上返却データ" & ChrW(12288) & "返却データNo[" & PI_DataNo & "])"
                     Exit Try
 
                 ' A lock failure leaves RtnCd at -255, the same code as an exception. Only the
@@ -81,12 +81,12 @@ Partial Public Class CLS_D11_Uri
                 Case Com01Def.Com01Err.LockErr
                     'ロックNG
                     PO_ErrMsg = "他の処理で処理中のため更新できません。" & vbNewLine _
-                                & "(売上返却データ" & Chr(12288) & "返却データNo[" & PI_DataNo & "])"
+                                & "(売上返却データ" & ChrW(12288) & "返却データNo[" & PI_DataNo & "])"
                     Exit Try
 
                 Case Else
                     PO_ErrMsg = "対象の" & strGyo_SyuName & "返却データのロックに失敗しました。" & vbNewLine _
-                                & "(売上返却データ" & Chr(12288) & "返却データNo[" & PI_DataNo & "])"
+                                & "(売上返却データ" & ChrW(12288) & "返却データNo[" & PI_DataNo & "])"
                     Exit Try
             End Select
 
@@ -296,20 +296,20 @@ Partial Public Class CLS_D11_Uri
                     Else
                         '更新データなし
                         PO_ErrMsg = "更新データがありませんでした。" & vbNewLine _
-                                    & "(売上データヘッダ" & Chr(12288) & "データNo[" & PI_DataNo & "])"
+                                    & "(売上データヘッダ" & ChrW(12288) & "データNo[" & PI_DataNo & "])"
                         Exit Try
                     End If
 
                 Case Com01Def.Com01Err.LockErr
                     'ロックNG
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" & vbNewLine _
-                                & "(売上データヘッダ" & Chr(12288) & "データNo[" & PI_DataNo & "])"
+                                & "(売上データヘッダ" & ChrW(12288) & "データNo[" & PI_DataNo & "])"
                     Exit Try
 
                 Case Else
                     '更新失敗
                     PO_ErrMsg = "売上データヘッダの更新に失敗しました。" & vbNewLine _
-                                & "(売上データヘッダ" & Chr(12288) & "データNo[" & PI_DataNo & "])"
+                                & "(売上データヘッダ" & ChrW(12288) & "データNo[" & PI_DataNo & "])"
                     Exit Try
             End Select
 
@@ -361,20 +361,20 @@ Partial Public Class CLS_D11_Uri
                     Else
                         '更新データなし
                         PO_ErrMsg = "更新データがありませんでした。" & vbNewLine _
-                                    & "(受注データヘッダ" & Chr(12288) & "データNo[" & PI_JDataNo & "])"
+                                    & "(受注データヘッダ" & ChrW(12288) & "データNo[" & PI_JDataNo & "])"
                         Exit Try
                     End If
 
                 Case Com01Def.Com01Err.LockErr
                     'ロックNG
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" & vbNewLine _
-                                & "(受注データヘッダ" & Chr(12288) & "データNo[" & PI_JDataNo & "])"
+                                & "(受注データヘッダ" & ChrW(12288) & "データNo[" & PI_JDataNo & "])"
                     Exit Try
 
                 Case Else
                     '更新失敗
                     PO_ErrMsg = "受注データヘッダの更新に失敗しました。" & vbNewLine _
-                                & "(受注データヘッダ" & Chr(12288) & "データNo[" & PI_JDataNo & "])"
+                                & "(受注データヘッダ" & ChrW(12288) & "データNo[" & PI_JDataNo & "])"
                     Exit Try
             End Select
 
@@ -435,20 +435,20 @@ Partial Public Class CLS_D11_Uri
                         Exit Select
                     Else
                         PO_ErrMsg = "更新データがありませんでした。" & vbNewLine _
-                                    & "(受注データボディ" & Chr(12288) & "データNo[" & PI_JDataNo & "]" & Chr(12288) & "明細SEQ[" & PI_JMeiSeq & "])"
+                                    & "(受注データボディ" & ChrW(12288) & "データNo[" & PI_JDataNo & "]" & ChrW(12288) & "明細SEQ[" & PI_JMeiSeq & "])"
                         Exit Try
                     End If
 
                 Case Com01Def.Com01Err.LockErr
                     'ロックNG
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" & vbNewLine _
-                                & "(受注データボディ" & Chr(12288) & "データNo[" & PI_JDataNo & "]" & Chr(12288) & "明細SEQ[" & PI_JMeiSeq & "])"
+                                & "(受注データボディ" & ChrW(12288) & "データNo[" & PI_JDataNo & "]" & ChrW(12288) & "明細SEQ[" & PI_JMeiSeq & "])"
                     Exit Try
 
                 Case Else
                     '更新失敗
                     PO_ErrMsg = "受注データボディの更新に失敗しました。" & vbNewLine _
-                                & "(受注データボディ" & Chr(12288) & "データNo[" & PI_JDataNo & "]" & Chr(12288) & "明細SEQ[" & PI_JMeiSeq & "])"
+                                & "(受注データボディ" & ChrW(12288) & "データNo[" & PI_JDataNo & "]" & ChrW(12288) & "明細SEQ[" & PI_JMeiSeq & "])"
                     Exit Try
             End Select
 
@@ -534,20 +534,20 @@ Partial Public Class CLS_D11_Uri
                     Else
                         '更新データなし
                         PO_ErrMsg = "更新データがありませんでした。" & vbNewLine _
-                                    & "(受注データヘッダ" & Chr(12288) & "データNo[" & PI_JDataNo & "])"
+                                    & "(受注データヘッダ" & ChrW(12288) & "データNo[" & PI_JDataNo & "])"
                         Exit Try
                     End If
 
                 Case Com01Def.Com01Err.LockErr
                     'ロックNG
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" & vbNewLine _
-                                & "(受注データヘッダ" & Chr(12288) & "データNo[" & PI_JDataNo & "])"
+                                & "(受注データヘッダ" & ChrW(12288) & "データNo[" & PI_JDataNo & "])"
                     Exit Try
 
                 Case Else
                     '更新失敗
                     PO_ErrMsg = "受注データボディの更新に失敗しました。" & vbNewLine _
-                                & "(受注データヘッダ" & Chr(12288) & "データNo[" & PI_JDataNo & "])"
+                                & "(受注データヘッダ" & ChrW(12288) & "データNo[" & PI_JDataNo & "])"
                     Exit Try
             End Select
 
@@ -719,19 +719,19 @@ Partial Public Class CLS_D11_Uri
                         Exit Select
                     Else
                         PO_ErrMsg = "更新データがありませんでした。" & vbNewLine _
-                                    & "(受注出荷履歴" & Chr(12288) & "出荷データNo[" & PI_SyukkaDataNo & "])"
+                                    & "(受注出荷履歴" & ChrW(12288) & "出荷データNo[" & PI_SyukkaDataNo & "])"
                         Exit Try
                     End If
 
                 Case Com01Def.Com01Err.LockErr                          'ロックエラー
                     PO_ErrMsg = "他で処理中のため、更新処理ができませんでした。" & vbNewLine _
-                                & "(受注出荷履歴" & Chr(12288) & "出荷データNo[" & PI_SyukkaDataNo & "])"
+                                & "(受注出荷履歴" & ChrW(12288) & "出荷データNo[" & PI_SyukkaDataNo & "])"
                     Exit Try
 
                 Case Else
                     '更新失敗
                     PO_ErrMsg = "受注出荷履歴の更新に失敗しました。" & vbNewLine _
-                                & "(受注出荷履歴" & Chr(12288) & "出荷データNo[" & PI_SyukkaDataNo & "])"
+                                & "(受注出荷履歴" & ChrW(12288) & "出荷データNo[" & PI_SyukkaDataNo & "])"
                     Exit Try
             End Select
 

@@ -212,10 +212,16 @@ Namespace Global.AdvanceSoftware.VBReport
                 Return
             End If
             Dim lines As List(Of String) = m_pages(m_page).Lines(m_page + 1)
-            Dim lh As Single = m_font.GetHeight(e.Graphics) + 2
+            ' 位置は 1/100 インチで数える。印刷ではポイント（1/72 インチ）で描く：Mono の印刷は文字の位置をポイントで受け取る
+            Dim k As Single = 1.0F
+            If Not PrintController.IsPreview Then
+                e.Graphics.PageUnit = GraphicsUnit.Point
+                k = 0.72F
+            End If
+            Dim lh As Single = m_font.GetHeight(100.0F) + 2
             Dim y As Single = e.MarginBounds.Top
             While m_line < lines.Count AndAlso y + lh <= e.MarginBounds.Bottom
-                e.Graphics.DrawString(lines(m_line), m_font, Brushes.Black, e.MarginBounds.Left, y)
+                e.Graphics.DrawString(lines(m_line), m_font, Brushes.Black, e.MarginBounds.Left * k, y * k)
                 y += lh
                 m_line += 1
             End While

@@ -332,13 +332,15 @@ Namespace Global.GrapeCity.Win.Editors
             End Try
         End Sub
 
-        ''' <summary>文字が変わるたびに日付として読めれば Value にし、表示を "yyyy/MM/dd" にそろえる。</summary>
+        ''' <summary>文字が変わるたびに日付として読めれば Value にし、日が 2 桁になれば表示を "yyyy/MM/dd" にそろえる
+        ''' （"2025/01/3" は 31 日の打ちかけなのでそのまま。離れるときはそろえる）。</summary>
         Protected Overrides Sub OnTextChanged(ByVal e As EventArgs)
             If Not m_setting Then
                 Dim v As Nullable(Of DateTime) = Nothing
-                If TryParseDate(MyBase.Text, v) Then
+                Dim t As String = MyBase.Text.Trim()
+                If TryParseDate(t, v) Then
                     m_value = v
-                    If v.HasValue AndAlso MyBase.Text <> v.Value.ToString(C_FORMAT, CultureInfo.InvariantCulture) Then
+                    If v.HasValue AndAlso t.Length - t.LastIndexOf("/"c) > 2 AndAlso t <> v.Value.ToString(C_FORMAT, CultureInfo.InvariantCulture) Then
                         ShowValue()
                     End If
                 End If
@@ -352,10 +354,9 @@ Namespace Global.GrapeCity.Win.Editors
             If Not (Char.IsDigit(e.KeyChar) OrElse e.KeyChar = "/"c) Then e.Handled = True
         End Sub
 
-        ''' <summary>離れるとき、日付として読めない文字は直前の日付に戻す。</summary>
+        ''' <summary>離れるとき、表示を "yyyy/MM/dd" にそろえる（日付として読めない文字は直前の日付に戻す）。</summary>
         Protected Overrides Sub OnLeave(ByVal e As EventArgs)
-            Dim v As Nullable(Of DateTime) = Nothing
-            If Not TryParseDate(MyBase.Text, v) Then ShowValue()
+            ShowValue()
             MyBase.OnLeave(e)
         End Sub
 

@@ -9,7 +9,7 @@ Public Class ClsD11UriTests
     Implements IDisposable
 
     Private Const TOK As String = "T11TOK"
-    Private ReadOnly m_Uri As CLS_D11_Uri
+    Private m_Uri As CLS_D11_Uri
     Private m_Err As String = "", m_Wrn As String = ""
 
     Public Sub New()
@@ -21,14 +21,14 @@ Public Class ClsD11UriTests
                        "INSERT INTO M33_GENBA (KAISYA_CD, TOKSK_CD, GENBA_CD, SIYO_KBN) VALUES ('001', @p0, 'G1', 1), ('001', @p0, 'G0', 0)",
                        "INSERT INTO M52_HIN (KAISYA_CD, HIN_CD, ZAIKO_YOUHI) VALUES ('001', 'T11HIN', 1)",
                        "INSERT INTO M62_HIN_SYU (KAISYA_CD, HIN_SYU_CD, HIN_SYU_BNR) VALUES ('001', 'T01', 0), ('001', 'T11', 111)",
-                       "INSERT INTO C06_DENKU (KAISYA_CD, DENKU_CD, URIK_FUGO, SUR_FUGO, ZAIK_FUGO) VALUES ('001', '510', 1, 1, -1), ('001', '961', 1, 0, 0), ('001', '991', 1, 0, 0), ('001', '810', 0, 1, 1), ('001', 'B10', 0, 1, -1)",
+                       "INSERT INTO C06_DENKU (KAISYA_CD, DENKU_CD, URIK_FUGO, SUR_FUGO, ZAIK_FUGO) VALUES ('001', '810', 0, 1, 1), ('001', 'B10', 0, 1, -1)",
                        "INSERT INTO D06_JYU_HD (KAISYA_CD, JDATA_NO) VALUES ('001', 9112)",
                        "INSERT INTO D07_JYU_BD (KAISYA_CD, JDATA_NO, JMEI_SEQ, GYO_SYU_FL, DENKU_CD, SUR) VALUES ('001', 9112, 1, 0, '410', 2.5)",
                        "INSERT INTO M23_KAISYU (KAISYA_CD, KAISYU_CD, HAIBUN_HOU_FL, HAIBUN_RITU, KAISYU_MON_1, KAISYU_DAY_1, KAISYU_MON_2, KAISYU_DAY_2) VALUES ('001', 'T11K', 2, 30, 1, 99, 2, 10)"}
             Run(s & " ON CONFLICT DO NOTHING", TOK)
         Next
         Run("UPDATE M32_TOKSK SET SEIQ_KAKUTEI_YMD = '', CNTER = 0 WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", TOK)
-        m_Uri = New CLS_D11_Uri(FK01.gcnnMain)
+        Assert.Empty(DL18JobsTests.Drive(Sub() m_Uri = New CLS_D11_Uri(FK01.gcnnMain)))     ' 売上の伝区・品種は起動データにある
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -232,6 +232,9 @@ Public Class ClsD11UriTests
             cn2.BeginTrans()
             cn2.ExecuteAdapter("SELECT CNTER FROM D08_JYU_SYUKKA WITH (UPDLOCK) WHERE KAISYA_CD = '001' AND SYUKKA_DATA_NO = 911", New DataSet(), "")
             Assert.Equal(-255, m_Uri.Update_D08_JYU_SYUKKA_Henkyaku("911", Mnt(), m_Err))
+            cn2.ExecuteAdapter("SELECT CNTER FROM D13_URI_HENKYAK WITH (UPDLOCK) WHERE KAISYA_CD = '001' AND HENK_DATA_NO = 911", New DataSet(), "")
+            Assert.Equal(-255, m_Uri.Lock_D13_URI_HENKYAKU("001", 911, m_Err))
+            Assert.Equal("他の処理で処理中のため更新できません。" & vbNewLine & "(売上返却データ" & ChrW(12288) & "返却データNo[911])", m_Err)
             cn2.RollBack()
         End Using
         Assert.Equal(0, m_Uri.Delete_R31_SOUKO_HIN_Henkyak("001", 911, m_Err))

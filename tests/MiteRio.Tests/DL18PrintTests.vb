@@ -79,9 +79,12 @@ Public Class DL18PrintTests
             Dim p2 As Integer = l.FindIndex(Function(s) s.StartsWith("【請求書2】"))
             Assert.Equal(25, l.Take(p2).Count(Function(s) s.StartsWith("**明細_品名１") AndAlso s.Contains(": 品")))
             Assert.Contains("**頁 (0,0): 2", l.Skip(p2))
+            ' 明細の課税区分と税率（税率は M01_KAZEI_BD から 1 回だけ）
+            Assert.Equal(28, l.Where(Function(s) s.StartsWith("**明細_課税+税率") AndAlso s.EndsWith(": 課税10%")).Count())
+            Assert.Equal(2, l.Where(Function(s) s.StartsWith("**明細_課税+税率") AndAlso s.EndsWith(": 軽減税率8%")).Count())
             ' 税率別の合計（税抜額・消費税）
-            Dim i10 As Integer = l.FindIndex(Function(s) s.Contains("【　合計金額 (課税10% 10%)　】"))
-            Dim i8 As Integer = l.FindIndex(Function(s) s.Contains("【　合計金額 (軽減税率8% 8%)　】"))
+            Dim i10 As Integer = l.FindIndex(Function(s) s.Contains("【　合計金額 (課税 10%)　】"))
+            Dim i8 As Integer = l.FindIndex(Function(s) s.Contains("【　合計金額 (軽減税率 8%)　】"))
             Assert.True(i10 > p2 AndAlso i8 > i10)
             Assert.Contains("2,800", l(i10 + 1))
             Assert.Contains("280", l(i10 + 2))
