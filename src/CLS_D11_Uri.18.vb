@@ -455,9 +455,9 @@ Partial Public Class CLS_D11_Uri
                             ' A stored tax row with the same KAZEI_CD and ZEIRIT is reused, so it
                             ' keeps its MEI_SEQ and is updated in place rather than added again.
                             For j As Integer = 0 To taxBdLst.Count - 1
-                                UriBd_wk = taxBdLst(j)
-                                If UriBd_wk.KAZEI_CD = ary(i).KAZEI_CD AndAlso _
-                                   UriBd_wk.ZEIRIT = ary(i).ZEIRIT Then
+                                If taxBdLst(j).KAZEI_CD = ary(i).KAZEI_CD AndAlso _
+                                   taxBdLst(j).ZEIRIT = ary(i).ZEIRIT Then
+                                    UriBd_wk = taxBdLst(j)
                                     bHasGyou = True
                                     Exit For
                                 End If
