@@ -83,6 +83,14 @@ Partial Public Class CLS_D11_Uri
             '========================
             '受注ヘッダのロックと更新
             If PI_JyuLock Then
+                wRtn = MakeJyuUpdList(enmKouSiji.Del, PI_HdStruct, wJyuUpdList, PO_ErrMsg)
+                If wRtn = C_ERR_CONFLICT Then
+                    DeleteOneDenpyo_IkkatuRental = wRtn
+                    GoTo PROC_RTN
+                ElseIf wRtn <> 0 Then
+                    GoTo PROC_RTN
+                End If
+
                 ' Each order header is locked and updated before any slip is deleted, so the
                 ' UPDLOCK rows stay held until Commit or RollBack.
                 For wIX As Integer = 0 To wJyuUpdList.Count - 1
