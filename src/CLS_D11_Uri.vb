@@ -33,8 +33,8 @@ Partial Public Class CLS_D11_Uri
         Dim open_ret As Integer
         Dim errMsg As String
         errMsg = ""
-        ' Any failure is shown once, as a message box in the Finally. An exception is swallowed
-        ' and shows nothing unless errMsg was already set. After a failure the master arrays may
+        ' Any failure is shown once, as a message box in the Finally. An exception shows its own
+        ' message unless errMsg was already set. After a failure the master arrays may
         ' stay unset.
         Try
             ' Without a Com01 object every later read would fail, so setup stops here and m_Com01
@@ -69,6 +69,9 @@ Partial Public Class CLS_D11_Uri
             End If
 
         Catch ex As Exception
+            If errMsg = "" Then
+                errMsg = ex.Message
+            End If
         Finally
             If errMsg <> "" Then
                 MessageBox.Show(errMsg, C_CLASS_NAME,
