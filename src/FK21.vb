@@ -403,6 +403,8 @@ Public Module FK21
             If PI_OffYmdLst1 Is Nothing AndAlso PI_OffYmdLst2 Is Nothing Then
                 Exit Try
             End If
+            If PI_OffYmdLst1 Is Nothing Then PI_OffYmdLst1 = New List(Of String)
+            If PI_OffYmdLst2 Is Nothing Then PI_OffYmdLst2 = New List(Of String)
 
             If PI_OffYmdLst1.Count > 0 AndAlso PI_OffYmdLst2.Count > 0 Then
 
