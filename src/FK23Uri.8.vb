@@ -266,7 +266,7 @@ Partial Public Module FK23Uri
     Private Enum enmStepNo
         CalcSimeYmd
         ReadUriData
-        EditUriData = 0
+        EditUriData
         CheckJyuWarikomi
         KessanAkaUriData
         InsertUriData
