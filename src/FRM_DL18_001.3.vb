@@ -279,19 +279,22 @@ Partial Public Class FRM_DL18_001
 
                     'プレビュー表示(複数文書出力されたときの対応)
                     Dim PrevForm As New FRM_COM01_Preview(m_nowDocNm, gstrMyTmpDirNm & "\" & m_nowDocNm, arrPrinterNm(i))
-                    '印刷データセット
-                    PrevForm.SetDocument(XlsxReport1.GetDocument(m_nowDocNm))
+                    Try
+                        '印刷データセット
+                        PrevForm.SetDocument(XlsxReport1.GetDocument(m_nowDocNm))
 
-                    If chkPreview.Checked = True Then
-                        ''プレビュー画面OPEN
-                        PrevForm.ShowDialog(Me)
-                    Else
-                        'プリンター画面 直接印刷
-                        PrevForm.PrintDirect()
-                    End If
-                    ' Dispose each preview before the next document so the copy gets its own form.
-                    PrevForm.Dispose()
-                    PrevForm = Nothing
+                        If chkPreview.Checked = True Then
+                            ''プレビュー画面OPEN
+                            PrevForm.ShowDialog(Me)
+                        Else
+                            'プリンター画面 直接印刷
+                            PrevForm.PrintDirect()
+                        End If
+                    Finally
+                        ' Dispose each preview before the next document so the copy gets its own form.
+                        PrevForm.Dispose()
+                        PrevForm = Nothing
+                    End Try
 
                     ' Only the original marks invoices as issued. Printing just the copy leaves
                     ' SEIQ_FL unchanged. If the copy fails after this, the flag is already set.
@@ -358,6 +361,13 @@ Partial Public Class FRM_DL18_001
             rng = spdBody_Sheet1.GetSelections
             If rng.Length = 0 Then
                 strMsg = "出力対象データが選択されていません　一覧から出力したいデータを選択してください"
+                Exit Sub
+            End If
+
+            'チェックONがあるか
+            If Me.m_chkInsatuOn(0).Checked = False AndAlso _
+               Me.m_chkInsatuOn(1).Checked = False Then
+                strMsg = "出力で「正」か「控」のどちらかをチェックONにしてください"
                 Exit Sub
             End If
 
@@ -437,8 +447,7 @@ Partial Public Class FRM_DL18_001
                     m_dtPrintOn.Rows(j)("Sumi") = 0
                 Next
                 ' Unlike F10, the checkboxes decide here which of original (i = 0) and copy (i =
-                ' 1) is written. With both unchecked the loop writes nothing and no message is
-                ' set.
+                ' 1) is written. Both unchecked is stopped earlier with a message.
                 If Not (Not m_chkInsatuOn(0).Checked And i = 0) AndAlso Not (Not m_chkInsatuOn(1).Checked And i = 1) Then
                     '印刷物名称
                     m_nowDocNm = arrShtNm(i)
