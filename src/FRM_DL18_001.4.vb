@@ -10,8 +10,8 @@ Partial Public Class FRM_DL18_001
 
     ''' <summary>
     ''' Builds one PDF per customer or payment group, uploads it, and commits per customer. It
-    ''' returns 0 even after the setup-failure messages, and -255 on exceptions or a failed flag
-    ''' update.
+    ''' returns 0 even after the setup-failure messages, and -255 on exceptions, a cancel or a
+    ''' failed flag update.
     ''' </summary>
     Protected Function Upload_WR_Denpyo(ByVal PI_WRTempDirectory As String,
                                ByRef PO_UploadFl As Integer,
@@ -198,6 +198,7 @@ NextLoop:
                                                                                "NYUKIN_GRP_KBN ='" & Com06_ForSql(CType(m_drSeqsk("NYUKIN_GRP_KBN"), String).Trim, False) & "'",
                                                                                "SEQSK_CD ASC")
 
+                                decToksk_Kin = CType(m_drSeqsk("URI_KIN"), Decimal)
                                 ' A group with only one unprinted row is printed as a single
                                 ' invoice.
                                 If drTarget.Length > 1 Then
@@ -363,6 +364,10 @@ NextLoop3:
                         m_WRUploadTorihikiskNm1 = ""
                         m_WRUploadTorihikiskNm2 = ""
                     End If
+                    OneSeqsk_UFileFl = 0
+                    If m_frmSyori.CancelClicked = True Then
+                        GoTo ERR_RTN
+                    End If
                 Next
 
             End With
@@ -518,6 +523,7 @@ PROC_END:
         ' returns failure.
         Dim strZenkaiCust As String = ""
         Dim intRtn As Integer
+        Dim blnReportOn As Boolean = False
 
         Try
             'エラーメッセージ
@@ -540,8 +546,8 @@ PROC_END:
 
                 'データ出力
                 Dim drSeqsk() As DataRow
-                ' When Sort is not 0, rows are ordered by SEQSK_KM and then by code. Grouped PDF
-                ' splitting depends on group members being adjacent in this order.
+                ' When Sort is not 0, rows are ordered by SEQSK_KM and then by code. A group is
+                ' printed whole at its first row, and a later member only saves an open report.
                 If CInt(m_Joken.Sort) = 0 Then
                     drSeqsk = m_dtPrintOn.Select("", "SEQSK_CD ASC")
                 Else
@@ -565,12 +571,14 @@ PROC_END:
 
                                         .Report.Start(0, m_nowDocNm & CType(m_drSeqsk("SEQSK_CD"), String))
                                         .Report.File()
+                                        blnReportOn = True
 
                                     End If
                                 Else
 
                                     .Report.Start(0, m_nowDocNm & CType(m_drSeqsk("SEQSK_CD"), String))
                                     .Report.File()
+                                    blnReportOn = True
 
                                 End If
 
@@ -578,6 +586,7 @@ PROC_END:
 
                                 .Report.Start(0, m_nowDocNm & CType(m_drSeqsk("SEQSK_CD"), String))
                                 .Report.File()
+                                blnReportOn = True
 
                             End If
 
@@ -636,7 +645,7 @@ PROC_END:
 NEXT_LOOP:
                     strZenkaiCust = CType(m_drSeqsk("NYUKIN_GRP_KBN"), String).Trim
 
-                    If PI_PDFSavePath <> "" Then
+                    If PI_PDFSavePath <> "" AndAlso blnReportOn Then
 
                         Dim drSeqInfo() As DataRow
 
@@ -650,6 +659,7 @@ NEXT_LOOP:
 
                             '請求書PDFを保存
                             .Report.SavePdf(PI_PDFSavePath & "\" & m_nowDocNm & "_" & m_Joken.SimeYmd & "_" & CType(m_drSeqsk("SEQSK_CD"), String).Trim & CType(drSeqInfo(0)("SEQSK_RM"), String).Trim & "_" & CType(m_drSeqsk("URI_KIN"), String).Trim & ".pdf")
+                            blnReportOn = False
                         Else
 
                             ' On the last row the open group report is saved, named by this row's
@@ -659,6 +669,7 @@ NEXT_LOOP:
                                 drSeqInfo = m_dsSeq.Tables("SeqInfo").Select("SEQSK_CD ='" & CType(m_drSeqsk("SEQSK_CD"), String) & "'", "")
                                 .Report.End()
                                 .Report.SavePdf(PI_PDFSavePath & "\" & m_nowDocNm & "_" & m_Joken.SimeYmd & "_" & CType(m_drSeqsk("SEQSK_CD"), String).Trim & strZenkaiCust.Trim & ".pdf")
+                                blnReportOn = False
                             Else
 
                                 'PDF分け用
@@ -674,6 +685,7 @@ NEXT_LOOP:
                                     '２．合計請求書対応
                                     .Report.End()
                                     .Report.SavePdf(PI_PDFSavePath & "\" & m_nowDocNm & "_" & m_Joken.SimeYmd & "_" & CType(m_drSeqsk("SEQSK_CD"), String).Trim & strZenkaiCust.Trim & ".pdf")
+                                    blnReportOn = False
 
                                 End If
 
