@@ -701,8 +701,12 @@ Partial Public Class FRM_DL18_001
 
 
             If drZei.Length > 0 Then
+                iPrintZei = 0
+                For i As Integer = 0 To drZei.Length - 1
+                    iPrintZei = iPrintZei + CDec(drZei(i).Item("IKKATUZEI"))
+                Next
                 ' ただし税額0円なら外税非表示
-                If CDec(drZei(0).Item("IKKATUZEI")) = 0 Then
+                If iPrintZei = 0 Then
                     retVal = 0
                     Exit Try
                 End If
