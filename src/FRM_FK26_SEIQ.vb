@@ -323,8 +323,8 @@ Public Class FRM_FK26_SEIQ
                 m_tokskZei = 0
                 m_genbaKei = 0
                 m_genbaZei = 0
-                ' m_nyuKei is zeroed only here, so each payment total row shows the sum of all
-                ' payment lines read so far in the list.
+                ' m_nyuKei is also zeroed at each customer or site change, so each payment total
+                ' row shows only the payment lines of its own group.
                 m_nyuKei = 0
                 '--------------------------------------------------------------------------------
                 For i As Integer = 0 To .Rows.Count - 1
@@ -358,6 +358,7 @@ Public Class FRM_FK26_SEIQ
                         m_genbaZei = 0
                         m_denKei = 0
                         m_denZei = 0
+                        m_nyuKei = 0
                     ElseIf CStr(prevRow.Item("GENBA_CD")) <> CStr(nowRow.Item("GENBA_CD")) Then
                         If Spd_ChangeTokskGenba(prevRow, nowRow, iDataCnt) < 0 Then
                             Exit Try
@@ -368,6 +369,7 @@ Public Class FRM_FK26_SEIQ
                         m_genbaZei = 0
                         m_denKei = 0
                         m_denZei = 0
+                        m_nyuKei = 0
                     ElseIf CInt(prevRow.Item("DATA_NO")) <> CInt(nowRow.Item("DATA_NO")) OrElse
                        (CInt(prevRow.Item("DATA_NO")) = CInt(nowRow.Item("DATA_NO")) AndAlso CStr(prevRow.Item("DEN_BNR_CD")) <> CStr(nowRow.Item("DEN_BNR_CD"))) Then
                         ' A new document subtotal starts when DATA_NO changes, or when DATA_NO is
