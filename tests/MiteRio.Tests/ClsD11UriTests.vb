@@ -277,8 +277,15 @@ Public Class ClsD11UriTests
             Dim h = Hd(b) : h.RENTAL_FL = 1 : h.KEIZOKU_FL = 1
             lst.Add(Insert(h))
         Next
-        Assert.Equal(0, m_Uri.DeleteOneDenpyo_IkkatuRental(lst(0), lst, Mnt(), True, m_Err))
+        Dim h0 = lst(0) : h0.JDATA_NO = 9112 : h0.JYU_NO = "9112"   ' 受注ヘッダは更新カウンタを確かめてロック・更新する
+        Dim cnter = "SELECT CNTER FROM D06_JYU_HD WHERE KAISYA_CD = '001' AND JDATA_NO = 9112", c0 = Num(cnter)
+        h0.CNTER_Jyu = CInt(c0) - 1
+        Assert.Equal(-100, m_Uri.DeleteOneDenpyo_IkkatuRental(h0, lst, Mnt(), True, m_Err))
+        Assert.Equal(2D, Num("SELECT COUNT(*) FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", TOK))
+        h0.CNTER_Jyu = CInt(c0)
+        Assert.Equal(0, m_Uri.DeleteOneDenpyo_IkkatuRental(h0, lst, Mnt(), True, m_Err))
         Assert.Equal(0D, Num("SELECT COUNT(*) FROM D11_URI_HD WHERE KAISYA_CD = '001' AND TOKSK_CD = @p0", TOK))
+        Assert.Equal(c0 + 1, Num(cnter))
     End Sub
 
     <Fact>
@@ -287,9 +294,11 @@ Public Class ClsD11UriTests
             Dim b = Bd(1, q, 100) : b.JDATA_NO = 9112 : b.JYU_NO = "9112" : b.JMEI_SEQ = 1 : b.SYUKKA_FL = FKDef.genmSyukkaFl.All
             Assert.Equal(0, m_Uri.InsertOneDenpyo(Hd(b), Mnt(), True, m_Err, m_Wrn, True, False))
         Next
+        Run("UPDATE D08_JYU_SYUKKA SET OFF_YMD = '20250110' WHERE KAISYA_CD = '001' AND JDATA_NO = 9112 AND URI_SUR = 1.5")  ' 休日の違う出荷があっても明細は 1 行
         Dim lst As New List(Of CLS_D11_Uri.gtypUriHd)
         m_Uri.m_Joken.Initialize() : m_Uri.m_Joken.TokskCd_Fr = TOK : m_Uri.m_Joken.TokskCd_To = TOK
         Assert.Equal(0, m_Uri.GetDenpyoLst(lst, m_Err))
+        Assert.Equal(1, lst(0).Bd.Count)
         Assert.Equal({2D, 2.5D}, {CDec(lst(0).Bd(0).SyukkaCnt_Other), lst(0).Bd(0).SyukkaSur_Other})   ' 他伝票の出荷は 2 件 2.5
         Dim flg = "SELECT SYUKKA_FL FROM D07_JYU_BD WHERE KAISYA_CD = '001' AND JDATA_NO = 9112"
         Assert.Equal(0, m_Uri.DeleteOneDenpyo(lst(0), Mnt(), True, m_Err))

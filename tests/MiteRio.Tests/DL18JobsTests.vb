@@ -40,7 +40,7 @@ Public Class DL18JobsTests
     Friend Shared Sub DelData()
         Dim c As Com01 = FK01.gcnnMain
         For Each s As String In {"R12_SEIQ WHERE SEQSK_CD LIKE 'E2E%'", "D12_URI_BD WHERE DATA_NO BETWEEN 990101 AND 990103", "D11_URI_HD WHERE DATA_NO BETWEEN 990101 AND 990103",
-                                 "D72_NYUKN_BD WHERE DATA_NO = 990201", "D71_NYUKN_HD WHERE DATA_NO = 990201", "M63_SEQSK_ZAN WHERE SEQSK_CD LIKE 'E2E%'",
+                                 "D72_NYUKN_BD WHERE DATA_NO IN (990201, 990202)", "D71_NYUKN_HD WHERE DATA_NO IN (990201, 990202)", "M63_SEQSK_ZAN WHERE SEQSK_CD LIKE 'E2E%'",
                                  "LU10_SEIQ WHERE SEQSK_CD LIKE 'E2E%'", "M33_GENBA WHERE TOKSK_CD LIKE 'E2E%'", "M32_TOKSK WHERE TOKSK_CD LIKE 'E2E%'", "C06_DENKU WHERE DENKU_CD IN ('E51','E61')"}
             c.RunSql("DELETE FROM " & s)
         Next
@@ -180,6 +180,16 @@ Public Class DL18JobsTests
                 Assert.Contains(rows, Function(s) s.Contains("【試験現場"))
                 Assert.Equal(2, rows.Where(Function(s) s.Contains("現　場　計")).Count())
                 Assert.Contains(rows, Function(s) s.Contains("現　場　計") AndAlso s.Contains("2,000") AndAlso s.Contains("160"))
+            End Using
+            ' 得意先 E2E11 の入金 1,000 を足すと、入金計は得意先ごと（5,000 と 1,000）
+            Run("INSERT INTO D71_NYUKN_HD (KAISYA_CD, DATA_NO, DEN_NO, DEN_YMD, SEQSK_CD, TOKSK_CD, SIME_YMD) VALUES ('001', 990202, 990202, '20230616', 'E2E01', 'E2E11', @p0)", {C_SIME})
+            Run("INSERT INTO D72_NYUKN_BD (KAISYA_CD, DATA_NO, LINE_NO, DENKU_CD, KIN, ZEIOFF) VALUES ('001', 990202, 1, 'E61', 1000, 1000)")
+            Run("INSERT INTO R12_SEIQ (KAISYA_CD, SEQSK_CD, TOKSK_CD, SEIQ_YMD, DEN_BNR_CD, DATA_NO, DENKU_CD, ZEIOFF, KEIJO_FL) VALUES ('001', 'E2E01', 'E2E11', @p0, '6', 990202, 'E61', -1000, 1)", {C_SIME})
+            Assert.Empty(Drive(Sub() Invoke(frm, "SubF6Syori")))
+            Using fk26 As FRM_FK26_SEIQ = Application.OpenForms.OfType(Of FRM_FK26_SEIQ)().Single()
+                Dim sh = fk26.spd1_Sheet1
+                Dim sums = Enumerable.Range(0, sh.RowCount).Select(Function(r) Enumerable.Range(0, sh.ColumnCount).Select(Function(c) sh.Cells(r, c).Text.Trim).ToList()).Where(Function(r) r.Contains("【入　金　計】"))
+                Assert.Equal({"5,000", "1,000"}, sums.Select(Function(r) r.Last(Function(x) x <> "")).ToArray())
             End Using
         Finally
             frm.Close()
