@@ -402,18 +402,18 @@ Partial Public Class CLS_D11_Uri
                             '売上出荷
                             '他諸口SEQの場合は、同じ受注明細を明細に複数持つ可能性があるため、
                             '現在出荷の明細データにカウントされている出荷数をDB上の関連データの出荷数に加算
-                            Dim other_syukka_sur As Integer
-                            Dim my_syukka_sur As Integer
-                            Dim other_syukka_kin As Decimal
-                            Dim my_syukka_kin As Decimal
+                            Dim other_syukka_cnt As Integer
+                            Dim my_syukka_cnt As Integer
+                            Dim other_syukka_sur As Decimal
+                            Dim my_syukka_sur As Decimal
 
                             '受注明細に対する出荷前処理（出荷可能数の増算）
                             If PI_AutoUpdate_JyuSyukkaFl Then
-                                Ret = GetSyukkaSur_OtherDataNo(PI_HdStruct.KAISYA_CD, bd.JDATA_NO, bd.JMEI_SEQ, PI_HdStruct.DATA_NO, other_syukka_sur, other_syukka_kin, PO_ErrMsg)
+                                Ret = GetSyukkaSur_OtherDataNo(PI_HdStruct.KAISYA_CD, bd.JDATA_NO, bd.JMEI_SEQ, PI_HdStruct.DATA_NO, other_syukka_cnt, other_syukka_sur, PO_ErrMsg)
                                 If Ret <> CommonConst.STATUS_NORMAL_END Then
                                     Exit Try
                                 End If
-                                Ret = GetSyukkaSur_MyBd(PI_HdStruct.Bd, bd.JDATA_NO, bd.JMEI_SEQ, my_syukka_sur, my_syukka_kin, PO_ErrMsg)
+                                Ret = GetSyukkaSur_MyBd(PI_HdStruct.Bd, bd.JDATA_NO, bd.JMEI_SEQ, my_syukka_cnt, my_syukka_sur, PO_ErrMsg)
                                 If Ret <> CommonConst.STATUS_NORMAL_END Then
                                     Exit Try
                                 End If
@@ -421,8 +421,8 @@ Partial Public Class CLS_D11_Uri
                                 '受注明細に対する出荷後処理
                                 '2013.5.13 受注IDではなく、諸口SEQを見る
                                 Dim jyuSyukkaFl_New As genmSyukkaFl
-                                If (other_syukka_sur + my_syukka_sur) > 0 Then
-                                    If (other_syukka_kin + my_syukka_kin) >= bd.JyuSur Then
+                                If (other_syukka_cnt + my_syukka_cnt) > 0 Then
+                                    If (other_syukka_sur + my_syukka_sur) >= bd.JyuSur Then
                                         jyuSyukkaFl_New = genmSyukkaFl.All
                                     Else
                                         jyuSyukkaFl_New = genmSyukkaFl.Itibu

@@ -414,7 +414,7 @@ Partial Public Class CLS_D11_Uri
                     ' order shipment flags. Other lines are skipped.
                     If w_Sr.RENTAL_FL <> 1 AndAlso w_Sr.JMEI_SEQ > 0 Then       'レンタル品なのか通常商品なのか、通常商品なら受注由来かで処理を分ける
 
-                        Dim A_syukka_sur As Integer
+                        Dim A_syukka_cnt As Integer
                         Dim A_syukka_Suryo As Decimal
 
                         ' Shipments on slips other than this DATA_NO are counted, so the flag
@@ -424,16 +424,16 @@ Partial Public Class CLS_D11_Uri
                                 w_Sr.JDATA_NO,
                                 PI_HdStruct.Bd(i).JMEI_SEQ,
                                 PI_HdStruct.DATA_NO,
-                                A_syukka_sur,
+                                A_syukka_cnt,
                                 A_syukka_Suryo,
                                 PO_ErrMsg)
                         If iRtn <> PUBCOM_NORMAL Then
                             Exit Function
                         End If
 
-                        '他に売上伝票がある場合(A_syukka_sur > 0)は、その売上データを除いた出荷数量が
+                        '他に売上伝票がある場合(A_syukka_cnt > 0)は、その売上データを除いた出荷数量が
                         '受注数量以上なら、出荷済みフラグは１：全て)
-                        If A_syukka_sur > 0 Then
+                        If A_syukka_cnt > 0 Then
                             If A_syukka_Suryo >= w_Sr.JyuSur Then
                                 iJyuSyukkaFlZei = FKDef.genmSyukkaFl.All
                             Else

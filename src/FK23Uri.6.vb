@@ -78,13 +78,13 @@ Label_KEISAN:   '(15.コメント参照)【使用料】
 
                             strKikan_Hoka_From = PO_UriBd.KIKAN_FROM
                             strKikan_Hoka_To = PO_UriBd.KIKAN_TO
-                            Dim DeT As Decimal
-                            DeT = 0
+                            Dim decNobeNissu As Decimal
+                            decNobeNissu = 0
                             ' For this classification the day and month counts are recomputed from
                             ' the KIKAN_FROM and KIKAN_TO strings instead of using the stored
                             ' NISSU and TUKISU.
-                            CalcNissuTukisu(strKikan_Hoka_From, strKikan_Hoka_To, decNissu, decTukiSu, DeT)
-                            PO_UriBd.GENKA = Calc_Kin_TukigimeHiwari(FKDef.genmKngHsuFl.UpDown, PO_UriBd.SUR, PO_UriBd.GENTANKA, decNissu, decTukiSu)
+                            CalcNissuTukisu(strKikan_Hoka_From, strKikan_Hoka_To, decTukiSu, decNissu, decNobeNissu)
+                            PO_UriBd.GENKA = Calc_Kin_TukigimeHiwari(FKDef.genmKngHsuFl.UpDown, PO_UriBd.SUR, PO_UriBd.GENTANKA, decTukiSu, decNissu)
                         Case Else
                             ' Any other classification is costed as quantity times unit cost, with
                             ' no day or month factor.
