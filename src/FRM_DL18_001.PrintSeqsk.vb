@@ -703,6 +703,8 @@ Partial Public Class FRM_DL18_001
             If drZei.Length > 0 Then
                 iPrintZei = 0
                 For i As Integer = 0 To drZei.Length - 1
+                    ' The printed tax is the sum over all matching rows, for example 800 + 200 =
+                    ' 1,000. The date comes from the first row.
                     iPrintZei = iPrintZei + CDec(drZei(i).Item("IKKATUZEI"))
                 Next
                 ' ただし税額0円なら外税非表示
@@ -729,13 +731,6 @@ Partial Public Class FRM_DL18_001
                         End If
                     End If
                 End If
-
-                iPrintZei = 0
-                For i As Integer = 0 To drZei.Length - 1
-                    ' The printed tax is the sum over all matching rows, for example 800 + 200 =
-                    ' 1,000. The date comes from the first row.
-                    iPrintZei = iPrintZei + CDec(drZei(i).Item("IKKATUZEI"))
-                Next
 
                 If Print_MeisaiUriTax(CStr(drZei(0).Item("SORT_YMD")).Trim, iPrintZei) < 0 Then
                     Exit Try
