@@ -18,7 +18,7 @@ Public Class CLS_M23_Kaisyu
         Public KAISYU_SYU_FL_2 As FKDef.genmKaisyuSyuFl
         Public KAISYU_MON_2 As Integer
         Public KAISYU_DAY_2 As Integer
-        ''' <summary>Resets the fields (CLS_D11_Uri.19.vb:501).</summary>
+        ''' <summary>Resets the fields.</summary>
         Public Sub Initialize()
             HAIBUN_HOU_FL = FKDef.genmHaibunHouFl.Nasi
             KIJUN_KIN = 0D
@@ -35,12 +35,12 @@ Public Class CLS_M23_Kaisyu
     '呼出し元の接続（トランザクションも共有する）
     Private m_Com01 As Com01
 
-    ''' <summary>Uses the caller's connection (and its transaction) (CLS_D11_Uri.18.vb:585, FK23Uri.vb:59).</summary>
+    ''' <summary>Uses the caller's connection (and its transaction).</summary>
     Public Sub New(ByRef com As Com01)
         m_Com01 = com
     End Sub
 
-    ''' <summary>The M23 row of kaisyuCd whose amount band contains amount; 0 = found, 15 = none (CLS_D11_Uri.18.vb:613).
+    ''' <summary>The M23 row of kaisyuCd whose amount band contains amount; 0 = found, 15 = none.
     ''' 金額帯は KIN_FROM 以上 KIN_TO 以下。複数該当するときは KIN_FROM の大きい方。-255 = エラー。</summary>
     Public Function GetOneKaisyu(ByVal kaisyuCd As String, ByVal amount As Decimal, ByRef rec As gtypKaisyu, ByRef errMsg As String) As Integer
         Dim w_Ds As New DataSet

@@ -1,5 +1,4 @@
-' Com02 — printer and VB-Report helpers . Module: Com02_CheckWanPrinter is called unqualified
-' (FRM_DL18_001.4.vb:469).
+' Com02 — printer and VB-Report helpers. Module: Com02_CheckWanPrinter is called unqualified.
 Option Strict On
 Option Explicit On
 
@@ -48,7 +47,7 @@ Public Module Com02
         Return W_RTN
     End Function
 
-    ''' <summary>帳票（VB-Report）のエラーを画面に表示する (FRM_DL18_001.8.vb:390)。</summary>
+    ''' <summary>帳票（VB-Report）のエラーを画面に表示する。</summary>
     Public Sub Com02_JudgeVBReportError(ByVal PI_Report As AdvanceSoftware.VBReport.CellReport, ByVal e As AdvanceSoftware.VBReport.ReportErrorEventArgs)
         Dim W_MSG As String = "帳票の作成でエラーが発生しました。"
         If e IsNot Nothing AndAlso e.Message <> "" Then

@@ -1,5 +1,4 @@
-' Com07 — rounding and tax calculation . Module: its members are used unqualified (FK23Uri.6.vb, FK08.vb,
-' CLS_D11_Uri.8.vb).
+' Com07 — rounding and tax calculation. Module: its members are used unqualified.
 Option Strict On
 Option Explicit On
 
@@ -8,7 +7,7 @@ Imports System
 Public Module Com07
 
     ''' <summary>端数処理区分。FKDef.genmKngHsuFl / genmTaxHsuFl をそのまま CType で変換して渡される
-    ''' (FK23Uri.6.vb:196/580) ので、値はそれらと一致させる（0 = 切捨て：ISNULL(M32.KNG_HSU_FL, 0) の既定値が Down）。</summary>
+    ''' ので、値はそれらと一致させる（0 = 切捨て：ISNULL(M32.KNG_HSU_FL, 0) の既定値が Down）。</summary>
     Public Enum Com07_RoundKbn
         Down = 0   ' 切捨て（genmKngHsuFl.Down / genmTaxHsuFl.Down と同値）
         UpDown = 1 ' 四捨五入（genmKngHsuFl.UpDown と同値）

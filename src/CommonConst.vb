@@ -1,4 +1,4 @@
-' CommonConst — common status constants . "Imports MiteRio.CommonConst" (FRM_DL18_001.vb:3) and qualified uses
+' CommonConst — common status constants. "Imports MiteRio.CommonConst" and qualified uses
 ' CommonConst.STATUS_*.
 Option Strict On
 Option Explicit On
@@ -7,15 +7,15 @@ Imports System
 
 Public Module CommonConst
 
-    ''' <summary>Normal end (compared with helper results that return 0, CLS_D11_Uri.6.vb:124).</summary>
+    ''' <summary>Normal end (compared with helper results that return 0).</summary>
     Public Const STATUS_NORMAL_END As Integer = 0
-    ''' <summary>Nothing to update / counter went up (CLS_D11_Uri.6.vb:37 doc "-100：更新対象データなし").</summary>
+    ''' <summary>Nothing to update / counter went up.</summary>
     Public Const STATUS_UPDATE_TARGET_NONE As Integer = -100
-    ''' <summary>Counter (lock) error (CLS_D11_Uri.6.vb:36 doc "-150：ロックエラー").</summary>
+    ''' <summary>Counter (lock) error.</summary>
     Public Const STATUS_UPDATE_CNTER_ERR As Integer = -150
-    ''' <summary>Success, used unqualified in CLS_D11_Uri.5.vb:74 (Strict On, Integer). Home module guessed.</summary>
+    ''' <summary>Success, used unqualified (Strict On, Integer).</summary>
     Public Const C_NORMAL As Integer = 0
-    ''' <summary>Success, used unqualified in CLS_D11_Uri.7.vb:76. Home module guessed.</summary>
+    ''' <summary>Success, used unqualified.</summary>
     Public Const PUBCOM_NORMAL As Integer = 0
 
 End Module

@@ -1,4 +1,4 @@
-' CtlDef — 画面コントロールの共通定義と共通処理。FRM_DL18_001.2.vb:5 が Imports し、FRM_FK26_SEIQ.vb は修飾して使う。
+' CtlDef — 画面コントロールの共通定義と共通処理。
 ' SetShortcuts は修飾なしで呼ばれるので Module。
 Option Strict On
 Option Explicit On

@@ -1,5 +1,5 @@
 ' Ctl_GcCdBox — 業務共通の InputMan コードボックス。入力されたコードを対象マスタ (orgTargetMaster) で引き、
-' 名称をラベル (orgLabelNm1 / orgLabelNm2 / orgLabelRm) に表示する。プロパティは FRM_DL18_001.Designer.vb:221-292 の設定どおり。
+' 名称をラベル (orgLabelNm1 / orgLabelNm2 / orgLabelRm) に表示する。
 ' 得意先 (Toksk) と請求先 (Seqsk) は M32_TOKSK を引く。請求先は自分自身が請求先の得意先 (SEQSK_CD = TOKSK_CD)。
 Option Strict On
 Option Explicit On

@@ -1,4 +1,4 @@
-' Ctl_GcColorCombo — 業務共通の InputMan コンボボックス。選択中の項目の Tag がコード（FRM_DL18_001.aspx.vb:321）。
+' Ctl_GcColorCombo — 業務共通の InputMan コンボボックス。選択中の項目の Tag がコード。
 ' フォーカスのある間は背景を CtlDef.focusBackColor にする。
 Option Strict On
 Option Explicit On

@@ -1,5 +1,5 @@
 ' Ctl_GcColorDate — 業務共通の InputMan 日付ボックス。Text は "yyyyMMdd" や INI の値で設定され、
-' .Replace("/", "") で読まれる（FRM_DL18_001.aspx.vb:301、日付の書式は GcDate が持つ）。
+' .Replace("/", "") で読まれる（日付の書式は GcDate が持つ）。
 ' 入力を確定するとき (Validating) に orgMinValue～orgMaxValue の範囲外なら orgInvalidValueAction に従う
 ' （Revert = フォーカスを受けたときの値に戻す）。フォーカスのある間は背景を CtlDef.focusBackColor にする。
 Option Strict On

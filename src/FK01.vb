@@ -1,7 +1,6 @@
 ' FK01 — application-wide state (login, paths, operating options "gunyXXX") and common services (numbering,
 ' permissions, active-program registry, ini/log/printer helpers). Must be a Module directly in namespace
-' MiteRio: "Imports MiteRio.FK01" (MDL_FK26_SEIQ.vb:2, FK23Uri.3.vb:4, FRM_DL18_001.2.vb:4) and many
-' unqualified uses.
+' MiteRio: "Imports MiteRio.FK01" and many unqualified uses.
 Option Strict On
 Option Explicit On
 
@@ -41,27 +40,27 @@ Public Module FK01
     Public gstrDefaultPrinterNm As String = ""
 
     ' ---------------------------------------------------------------- display digits
-    ''' <summary>Decimals shown for quantities (must widen to Integer: FRM_FK26_SEIQ.vb:314, Strict On).</summary>
+    ''' <summary>Decimals shown for quantities (must widen to Integer: Strict On).</summary>
     Public gKetaSUR_SYOSU_DISP As Integer
     ''' <summary>Decimals shown for unit prices.</summary>
     Public gKetaTANKA_SYOSU_DISP As Integer
-    ''' <summary>Decimals used when calculating unit prices (FK08.vb:2700).</summary>
+    ''' <summary>Decimals used when calculating unit prices.</summary>
     Public gKetaTANKA_SYOSU_CALC As Integer
 
     ' ---------------------------------------------------------------- operating options
-    ''' <summary>Lowest slip date allowed, yyyyMMdd or "" (String: compared with "&gt;" in Strict On CLS_D11_Uri.5.vb:56).</summary>
+    ''' <summary>Lowest slip date allowed, yyyyMMdd or "" (String: compared with "&gt;" in Strict On).</summary>
     Public gunyINP_MIN_YMD As String = ""
     ''' <summary>Highest slip date allowed, yyyyMMdd or "".</summary>
     Public gunyINP_MAX_YMD As String = ""
     ''' <summary>Write DR11/DR12 history logs or not.</summary>
     Public gunyRIREKI_KBN As FKDef.genmRirekiKbn
-    ''' <summary>First LINE_NO of the tax lines of a sales slip (numeric: Strict On FRM_FK26_SEIQ.vb:414).</summary>
+    ''' <summary>First LINE_NO of the tax lines of a sales slip (numeric: Strict On).</summary>
     Public gunyTAX_LAST_LINE_NO As Integer
     ''' <summary>Item code of the consumption-tax item.</summary>
     Public gunyZEI_CD As String = ""
     ''' <summary>Red/black transfer option.</summary>
     Public gunyAKAKUROTENKI_KBN As FKDef.genmAkakuroTenkiKbn
-    ''' <summary>0 = round the per-day price first (FK23Uri.7.vb:359).</summary>
+    ''' <summary>0 = round the per-day price first.</summary>
     Public gunyHIWARI_TNK_HSU_HOU As Integer
     ''' <summary>WebReport licence option.</summary>
     Public gunyWEB_REPORT_OPTION As FKDef.genmWebReportOption
@@ -69,22 +68,21 @@ Public Module FK01
     Public gunyKNSK_INIT_JIGYOU As FKDef.genmKnskInitJigyou
 
     ' ---------------------------------------------------------------- result codes
-    ''' <summary>Success (CLS_D11_Uri.16.vb:70).</summary>
+    ''' <summary>Success.</summary>
     Public Const ERR_SUCCESS As Integer = 0
-    ''' <summary>Success; must be 0 (FK23Uri.vb:191 tests "&lt;&gt; 0" on a function returning RTN_OK).</summary>
+    ''' <summary>Success; must be 0 (a caller tests "&lt;&gt; 0" on a function returning RTN_OK).</summary>
     Public Const RTN_OK As Integer = 0
     ''' <summary>Failure.</summary>
-    Public Const RTN_NG As Integer = -255 ' GUESS (codebase failure convention -255)
-    ''' <summary>Passed through by AutoKeizokuProc. AddToJyuCnterLst returns only 0/-100/-255 and its caller
-    ''' tests RTN_NODATA (FK23Uri.3.vb:422); lock/insert results are tested "-150 OrElse RTN_NODATA" (:485).</summary>
+    Public Const RTN_NG As Integer = -255
+    ''' <summary>Passed through by AutoKeizokuProc.</summary>
     Public Const RTN_NODATA As Integer = -100
     ''' <summary>Cancelled on the progress form.</summary>
-    Public Const RTN_CANCEL As Integer = 100 ' GUESS (cancel = 100 in ReadSyukkaData, FK23Uri.vb:206)
-    ''' <summary>Success; compared with RTN_OK-returning code (FK23Uri.3.vb:419 vs FK23Uri.4.vb:166).</summary>
+    Public Const RTN_CANCEL As Integer = 100
+    ''' <summary>Success; compared with RTN_OK-returning code.</summary>
     Public Const C_ERR_NONE As Integer = 0
 
-    ''' <summary>Closing-day set of a customer (FK23Uri.8.vb:108). Initialize must allocate new arrays
-    ''' (indexes used: SIME_YMD/KAISYU_CD/KAISYU_NM 0..3, KET_* 0..1; FK23Uri.3.vb:119-143).</summary>
+    ''' <summary>Closing-day set of a customer. Initialize must allocate new arrays
+    ''' (indexes used: SIME_YMD/KAISYU_CD/KAISYU_NM 0..3, KET_* 0..1).</summary>
     Public Structure gtypSimeYmdChkArgs
         Public SIME_YMD() As String
         Public KAISYU_CD() As String
@@ -93,7 +91,7 @@ Public Module FK01
         Public KET_KAISYU_CD() As String
         Public KET_KAISYU_NM() As String
         Public Sub Initialize()
-            ' 締日・回収方法は 0～3、中決め・本決めは 0～1 を使う (FK23Uri.3.vb:119-143)
+            ' 締日・回収方法は 0～3、中決め・本決めは 0～1 を使う
             SIME_YMD = New String(3) {}
             KAISYU_CD = New String(3) {}
             KAISYU_NM = New String(3) {}
@@ -283,7 +281,7 @@ Public Module FK01
         End Try
     End Function
 
-    ''' <summary>親番号（出荷データNo、伝票分類 "B"）を C16_SAIBAN のデータNo から採番する (CLS_D11_Uri.4.vb:318)。
+    ''' <summary>親番号（出荷データNo、伝票分類 "B"）を C16_SAIBAN のデータNo から採番する。
     ''' minNo/maxNo が 0 でなければその範囲に限る。0 = 正常、それ以外 = エラー。</summary>
     Public Function FK01_GetSaiban_Oya(ByVal isUpdate As Boolean, ByVal denBnrCd As String, ByVal denYmd As String,
                                        ByRef dataNo As Integer, ByRef errMsg As String,
@@ -359,7 +357,7 @@ Public Module FK01
     End Function
 
     ''' <summary>回収予定日 = 締日 simeYmd（yyyyMMdd / yyyyMM99）の月 + addMonth 月の day 日（99 またはその月の日数を超える日 =
-    ''' 月末）。yoteiYmd は実日付 yyyyMMdd。0 (C_RTN_NORMAL) = 正常、-255 = 日付不正 (CLS_D11_Uri.8.vb:391)。</summary>
+    ''' 月末）。yoteiYmd は実日付 yyyyMMdd。0 (C_RTN_NORMAL) = 正常、-255 = 日付不正。</summary>
     Public Function FK01_CalcYoteiYmd(ByVal simeYmd As String, ByVal addMonth As Integer, ByVal day As Integer, ByRef yoteiYmd As String) As Integer
         Dim w_Y As Integer, w_M As Integer
         If simeYmd Is Nothing OrElse simeYmd.Length <> 8 OrElse Not Integer.TryParse(simeYmd.Substring(0, 4), w_Y) _
@@ -374,7 +372,7 @@ Public Module FK01
     End Function
 
     ''' <summary>伝票日付 ymd を含む決算期（販売年度 C03_HANBAI_NENDO）の決算日を setlYmd に返す。
-    ''' C_ERR_NONE (0) = 正常、15 = 該当する決算期なし、-255 = エラー (FK23Uri.4.vb:53)。</summary>
+    ''' C_ERR_NONE (0) = 正常、15 = 該当する決算期なし、-255 = エラー。</summary>
     Public Function FK01_CalcKessanYmd(ByVal ymd As String, ByRef setlYmd As String) As Integer
         Dim w_Row As DataRow = Nothing
         Dim w_Ret As Integer = GetHanbaiNendo(ymd, w_Row)
@@ -383,7 +381,7 @@ Public Module FK01
     End Function
 
     ''' <summary>伝票日付 ymd の月次締日を monSimYmd に返す。月次締日は販売年度の MON_SIME_DD（99 = 月末）で、
-    ''' 日付がその日を過ぎていれば翌月の締日。戻り値 0 = 正常、15 = 決算期なし、-255 = エラー (FK23Uri.4.vb:62)。</summary>
+    ''' 日付がその日を過ぎていれば翌月の締日。戻り値 0 = 正常、15 = 決算期なし、-255 = エラー。</summary>
     Public Function FK01_CalcMonSimYmd(ByVal ymd As String, ByRef monSimYmd As String) As Integer
         Dim w_Row As DataRow = Nothing
         Dim w_Ret As Integer = GetHanbaiNendo(ymd, w_Row)
@@ -505,7 +503,7 @@ Public Module FK01
         End Try
     End Sub
 
-    ''' <summary>Permission level of a user for a program; 0 = OK (Strict On FRM_FK26_SEIQ.vb:829).</summary>
+    ''' <summary>Permission level of a user for a program; 0 = OK.</summary>
     Public Function FK01_GetKengen(ByVal pgId As String, ByVal inpMan As String, ByRef kengen As Integer, ByRef errMsg As String) As Integer
         Dim W_RTN As Integer = -255
         Dim W_DS As New System.Data.DataSet
@@ -537,18 +535,18 @@ Public Module FK01
     Public Const C_KENGEN_SYOKAI As Integer = 1
     Public Const C_KENGEN_EDIT As Integer = 2
 
-    ''' <summary>Permission allows editing (FRM_FK26_SEIQ.vb:840).</summary>
+    ''' <summary>Permission allows editing.</summary>
     Public Function FK01_Kengen_CanEdit(ByVal kengen As Integer) As Boolean
         Return kengen = C_KENGEN_EDIT
     End Function
 
-    ''' <summary>Permission allows inquiry (FRM_FK26_SEIQ.vb:840).</summary>
+    ''' <summary>Permission allows inquiry.</summary>
     Public Function FK01_Kengen_CanSyokai(ByVal kengen As Integer) As Boolean
         ' 修正できる者は照会もできる
         Return kengen = C_KENGEN_SYOKAI OrElse kengen = C_KENGEN_EDIT
     End Function
 
-    ''' <summary>Is the program already shown on this terminal? 15 = yes, &lt; 0 = error, else 0 (FRM_FK26_SEIQ.vb:857).</summary>
+    ''' <summary>Is the program already shown on this terminal? 15 = yes, &lt; 0 = error, else 0.</summary>
     Public Function FK01_FncCheckHyojiPG(ByVal pgId As String, ByRef hWnd As IntPtr, ByRef errMsg As String) As Integer
         Dim W_RTN As Integer = -255
         Dim W_DS As New System.Data.DataSet
@@ -575,7 +573,7 @@ Public Module FK01
     End Function
 
     ''' <summary>Registers a program start; &gt; 0 = blocked by another terminal (pgFilNm = that program),
-    ''' &lt; 0 = error, 0 = OK (FRM_FK26_SEIQ.vb:876).</summary>
+    ''' &lt; 0 = error, 0 = OK.</summary>
     ''' <remarks>排他の組（C18_PG_HAITA：PG_ID は HAITA_PG_ID が他の端末で起動中なら起動できない）を調べ、
     ''' 起動できるときはこの端末の C14_ACTIVE_PG に HWND = 0（起動中・画面未表示）で登録する。
     ''' 起動したプログラムが画面を出すと FK01_UpdateActivePG が HWND を書く。checkOnly = True は調べるだけ。</remarks>
@@ -778,7 +776,7 @@ Public Module FK01
         Return W_RTN
     End Function
 
-    ''' <summary>Makes a printer the Windows default printer (FRM_DL18_001.3.vb:275).</summary>
+    ''' <summary>Makes a printer the Windows default printer.</summary>
     Public Sub FK01_SetDefaultPrinter(ByVal printerName As String)
         ' Mono には Windows の既定プリンタを変える API が無いので、このプログラムの印刷が使う
         ' プリンタとして覚える（FRM_COM01_Preview は名前の無いときこれを使う）。

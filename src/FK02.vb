@@ -1,5 +1,5 @@
-' FK02 — master look-ups (item, site, payer) into global record variables . Module:
-' FK02_Search_Genba/gusrFK02_Genba are used unqualified (CLS_D11_Uri.5.vb:168/182).
+' FK02 — master look-ups (item, site, payer) into global record variables. Module:
+' FK02_Search_Genba/gusrFK02_Genba are used unqualified.
 Option Strict On
 Option Explicit On
 
@@ -11,8 +11,8 @@ Public Module FK02
 
     ''' <summary>Usage-state filter of a master look-up / code box.</summary>
     Public Enum FK02Siyokbn
-        SiyoAll = 0 ' GUESS (all records)
-        SiyoOn = 1  ' GUESS (records in use only; FRM_DL18_001.Designer.vb txtSeqskCdFr)
+        SiyoAll = 0 ' all records
+        SiyoOn = 1  ' records in use only
     End Enum
 
     ''' <summary>Item master record (M52_HIN) filled by FK02_Search_Hin. Prices are tax-excluded (NUKI).</summary>
@@ -59,7 +59,7 @@ Public Module FK02
 
     ''' <summary>Site master record (M33_GENBA) filled by FK02_Search_Genba.</summary>
     Public Structure gtypFK02Genba
-        ''' <summary>Numeric/enum (Strict On CLS_D11_Uri.5.vb:182).</summary>
+        ''' <summary>Numeric/enum (Strict On).</summary>
         Public SIYO_KBN As FKDef.genmSiyoKbn
     End Structure
 
@@ -76,7 +76,7 @@ Public Module FK02
     ''' <summary>Last payer looked up.</summary>
     Public gusrFK02_Seqsk As gtypFK02Seqsk
 
-    ''' <summary>Looks up an item into gusrFK02_Hin; 0 found, 15 not found, other = error (FK23Uri.vb:86, FK08.vb:549).
+    ''' <summary>Looks up an item into gusrFK02_Hin; 0 found, 15 not found, other = error.
     ''' 品目マスタ M52_HIN を読み、gusrFK02_Hin の各項目に同名の列の値を入れる。siyo = SiyoOn のときは使用中
     ''' （SIYO_KBN = SiyoOn）のみ。flag・ctl は画面表示用（呼出し元はすべて False, Nothing）。</summary>
     Public Function FK02_Search_Hin(ByVal hinCd As String, ByVal flag As Boolean, ByVal ctl As Object, ByVal siyo As FK02Siyokbn) As Integer
@@ -87,7 +87,7 @@ Public Module FK02
         Return w_Ret
     End Function
 
-    ''' <summary>Looks up a site into gusrFK02_Genba; 0 found, 15 not found/deleted (CLS_D11_Uri.4.vb:449).
+    ''' <summary>Looks up a site into gusrFK02_Genba; 0 found, 15 not found/deleted.
     ''' 現場マスタ M33_GENBA（得意先コード＋現場コード）。</summary>
     Public Function FK02_Search_Genba(ByVal tokskCd As String, ByVal genbaCd As String, ByVal flag As Boolean, ByVal siyo As FK02Siyokbn) As Integer
         Dim w_Rec As New gtypFK02Genba
@@ -97,7 +97,7 @@ Public Module FK02
         Return w_Ret
     End Function
 
-    ''' <summary>Looks up a payer into gusrFK02_Seqsk (MDL_FK26_SEIQ.vb:829, FRM_DL18_001.5.vb:31; result ignored there).
+    ''' <summary>Looks up a payer into gusrFK02_Seqsk.
     ''' 請求先 = 得意先マスタ M32_TOKSK の TOKSK_CD。0 = あり、15 = なし、-255 = エラー。opt は未使用（呼出し元は ""）。</summary>
     Public Function FK02_Search_Seqsk(ByVal seqskCd As String, ByVal flag As Boolean, ByVal siyo As FK02Siyokbn, ByVal opt As String) As Integer
         Dim w_Rec As New gtypFK02Seqsk

@@ -1,4 +1,4 @@
-' FK04 — combo-box fillers . Module: called unqualified from FRM_DL18_001.2.vb (Strict On).
+' FK04 — combo-box fillers. Module: called unqualified.
 Option Strict On
 Option Explicit On
 

@@ -20,9 +20,9 @@ Public Module FK07
         Public HIN_SYU_BNR As FKDef.genmHinSyuBnr   '品種分類
     End Structure
 
-    ''' <summary>伝票分類 denBnrCd（"5" = 売上）の伝区を伝区コード順に lst へ読み込む（伝票分類 = 伝区コードの先頭 1 桁、
-    ''' CLS_D11_Uri.16.vb:146 と同じ規則）。呼出し元はすべて ctl = Nothing, mode = 1, filter = "", flag = False
-    ''' （コンボ設定なし・全伝区）。0 = 正常、15 = マスタ不足（該当なし）、-255 = エラー (CLS_D11_Uri.vb:50, FK23Uri.vb:76)。</summary>
+    ''' <summary>伝票分類 denBnrCd（"5" = 売上）の伝区を伝区コード順に lst へ読み込む（伝票分類 = 伝区コードの先頭 1 桁）。
+    ''' 呼出し元はすべて ctl = Nothing, mode = 1, filter = "", flag = False
+    ''' （コンボ設定なし・全伝区）。0 = 正常、15 = マスタ不足（該当なし）、-255 = エラー。</summary>
     Public Function FK07_SetDenkuLst(ByVal denBnrCd As String, ByRef lst() As gtypFK07Denku, ByVal ctl As Object, ByRef errMsg As String,
                                      ByVal mode As Integer, ByVal filter As String, ByVal flag As Boolean) As Integer
         Dim w_Ret As Integer = -255
@@ -55,7 +55,7 @@ Public Module FK07
         Return w_Ret
     End Function
 
-    ''' <summary>品種を品種コード順に lst へ読み込む。呼出し元 (CLS_D11_Uri.vb:62) は flag1 = True, ctl = Nothing,
+    ''' <summary>品種を品種コード順に lst へ読み込む。呼出し元は flag1 = True, ctl = Nothing,
     ''' flag2 = True, flag3 = False（コンボ設定なし・全品種）。0 = 正常、15 = マスタ不足、-255 = エラー。</summary>
     Public Function FK07_SetHinsyuLst(ByVal flag1 As Boolean, ByRef lst() As gtypFK07Hinsyu, ByVal ctl As Object, ByRef errMsg As String,
                                       ByVal flag2 As Boolean, ByVal flag3 As Boolean) As Integer
@@ -93,7 +93,7 @@ Public Module FK07
     End Function
 
     ''' <summary>品種コード hinSyuCd の品種分類を lst から返す。見つからない（空の品種コードを含む）ときは
-    ''' Hanbai（= 0、SQL の ISNULL(M62.HIN_SYU_BNR, 0) と同じ既定値）(CLS_D11_Uri.4.vb:309)。</summary>
+    ''' Hanbai（= 0、SQL の ISNULL(M62.HIN_SYU_BNR, 0) と同じ既定値）。</summary>
     Public Function FK07_ReturnHinSyuBnr(ByVal lst() As gtypFK07Hinsyu, ByVal hinSyuCd As String) As FKDef.genmHinSyuBnr
         Dim w_Cd As String = If(hinSyuCd, "").Trim()
         If lst IsNot Nothing Then

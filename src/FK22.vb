@@ -1,5 +1,4 @@
-' FK22 — per tax-rate totals and slip-level tax . Module: gtypTotalByZeirit is used unqualified
-' (CLS_D11_Uri.18.vb:313).
+' FK22 — per tax-rate totals and slip-level tax. Module: gtypTotalByZeirit is used unqualified.
 Option Strict On
 Option Explicit On
 
@@ -8,7 +7,7 @@ Imports System.Collections.Generic
 
 Public Module FK22
 
-    ''' <summary>Totals of one (KAZEI_CD, ZEIRIT) group (CLS_D11_Uri.18.vb:395-417).</summary>
+    ''' <summary>Totals of one (KAZEI_CD, ZEIRIT) group.</summary>
     Public Structure gtypTotalByZeirit
         Public KAZEI_CD As String
         Public KAZEI_RM As String
@@ -25,7 +24,7 @@ Public Module FK22
         Public HasuuZei As Decimal
     End Structure
 
-    ''' <summary>Adds one line's amounts to the matching (kazeiCd, zeirit) group of lst (CLS_D11_Uri.18.vb:371).
+    ''' <summary>Adds one line's amounts to the matching (kazeiCd, zeirit) group of lst.
     ''' 課税区分が空の行（存在しない基本料行・補償料行）は集計しない。</summary>
     Public Sub FK22_AddToTotalByZeirit(ByRef lst As List(Of gtypTotalByZeirit), ByVal kazeiCd As String, ByVal kazeiRm As String,
                                        ByVal zeirit As Integer, ByVal kin As Decimal, ByVal zeioff As Decimal, ByVal zei As Decimal)
@@ -52,7 +51,7 @@ Public Module FK22
         lst.Add(w_New)
     End Sub
 
-    ''' <summary>伝票単位の消費税を税率毎に計算する (CLS_D11_Uri.18.vb:383/386)。
+    ''' <summary>伝票単位の消費税を税率毎に計算する。
     ''' flag = False：伝票消費税 IKKATUZEI を計算する（DenSoto = 税抜合計×税率、DenUti = 金額合計の内税分、
     ''' DenMeisaiSoto = 明細税額の合計、その他の区分は伝票消費税なし = 0）。
     ''' flag = True：伝票消費税と明細税額合計の差（端数 HasuuZei = IKKATUZEI − ZEI）を求める。伝票単位でない区分は 0。

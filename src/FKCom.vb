@@ -1,4 +1,4 @@
-' FKCom — a GLOBAL namespace (not MiteRio.FKCom): CLS_D11_Uri.8.vb:5 has "Imports FKCom.Validate(Of
+' FKCom — a GLOBAL namespace (not MiteRio.FKCom): a file has "Imports FKCom.Validate(Of
 ' FKCom.Com08Def.INPmode)", and an unresolved type argument in an Imports is an error (BC30002); the
 ' unresolved FKCom.Validate / FKCom.Db / FKCom.FKDef stay warnings (BC40056).
 Option Strict On
@@ -9,7 +9,7 @@ Imports System
 Namespace Global.FKCom
 
     Public NotInheritable Class Com01Def
-        ''' <summary>Success code (CLS_D11_Uri.8.vb:392/420/443/478/489, qualified FKCom.Com01Def.C_RTN_NORMAL).</summary>
+        ''' <summary>Success code (qualified FKCom.Com01Def.C_RTN_NORMAL).</summary>
         Public Const C_RTN_NORMAL As Integer = 0
     End Class
 

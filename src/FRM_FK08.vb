@@ -1,5 +1,5 @@
-' FRM_FK08 — unit-price picker dialog . Contract through FK08.m_FK08Info (reads rows/titles/rates, writes
-' SelectedTnk and IsSelected); may set DialogResult = Abort in the constructor to refuse (FK08.vb:1208-1211).
+' FRM_FK08 — unit-price picker dialog. Contract through FK08.m_FK08Info (reads rows/titles/rates, writes
+' SelectedTnk and IsSelected); may set DialogResult = Abort in the constructor to refuse.
 Option Strict On
 Option Explicit On
 

@@ -8,7 +8,7 @@ Public Module KbnDef
 
     ''' <summary>Line kind of a sales line (GYO_SYU_FL).</summary>
     Public Enum gyo_syu_fl
-        Normal = 0 ' SQL "GYO_SYU_FL = 0" for normal lines (MDL_DL18_001.vb:1296); FRM_DL18_001.5.vb:439
+        Normal = 0
     End Enum
 
 End Module

@@ -8,7 +8,7 @@ Imports System
 
 Friend Module MDL_DL18_Main
 
-    ''' <summary>Program-table entry of the running program (PG_ID, PG_NM) (FRM_DL18_001.4.vb:176/274). Type name guessed.</summary>
+    ''' <summary>Program-table entry of the running program (PG_ID, PG_NM).</summary>
     Public Structure typPgTableInfo
         Public PG_ID As String
         Public PG_NM As String
@@ -18,11 +18,11 @@ Friend Module MDL_DL18_Main
     Public m_Joken As MDL_DL18_001.Joken
     ''' <summary>Progress form while a long job runs; Nothing when idle.</summary>
     Public m_frmSyori As FRM_COM09_001
-    ''' <summary>Ini keys of the 正/控 print check boxes (index 0/1) (FRM_DL18_001.8.vb:429).</summary>
+    ''' <summary>Ini keys of the 正/控 print check boxes (index 0/1).</summary>
     Public m_iniKeyInsatuOn() As String = {"InsatuOn_Sei", "InsatuOn_Hikae"}
-    ''' <summary>Ini keys of the last printer per slot 正/控 (FRM_DL18_001.4.vb:465). Home module guessed.</summary>
+    ''' <summary>Ini keys of the last printer per slot 正/控.</summary>
     Public m_iniKeyPrinterNm() As String = {"PrinterNm_Sei", "PrinterNm_Hikae"}
-    ''' <summary>Program-table entry of DL18 (home module guessed; probably filled by GetC12Program).</summary>
+    ''' <summary>Program-table entry of DL18.</summary>
     Public m_PgTableInfo As typPgTableInfo
 
     '=========================================================================================

@@ -1,5 +1,5 @@
-' MDL_FK14 — tax-class master (M01_KAZEI) and tax rates . FK14_GetZeirit is called unqualified
-' (FK23Uri.5.vb:98/500); FK23Uri.5.vb also imports MiteRio.FK14, which is left unresolved (warning). Declaring
+' MDL_FK14 — tax-class master (M01_KAZEI) and tax rates. FK14_GetZeirit is called unqualified;
+' its caller also imports MiteRio.FK14, which is left unresolved (warning). Declaring
 ' FK14_GetZeirit in both would make the call ambiguous.
 Option Strict On
 Option Explicit On
@@ -18,7 +18,7 @@ Public Module MDL_FK14
         Public ZEIRIT As List(Of Integer)    '適用開始日ごとの税率(%)
     End Structure
 
-    ''' <summary>課税区分とその税率を arr に読み込む。0 = 正常、15 = 課税区分なし、-255 = エラー (FK23Uri.vb:65)。</summary>
+    ''' <summary>課税区分とその税率を arr に読み込む。0 = 正常、15 = 課税区分なし、-255 = エラー。</summary>
     Public Function FK14_SetKazeiInfo(ByRef arr() As gtypFK14Kazei, ByRef errMsg As String) As Integer
         Dim w_Ds As New DataSet
         Try

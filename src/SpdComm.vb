@@ -1,5 +1,5 @@
-' SpdComm — FarPoint Spread（グリッド）の共通処理。FRM_FK26_SEIQ.vb:99 は SpdComm. で、FRM_DL18_001.2.vb:251 は修飾なしで呼ぶので Module。
-' 名前付きスタイルは FpSpread.NamedStyles に登録し、セルの StyleName で使う（FRM_DL18_001.aspx.vb:405）。
+' SpdComm — FarPoint Spread（グリッド）の共通処理。修飾なしでも呼ばれるので Module。
+' 名前付きスタイルは FpSpread.NamedStyles に登録し、セルの StyleName で使う。
 Option Strict On
 Option Explicit On
 

@@ -564,7 +564,7 @@ CREATE TABLE IF NOT EXISTS M32_TOKSK (
     KAISYU_CD_TUDO char(10) NOT NULL DEFAULT '',
     KEISYO_NM text NOT NULL DEFAULT '',
     KNG_HSU_FL int NOT NULL DEFAULT 0,
-    NYUKIN_GRP_KBN char(10) NOT NULL DEFAULT '',   -- 入金グループ（'' = グループなし、FRM_DL18_001.4.vb の合計請求書）
+    NYUKIN_GRP_KBN char(10) NOT NULL DEFAULT '',   -- 入金グループ（'' = グループなし、合計請求書）
     POST_NO text NOT NULL DEFAULT '',
     SEIQ_FL int NOT NULL DEFAULT 0,
     SEIQ_KAKUTEI_YMD char(8) NOT NULL DEFAULT '',
