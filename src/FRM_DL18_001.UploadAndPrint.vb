@@ -351,19 +351,18 @@ NextLoop2:
                     End If
 NextLoop3:
                     ' Rollback runs only for a failed customer with an open transaction. The flag
-                    ' is reset afterwards so the next customer starts clean.
+                    ' is reset after every row, also when no transaction was open, so the next
+                    ' customer starts clean.
                     If trn_On = True And OneSeqsk_UFileFl = 1 Then
                         Call gcnnWReport.RollBack()
                         trn_On = False
-
-                        'OneSeqsk_UFileFl = 0 で次の請求先へ
-                        OneSeqsk_UFileFl = 0
 
                         'エラーメッセージ
                         m_WRUploadTorihikiskCd = ""
                         m_WRUploadTorihikiskNm1 = ""
                         m_WRUploadTorihikiskNm2 = ""
                     End If
+                    'OneSeqsk_UFileFl = 0 で次の請求先へ
                     OneSeqsk_UFileFl = 0
                     If m_frmSyori.CancelClicked = True Then
                         GoTo ERR_RTN
